@@ -230,7 +230,7 @@ Partial Public Class PasswordstateService
 
             ' Worked example: "C:\Inetpub\PS\bin\Passwordstate.exe" becomes "c:\inetpub\ps". The
             ' whole path is lower-cased, so later comparisons on it must use lower case.
-            strPasswordstatePath = strPasswordstatePath.ToLower.Replace("\bin\passwordstate.exe", "")
+            strPasswordstatePath = strPasswordstatePath.ToLower.Replace("\bin\passwordstate.exe", "").Replace("/bin/passwordstate.exe", "")
             ' Backslashes are doubled, giving "c:\\inetpub\\ps". Paths built from it, such as the
             ' web.config path, rely on Windows treating repeated separators as one.
             ' PasswordstatePath receives this doubled form.

@@ -719,16 +719,16 @@ Partial Public Class PasswordstateService
             If tblScheduledReports.Rows.Count > 0 Then
 
                 Dim HasResults As Boolean = False
-                Dim ReportData As FtpClient = Nothing
+                Dim ReportData As DataTable = Nothing
 
                 Dim Tasks(tblScheduledReports.Rows.Count - 1) As Tasks.Task
                 Dim x As Integer = 0
 
                 For Each row As DataRow In tblScheduledReports.Rows
 
-                    ' Every task is given the same ReportData and HasResults variables.
+                    ' Each task runs its row with its own ReportData and HasResults.
                     Tasks(x) = Task.Factory.StartNew(Sub()
-                                                         ExecuteReportWithWork(row, ReportData, HasResults)
+                                                         Call New ReportJob(Nothing) With {.ReportRow = row, .State = New ReportBatchState(Nothing) With {.Service = Me}}.ExecuteReport()
                                                      End Sub)
 
                     x += 1
