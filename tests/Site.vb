@@ -1,0 +1,84 @@
+' Test helper: lays out a site as the service is installed (<site>/bin holds the build, so the
+' service finds <site>\web.config from its own exe path) and runs test code inside an AppDomain
+' whose entry assembly is the service's Passwordstate.exe. The database is a new one, made from
+' the schema by the SQL Server stand-in on first use.
+Public NotInheritable Class Site
+    Implements IDisposable
+
+    Public Const Secret1 As String = "1-c24794d399b4a599c56b18741fad59bec90eea9add1d59095a1f9cbd460c2c3ac8e544c514416be6ba501dd11250d57778bb9449fc08f817a89aaa12aff1bd00"
+    Public Const Secret2 As String = "2-13eba89aa83976a532c79586018df456fec2fb43e3d77778335a7286e1974855e833ab7da577e25f51a3af170983fc99f377f4e7ed1be6a8c5665c83728b19b3"
+    Public Const Secret3 As String = "3-37bbc5027cab30d626d95aec4b2427152460e977b64f296b8e41d5aca87ebc288154a69254b1db5fbf824d00f434a051e8bec3197774774b2b7f8ffa26c4166e"
+    Public Const Secret4 As String = "4-706e17851d274908383062b149585600b83cb4dc84feb1bbc5e44bb47593c5f69133eea5feb28aedfefee37d5955b573b6be5676896f8eedcb87e455bd576235"
+
+    ' The keys that the shares above join into.
+    Public Const EncryptionKeyHex As String = "5916f6b392985dff29fae4a8005815d3a05c49375954abbd042a4629de5fffe7"
+    Public Const HMACKeyHex As String = "2a4f23c74c1b97cd5a767959a0eadb3463a5e4314ab1982690ca877b69487608"
+
+    Public ReadOnly Folder As String
+    Public ReadOnly Domain As AppDomain
+
+    Public Sub New(Optional passiveNode As String = "false")
+        Folder = IO.Path.Combine(IO.Path.GetTempPath(), "site" & Guid.NewGuid().ToString("N").Substring(0, 8)).ToLower()
+        Dim bin As String = IO.Path.Combine(Folder, "bin")
+        IO.Directory.CreateDirectory(bin)
+        IO.Directory.CreateDirectory(IO.Path.Combine(Folder, "App_Data"))
+        For Each file As String In IO.Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory)
+            IO.File.Copy(file, IO.Path.Combine(bin, IO.Path.GetFileName(file)))
+        Next
+        IO.File.WriteAllText(IO.Path.Combine(Folder, "web.config"),
+            "<configuration><connectionStrings><add name=""PasswordstateConnectionString"" connectionString=""" & ConnectionString & """ /></connectionStrings>" &
+            "<appSettings><add key=""PassiveNode"" value=""" & passiveNode & """ /><add key=""EnableADSync"" value=""true"" />" &
+            "<add key=""Secret1"" value=""" & Secret1 & """ /><add key=""Secret2"" value=""" & Secret2 & """ /></appSettings></configuration>")
+        Domain = AppDomain.CreateDomain(Folder, Nothing, New AppDomainSetup With {.ApplicationBase = bin})
+        Domain.SetData("ConnectionString", ConnectionString)
+        ' Under mono-service the entry assembly is the service's exe; running its Main here (which
+        ' only prints a hint outside a service host) makes it so in this domain.
+        Domain.ExecuteAssembly(IO.Path.Combine(bin, "Passwordstate.exe"))
+        Run(AddressOf LoadSampleData)
+    End Sub
+
+    Private Shared Sub LoadSampleData()
+        Sql(IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "sample-data.sql")))
+    End Sub
+
+    Public ReadOnly Property ConnectionString As String
+        Get
+            Return "Data Source=" & IO.Path.Combine(Folder, "App_Data", "passwordstate.db")
+        End Get
+    End Property
+
+    ''' <summary>Runs a Shared Sub of the tests inside the site's domain.</summary>
+    Public Sub Run(code As CrossAppDomainDelegate)
+        Domain.DoCallBack(code)
+    End Sub
+
+    ''' <summary>
+    ''' Runs SQL through the service's own OleDb classes (the stand-in), with '?' values in order;
+    ''' returns the first column of the first row. Called from code running in the site's domain.
+    ''' </summary>
+    Public Shared Function Sql(text As String, ParamArray values() As Object) As Object
+        Dim service As Reflection.Assembly = GetType(PasswordstateService.PasswordstateService).Assembly
+        Dim connection As Object = Activator.CreateInstance(service.GetType("System.Data.OleDb.OleDbConnection"), "Provider=SQLOLEDB;" & AppDomain.CurrentDomain.GetData("ConnectionString"))
+        connection.Open()
+        Try
+            Dim command As Object = Activator.CreateInstance(service.GetType("System.Data.OleDb.OleDbCommand"), text, connection)
+            For i As Integer = 0 To values.Length - 1
+                command.Parameters.AddWithValue("@p" & i, values(i))
+            Next
+            Return command.ExecuteScalar()
+        Finally
+            connection.Close()
+        End Try
+    End Function
+
+    ''' <summary>Makes a service whose database settings are read as InitialiseService reads them.</summary>
+    Public Shared Function Service() As PasswordstateService.PasswordstateService
+        Dim started As New PasswordstateService.PasswordstateService()
+        started.InitialiseService()
+        Return started
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        AppDomain.Unload(Domain)
+    End Sub
+End Class
