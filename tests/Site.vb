@@ -78,7 +78,36 @@ Public NotInheritable Class Site
         Return started
     End Function
 
+    ''' <summary>
+    ''' Starts the mail (kind "smtp") or syslog ("syslog") stand-in on a free loopback port, points
+    ''' SystemSettings at it and returns where it writes: a folder of .eml files or a log file.
+    ''' </summary>
+    Public Function Receive(kind As String) As String
+        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        listener.Start()
+        Dim port As Integer = CType(listener.LocalEndpoint, Net.IPEndPoint).Port
+        listener.Stop()
+        Dim target As String = IO.Path.Combine(Folder, kind)
+        Dim start As New ProcessStartInfo("dotnet", String.Join(" ", IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "receivers", "Receivers.dll"), kind, port, target)) With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        Dim receiver As Process = Process.Start(start)
+        receivers.Add(receiver)
+        receiver.StandardOutput.ReadLine()
+        Domain.SetData("Port", port)
+        Domain.SetData("PortColumn", If(kind = "smtp", "MailServerPort", "SyslogServerPort"))
+        Run(AddressOf PointSettingsAtReceiver)
+        Return target
+    End Function
+
+    Private ReadOnly receivers As New List(Of Process)
+
+    Private Shared Sub PointSettingsAtReceiver()
+        Sql("UPDATE SystemSettings SET " & CStr(AppDomain.CurrentDomain.GetData("PortColumn")) & " = ?", AppDomain.CurrentDomain.GetData("Port"))
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
+        For Each receiver As Process In receivers
+            receiver.Kill()
+        Next
         AppDomain.Unload(Domain)
     End Sub
 End Class
