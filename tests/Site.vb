@@ -25,6 +25,8 @@ Public NotInheritable Class Site
         For Each file As String In IO.Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory)
             IO.File.Copy(file, IO.Path.Combine(bin, IO.Path.GetFileName(file)))
         Next
+        ' The PowerShell stand-in finds its host in bin/pshost.
+        Process.Start("ln", "-s " & IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "pshost") & " " & IO.Path.Combine(bin, "pshost")).WaitForExit()
         IO.File.WriteAllText(IO.Path.Combine(Folder, "web.config"),
             "<configuration><connectionStrings><add name=""PasswordstateConnectionString"" connectionString=""" & ConnectionString & """ /></connectionStrings>" &
             "<appSettings><add key=""PassiveNode"" value=""" & passiveNode & """ /><add key=""EnableADSync"" value=""true"" />" &
