@@ -51,7 +51,6 @@ Partial Public Class PasswordstateService
                 SynchronizeFolderAccess(intPasswordListID)
 
                 Dim strMsg As String = ""
-                Dim strPermissions As String = ""
 
 
                 ' Any member type other than exactly "User Account" is handled as a security
@@ -74,7 +73,7 @@ Partial Public Class PasswordstateService
                             Do While Reader.Read()
 
                                 ' send Email Notification
-                                If boolAccess_to_Password_List_Removed Then QueueEmail("Access to Password List Removed", strIDValue, Reader("EmailAddress").ToString(), Reader("FirstName").ToString(), strPasswordList, "", strPermissions, "", "", "", "", "")
+                                If boolAccess_to_Password_List_Removed Then QueueEmail("Access to Password List Removed", strIDValue, Reader("EmailAddress").ToString(), Reader("FirstName").ToString(), strPasswordList, "", strPermission, "", "", "", "", "")
 
                                 strMsg = "The Passwordstate Windows Service removed " & Reader("FirstName").ToString() & " " & Reader("Surname").ToString() & "'s access to the Password List called '" & strPasswordList & "'."
 
@@ -126,11 +125,11 @@ Partial Public Class PasswordstateService
                             Do While Reader.Read()
 
                                 ' send Email Notification
-                                If boolAccess_to_Password_List_Removed Then QueueEmail("Access to Password List Removed", CStr(Reader("UserID")), Reader("EmailAddress").ToString(), Reader("FirstName").ToString(), strPasswordList, "", strPermissions, "", "", "", "", "")
+                                If boolAccess_to_Password_List_Removed Then QueueEmail("Access to Password List Removed", CStr(Reader("UserID")), Reader("EmailAddress").ToString(), Reader("FirstName").ToString(), strPasswordList, "", strPermission, "", "", "", "", "")
 
                                 ' This text names the group, not the member, so each enabled
                                 ' member gets an audit entry with the same message.
-                                strMsg = "The Passwordstate Windows Service removed access for the Security Group '" & strSecurityGroupName & "' to " & strPermissions & " to the Password List called '" & strPasswordList & "'."
+                                strMsg = "The Passwordstate Windows Service removed access for the Security Group '" & strSecurityGroupName & "' to " & strPermission & " to the Password List called '" & strPasswordList & "'."
 
                                 ' log event to Auditing
                                 AddAuditing("Access Removed", strMsg, intPasswordListID, 0, "")

@@ -30,7 +30,7 @@ Partial Public Class PasswordstateService
     ''' Emails a delta report of access changes on a password list (when PasswordID is empty) or on
     ''' a single password (when PasswordID is set). Only administrators of the list receive it.
     ''' OriginalPermissionsDataTable holds the entries from before the change and must carry UserID,
-    ''' SecurityGroupID, Permissions, AccessExpiresAt and UserOrSecurityGroup columns.
+    ''' SecurityGroupID, Permissions, AccessExpiresAt and UserSecurityGroup columns.
     ''' PasswordListID must be numeric, because CInt is applied to it. Any exception is written to
     ''' the event log and never rethrown, so emails queued before the failure stay queued.
     ''' </summary>
@@ -214,22 +214,22 @@ Partial Public Class PasswordstateService
                                     ' User entries carry the UserID in brackets after the name, so
                                     ' two users with the same display name can be told apart.
                                     ' Group entries show the group name only.
-                                    StringBuilder.Rows.Add(" ", row("UserOrSecurityGroup").ToString() + " (" + row("UserID").ToString() + ")", guestP, viewP, modifyP, adminP, updatedRow("AccessExpiresAt").ToString())
+                                    StringBuilder.Rows.Add(" ", row("UserSecurityGroup").ToString() + " (" + row("UserID").ToString() + ")", guestP, viewP, modifyP, adminP, updatedRow("AccessExpiresAt").ToString())
                                 Else
                                     If row("AccessExpiresAt").ToString() <> updatedRow("AccessExpiresAt").ToString() Then
-                                        StringBuilder.Rows.Add("E", row("UserOrSecurityGroup").ToString() + " (" + row("UserID").ToString() + ")", guestP, viewP, modifyP, adminP, updatedRow("AccessExpiresAt").ToString())
+                                        StringBuilder.Rows.Add("E", row("UserSecurityGroup").ToString() + " (" + row("UserID").ToString() + ")", guestP, viewP, modifyP, adminP, updatedRow("AccessExpiresAt").ToString())
                                     Else
-                                        StringBuilder.Rows.Add(" ", row("UserOrSecurityGroup").ToString() + " (" + row("UserID").ToString() + ")", guestP, viewP, modifyP, adminP, updatedRow("AccessExpiresAt").ToString())
+                                        StringBuilder.Rows.Add(" ", row("UserSecurityGroup").ToString() + " (" + row("UserID").ToString() + ")", guestP, viewP, modifyP, adminP, updatedRow("AccessExpiresAt").ToString())
                                     End If
                                 End If
                             Else
                                 If ExpiryModified = False Then
-                                    StringBuilder.Rows.Add(" ", row("UserOrSecurityGroup").ToString(), guestP, viewP, modifyP, adminP, updatedRow("AccessExpiresAt").ToString())
+                                    StringBuilder.Rows.Add(" ", row("UserSecurityGroup").ToString(), guestP, viewP, modifyP, adminP, updatedRow("AccessExpiresAt").ToString())
                                 Else
                                     If row("AccessExpiresAt").ToString() <> updatedRow("AccessExpiresAt").ToString() Then
-                                        StringBuilder.Rows.Add("E", row("UserOrSecurityGroup").ToString(), guestP, viewP, modifyP, adminP, updatedRow("AccessExpiresAt").ToString())
+                                        StringBuilder.Rows.Add("E", row("UserSecurityGroup").ToString(), guestP, viewP, modifyP, adminP, updatedRow("AccessExpiresAt").ToString())
                                     Else
-                                        StringBuilder.Rows.Add(" ", row("UserOrSecurityGroup").ToString(), guestP, viewP, modifyP, adminP, updatedRow("AccessExpiresAt").ToString())
+                                        StringBuilder.Rows.Add(" ", row("UserSecurityGroup").ToString(), guestP, viewP, modifyP, adminP, updatedRow("AccessExpiresAt").ToString())
                                     End If
                                 End If
 
@@ -257,9 +257,9 @@ Partial Public Class PasswordstateService
 
 
                         If row("SecurityGroupID").ToString() = "" Then
-                            StringBuilder.Rows.Add("-", row("UserOrSecurityGroup").ToString() + " (" + row("UserID").ToString() + ")", guestP, viewP, modifyP, adminP, row("AccessExpiresAt").ToString())
+                            StringBuilder.Rows.Add("-", row("UserSecurityGroup").ToString() + " (" + row("UserID").ToString() + ")", guestP, viewP, modifyP, adminP, row("AccessExpiresAt").ToString())
                         Else
-                            StringBuilder.Rows.Add("-", row("UserOrSecurityGroup").ToString(), guestP, viewP, modifyP, adminP, row("AccessExpiresAt").ToString())
+                            StringBuilder.Rows.Add("-", row("UserSecurityGroup").ToString(), guestP, viewP, modifyP, adminP, row("AccessExpiresAt").ToString())
                         End If
 
                     End If
@@ -302,9 +302,9 @@ Partial Public Class PasswordstateService
 
 
                         If row("SecurityGroupID").ToString() = "" Then
-                            StringBuilder.Rows.Add("+", row("UserOrSecurityGroup").ToString() + " (" + row("UserID").ToString() + ")", guestP, viewP, modifyP, adminP, row("AccessExpiresAt").ToString())
+                            StringBuilder.Rows.Add("+", row("UserSecurityGroup").ToString() + " (" + row("UserID").ToString() + ")", guestP, viewP, modifyP, adminP, row("AccessExpiresAt").ToString())
                         Else
-                            StringBuilder.Rows.Add("+", row("UserOrSecurityGroup").ToString(), guestP, viewP, modifyP, adminP, row("AccessExpiresAt").ToString())
+                            StringBuilder.Rows.Add("+", row("UserSecurityGroup").ToString(), guestP, viewP, modifyP, adminP, row("AccessExpiresAt").ToString())
                         End If
 
                     End If

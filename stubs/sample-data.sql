@@ -53,3 +53,27 @@ INSERT INTO PasswordsACL (PasswordID, UserID, SecurityGroupID, Permissions) VALU
 
 INSERT INTO PrivilegedAccounts (Description, UserName, Password, PasswordID, ADAccount, KeyType) VALUES
   ('Update Active Directory Account Passwords', 'SAMPLE\pwadmin', 0xF13A427112A61DB17B2B5FD23FCC9861FEC7D26295F8E3B4B6F976DAE7DFA7AE68D079047EF591F141F9356EE9F36E2F1427D5BC29205B8DB0AC4BEF98532474, 0, 1, '');
+
+-- Issue #4, the per-minute jobs of Process_Timer: a queued mail whose category also goes to a
+-- generic mailbox, a list administered by alice (user ACLs with no SecurityGroupID, group ACLs with
+-- no UserID) holding an expired account's access (deleted with its queued mail), an expired group
+-- ACL and a password with an expired user ACL, an expired self-destruct message, 20 password
+-- views by bob (the excessive-activity threshold) and the system-settings role for backup mail.
+UPDATE EmailTemplates SET GenericMailboxes = 'security@sample.local' WHERE Category = 'Password Reset Recommended - Password List';
+UPDATE SecurityAdmins SET Role_SystemSettings = 1 WHERE UserID = 'SAMPLE\alice';
+INSERT INTO QueuedEmail (Category, ToEmailAddress, ToFirstName, ToUserID, PasswordList, PasswordTitle, PermissionType, AdditionalBodyText, FromFirstName, FromSurname, EmailDate, PasswordListID, PasswordID)
+VALUES ('Password Reset Recommended - Password List', 'bob@sample.local', 'Bob', 'SAMPLE\bob', 'Network Devices', '', '', 'Queued by the sample data.', 'Alice', 'Admin', GETDATE(), 1, 0);
+INSERT INTO UserAccounts (UserID, FirstName, Surname, EmailAddress, Enabled, DateCreated, ExpiryDate, ExpiryType, CultureInfo, GUID) VALUES
+  ('SAMPLE\dave', 'Dave', 'Departed', 'dave@sample.local', 0, GETDATE(), DATEADD(dd, -1, GETDATE()), 'Delete', 'en-US', 'd4');
+INSERT INTO QueuedEmail (Category, ToEmailAddress, ToFirstName, ToUserID, EmailDate, PasswordListID, PasswordID)
+VALUES ('User Account Disabled', 'dave@sample.local', 'Dave', 'SAMPLE\dave', GETDATE(), 0, 0);
+INSERT INTO PasswordLists (PasswordList, Description, TreePath, PrivatePasswordList, PasswordStrengthPolicyID, PasswordGeneratorID, GUID) VALUES
+  ('Applications', 'Application accounts', '\Applications', 0, 0, 0, 'l3');
+INSERT INTO PasswordListsACL (PasswordListID, UserID, SecurityGroupID, Permissions, AccessExpiresAt, GUID) VALUES
+  (3, 'SAMPLE\alice', NULL, 'A', NULL, 'a4'), (3, 'SAMPLE\dave', NULL, 'V', NULL, 'a5'), (3, NULL, 1, 'M', DATEADD(n, -5, GETDATE()), 'a6');
+INSERT INTO Passwords (PasswordListID, Title, UserName, Description, LastUpdated, GUID) VALUES (3, 'Billing database', 'billing', 'Billing service account', GETDATE(), 'p3');
+INSERT INTO PasswordsACL (PasswordID, UserID, SecurityGroupID, Permissions, AccessExpiresAt) VALUES (3, 'SAMPLE\carol', NULL, 'V', DATEADD(n, -5, GETDATE()));
+INSERT INTO SelfDestruct (PasswordListID, PasswordID, ExpiresAt) VALUES (1, 1, DATEADD(n, -1, GETDATE()));
+INSERT INTO Auditing (AuditDate, UserID, FirstName, Surname, Activity, Description, IPAddress, PasswordListID, PasswordID, Platform)
+SELECT GETDATE(), 'SAMPLE\bob', 'Bob', 'Builder', 'Password Viewed', 'Bob viewed the Core router password.', '127.0.0.1', 1, 1, 1
+FROM (SELECT 1 AS n UNION SELECT 2 UNION SELECT 3 UNION SELECT 4) a, (SELECT 1 AS n UNION SELECT 2 UNION SELECT 3 UNION SELECT 4 UNION SELECT 5) b;
