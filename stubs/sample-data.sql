@@ -69,10 +69,14 @@ INSERT INTO QueuedEmail (Category, ToEmailAddress, ToFirstName, ToUserID, EmailD
 VALUES ('User Account Disabled', 'dave@sample.local', 'Dave', 'SAMPLE\dave', GETDATE(), 0, 0);
 INSERT INTO PasswordLists (PasswordList, Description, TreePath, PrivatePasswordList, PasswordStrengthPolicyID, PasswordGeneratorID, GUID) VALUES
   ('Applications', 'Application accounts', '\Applications', 0, 0, 0, 'l3');
-INSERT INTO PasswordListsACL (PasswordListID, UserID, SecurityGroupID, Permissions, AccessExpiresAt, GUID) VALUES
-  (3, 'SAMPLE\alice', NULL, 'A', NULL, 'a4'), (3, 'SAMPLE\dave', NULL, 'V', NULL, 'a5'), (3, NULL, 1, 'M', DATEADD(n, -5, GETDATE()), 'a6');
-INSERT INTO Passwords (PasswordListID, Title, UserName, Description, LastUpdated, GUID) VALUES (3, 'Billing database', 'billing', 'Billing service account', GETDATE(), 'p3');
-INSERT INTO PasswordsACL (PasswordID, UserID, SecurityGroupID, Permissions, AccessExpiresAt) VALUES (3, 'SAMPLE\carol', NULL, 'V', DATEADD(n, -5, GETDATE()));
+INSERT INTO PasswordListsACL (PasswordListID, UserID, SecurityGroupID, Permissions, AccessExpiresAt, GUID)
+SELECT PasswordListID, 'SAMPLE\alice', NULL, 'A', NULL, 'a4' FROM PasswordLists WHERE PasswordList = 'Applications'
+UNION ALL SELECT PasswordListID, 'SAMPLE\dave', NULL, 'V', NULL, 'a5' FROM PasswordLists WHERE PasswordList = 'Applications'
+UNION ALL SELECT PasswordListID, NULL, SecurityGroupID, 'M', DATEADD(n, -5, GETDATE()), 'a6' FROM PasswordLists, SecurityGroups WHERE PasswordList = 'Applications' AND SecurityGroupName = 'Operators';
+INSERT INTO Passwords (PasswordListID, Title, UserName, Description, LastUpdated, GUID)
+SELECT PasswordListID, 'Billing database', 'billing', 'Billing service account', GETDATE(), 'p3' FROM PasswordLists WHERE PasswordList = 'Applications';
+INSERT INTO PasswordsACL (PasswordID, UserID, SecurityGroupID, Permissions, AccessExpiresAt)
+SELECT PasswordID, 'SAMPLE\carol', NULL, 'V', DATEADD(n, -5, GETDATE()) FROM Passwords WHERE Title = 'Billing database';
 INSERT INTO SelfDestruct (PasswordListID, PasswordID, ExpiresAt) VALUES (1, 1, DATEADD(n, -1, GETDATE()));
 INSERT INTO Auditing (AuditDate, UserID, FirstName, Surname, Activity, Description, IPAddress, PasswordListID, PasswordID, Platform)
 SELECT GETDATE(), 'SAMPLE\bob', 'Bob', 'Builder', 'Password Viewed', 'Bob viewed the Core router password.', '127.0.0.1', 1, 1, 1
