@@ -53,3 +53,46 @@ INSERT INTO PasswordsACL (PasswordID, UserID, SecurityGroupID, Permissions) VALU
 
 INSERT INTO PrivilegedAccounts (Description, UserName, Password, PasswordID, ADAccount, KeyType) VALUES
   ('Update Active Directory Account Passwords', 'SAMPLE\pwadmin', 0xF13A427112A61DB17B2B5FD23FCC9861FEC7D26295F8E3B4B6F976DAE7DFA7AE68D079047EF591F141F9356EE9F36E2F1427D5BC29205B8DB0AC4BEF98532474, 0, 1, '');
+
+-- Issue 5, scheduled reports: the settings and rows the report queries read, and Alice's reports
+-- of every type (0-12, 14), due three minutes after loading (the first report run is two minutes
+-- after the start): one-time ones at ExecuteReportAt, one daily, one weekly, one monthly; CSV when
+-- FileName is set, else HTML; one repeating every 2 minutes; Carol's empty one held back by
+-- DoNotSendEmailNoResults; Bob's type 5 refused (no Security Admin role). Stored passwords are
+-- "PasswordID¿password", as ExtractPasswordValue reads them.
+UPDATE SystemSettings SET ShowRecentActivityGridTo = 'True:True:False:False:True';
+UPDATE SecurityGroups SET ADSyncTime = '1900-01-01 00:00:00.000' WHERE ADSyncTime IS NULL;
+UPDATE Passwords SET Password = 0x54700592F071C47F42C7B5C874112458300683814D8ACF905E52DEB02F83E00D46A3F957F18059DD921DB8578B6F5FDFBA64137FFA51272BF0DA53D806CC067E WHERE PasswordID = 1;
+UPDATE Passwords SET Password = 0x449E4916D6B76928B3D907D28248F860CB881683C827D272D876BE7E224149E30CF601736349ECA2F7592318024941C45769BBB7F84BA411B5B3E4FC4668CD5E WHERE PasswordID = 2;
+INSERT INTO Passwords (PasswordID, PasswordListID, Title, UserName, Description, Password, ExpiryDate, LastUpdated, GUID) VALUES
+  (51, 2, 'Backup server', 'administrator', 'Same password as the core router', 0x01E06BA9F00F3F3B6A5CD0F64F1E86CCBF6781D828B9759DA21B6DE6D649F5A05D786AF2C0ED095A1C7370AD06F40974A97194A1EBF129B3F0795AEA50C685F5, DATEADD(dd, -3, GETDATE()), DATEADD(dd, -200, GETDATE()), 'p51'),
+  (52, 1, 'Edge switch', 'admin', 'A bad password', 0x70EDD6F73327E1BD3AE0A518760E1437D332F71BA3F89BFC0769E61844CD44A5C03E2D7B501ADF737FB8A70EE7CC0247D4FC2465E2FAE3A954AE501CECA461C6, NULL, DATEADD(dd, -30, GETDATE()), 'p52');
+INSERT INTO PasswordStrengthPolicies (PasswordStrengthPolicyID, MinimumLowerCaseCharacters, MinimumNumericCharacters, MinimumSymbolCharacters, MinimumUpperCaseCharacters,
+  PreferredPasswordLength, RequiresUpperAndLowerCase, CalculationWeightings, PasswordStrengthCompliance) VALUES (0, 1, 1, 1, 1, 12, 1, '25;25;25;25', 3);
+INSERT INTO BadPasswords (BadPassword) VALUES ('password'), ('letmein');
+INSERT INTO Auditing (AuditDate, UserID, FirstName, Surname, Activity, Description, IPAddress, PasswordListID, PasswordID, Platform) VALUES
+  (DATEADD(hh, -2, GETDATE()), 'SAMPLE\alice', 'Alice', 'Admin', 'Password Viewed', 'Viewed the Core router password', '127.0.0.1', 1, 1, 0),
+  (DATEADD(dd, -40, GETDATE()), 'SAMPLE\bob', 'Bob', 'Builder', 'Password Updated', 'Updated the Backup server password', '127.0.0.1', 2, 51, 2),
+  (DATEADD(hh, -1, GETDATE()), 'SAMPLE\alice', 'Alice', 'Admin', 'User Account Added', 'Added the account SAMPLE\carol', '127.0.0.1', NULL, NULL, 0);
+INSERT INTO Reports (UserID, ReportName, Description, ReportType, Enabled, FileName, AppendDate, ExpiringPasswordsPeriod, QueryExpiredPasswords,
+  AuditingPasswordListID, AuditingActivity, AuditingPlatform, AuditingHAInstance, AuditingQueryLastDays, AuditingQueryLastHours, AuditingQueryLastMins,
+  Interval, ReportHour, ReportMinute, DayOfWeek, DayOfMonth, DoNotSendEmailNoResults, CCEmailAddresses, RepeatReport, RepeatReportHour, RepeatReportMinute, ExecuteReportAt)
+SELECT UserID, ReportName, ReportName || ' (sample)', ReportType, 1, FileName, AppendDate, 7, 1, 0, 'All Activities', 'All Platforms', 0, 7, 0, 0, Interval,
+  DATEPART(HOUR, DATEADD(mi, 3, GETDATE())), DATEPART(MINUTE, DATEADD(mi, 3, GETDATE())), DATEPART(WEEKDAY, DATEADD(mi, 3, GETDATE())), DATEPART(DAY, DATEADD(mi, 3, GETDATE())),
+  DoNotSend, CC, Repeat, 0, 2, CASE WHEN Interval = 'O' THEN DATEADD(mi, 3, GETDATE()) END
+FROM (SELECT 'SAMPLE\alice' AS UserID, 'Expiring Passwords' AS ReportName, 0 AS ReportType, 'expiring' AS FileName, 1 AS AppendDate, 'O' AS Interval, 0 AS DoNotSend, '' AS CC, 0 AS Repeat
+  UNION ALL SELECT 'SAMPLE\alice', 'Auditing - General Users', 1, '', 0, 'O', 0, 'bob@sample.local', 0
+  UNION ALL SELECT 'SAMPLE\alice', 'Auditing - Security Admins', 2, 'auditing-admins', 0, 'O', 0, '', 0
+  UNION ALL SELECT 'SAMPLE\alice', 'Audit Records - General', 3, '', 0, 'D', 0, '', 0
+  UNION ALL SELECT 'SAMPLE\alice', 'Audit Records - Passwords', 4, 'audit-passwords', 0, 'W', 0, '', 0
+  UNION ALL SELECT 'SAMPLE\alice', 'List Permissions', 5, '', 0, 'M', 0, '', 0
+  UNION ALL SELECT 'SAMPLE\alice', 'Password Reuse', 6, 'reuse', 0, 'O', 0, '', 0
+  UNION ALL SELECT 'SAMPLE\alice', 'Aged Passwords', 7, '', 0, 'O', 0, '', 0
+  UNION ALL SELECT 'SAMPLE\alice', 'Enumerated Permissions', 8, 'enumerated', 0, 'O', 0, '', 0
+  UNION ALL SELECT 'SAMPLE\alice', 'Password Strength', 9, '', 0, 'O', 0, '', 0
+  UNION ALL SELECT 'SAMPLE\alice', 'Group Memberships', 10, 'groups', 0, 'O', 0, '', 0
+  UNION ALL SELECT 'SAMPLE\alice', 'User Accounts', 11, '', 0, 'O', 0, '', 0
+  UNION ALL SELECT 'SAMPLE\alice', 'Security Administrators', 12, '', 0, 'O', 0, '', 1
+  UNION ALL SELECT 'SAMPLE\alice', 'Password Last Updated', 14, 'last-updated', 0, 'O', 0, '', 0
+  UNION ALL SELECT 'SAMPLE\carol', 'Carol''s Expiring Passwords', 0, '', 0, 'O', 1, '', 0
+  UNION ALL SELECT 'SAMPLE\bob', 'Bob''s List Permissions', 5, '', 0, 'O', 0, '', 0);

@@ -76,7 +76,7 @@ Namespace Global.System.Data.OleDb
         Private Function Run(ByVal wantRows As Boolean) As Object
             Dim vars As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
             Dim types As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-            Dim textColumns As HashSet(Of String) = TSql.TextColumns(connection.Sqlite)
+            Dim textColumns As HashSet(Of String) = TSql.ColumnsOfType(connection.Sqlite, "TEXT")
             Dim isText As Func(Of String, Boolean) = Function(name) If(name.StartsWith("@"), types.ContainsKey(name) AndAlso types(name).Contains("CHAR"), textColumns.Contains(name))
             Dim paramNo As Integer = 0
             Dim rows As OleDbDataReader = Nothing
@@ -139,6 +139,7 @@ Namespace Global.System.Data.OleDb
         Friend Sub New(ByVal cmd As SQLiteCommand)
             If cmd Is Nothing Then Return
             Using rows As SQLiteDataReader = cmd.ExecuteReader()
+                Dim bits As HashSet(Of String) = TSql.ColumnsOfType(cmd.Connection, "BIT")
                 For i As Integer = 0 To rows.FieldCount - 1
                     names.Add(rows.GetName(i))
                 Next
@@ -150,6 +151,11 @@ Namespace Global.System.Data.OleDb
                         ' comes back as text in TSql's format; SQL Server would give a DateTime.
                         Dim text As String = TryCast(values(i), String)
                         If text IsNot Nothing AndAlso String.IsNullOrEmpty(rows.GetDataTypeName(i)) AndAlso TSql.LooksLikeDate(text) Then values(i) = TSql.ToDate(text)
+                        ' A UNION's column is declared by one of its SELECTs only; SQL Server makes
+                        ' it BIT when any SELECT gives a BIT there, and reads '' as 0.
+                        If Not rows.IsDBNull(i) AndAlso (rows.GetDataTypeName(i) = "BIT" OrElse (String.IsNullOrEmpty(rows.GetDataTypeName(i)) AndAlso bits.Contains(names(i)))) Then
+                            values(i) = If(rows.GetFieldAffinity(i) = TypeAffinity.Text, TSql.ToSqlite(rows.GetString(i)).Equals(1), Convert.ToDouble(rows.GetValue(i)) <> 0)
+                        End If
                     Next
                     data.Add(values)
                 End While

@@ -21,7 +21,7 @@ Namespace Global.System.Data.OleDb
         Friend Const DateFormat As String = "yyyy-MM-dd HH:mm:ss.fff"
         Private Const NowSql As String = "(strftime('%Y-%m-%d %H:%M:%f','now','localtime'))"
         Private ReadOnly SchemaLock As New Object
-        Private ReadOnly TextColumnsByFile As New Dictionary(Of String, HashSet(Of String))
+        Private ReadOnly ColumnsByFile As New Dictionary(Of String, HashSet(Of String))
         Private ReadOnly Functions As New Dictionary(Of String, Integer()) From {
             {"DATEADD", {3}}, {"DATEDIFF", {3}}, {"DATEPART", {2}}, {"CONVERT", {2, 3}}, {"LEN", {1}},
             {"CHARINDEX", {2, 3}}, {"TSQL_LEFT", {2}}, {"TSQL_RIGHT", {2}}, {"DB_NAME", {0}}}
@@ -51,23 +51,26 @@ Namespace Global.System.Data.OleDb
             End SyncLock
         End Function
 
-        ' Names of columns declared with a text type in every table that has them (for '+').
-        Friend Function TextColumns(ByVal conn As SQLiteConnection) As HashSet(Of String)
+        ' Names of columns declared with a text type (kind "TEXT", for '+') or as BIT (kind "BIT", for
+        ' a UNION's columns, which SQLite reads back without their declared type) in every table
+        ' that has them.
+        Friend Function ColumnsOfType(ByVal conn As SQLiteConnection, ByVal kind As String) As HashSet(Of String)
             SyncLock SchemaLock
-                If TextColumnsByFile.ContainsKey(conn.FileName) Then Return TextColumnsByFile(conn.FileName)
-                Dim text As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+                Dim key As String = conn.FileName & "|" & kind
+                If ColumnsByFile.ContainsKey(key) Then Return ColumnsByFile(key)
+                Dim named As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
                 Dim other As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
                 Using cmd As New SQLiteCommand("SELECT p.name, p.type FROM sqlite_master m, pragma_table_info(m.name) p WHERE m.type = 'table'", conn)
                     Using r As SQLiteDataReader = cmd.ExecuteReader()
                         While r.Read()
                             Dim type As String = r.GetString(1).ToUpperInvariant()
-                            If type.Contains("CHAR") OrElse type.Contains("TEXT") Then text.Add(r.GetString(0)) Else other.Add(r.GetString(0))
+                            If If(kind = "BIT", type = "BIT", type.Contains("CHAR") OrElse type.Contains("TEXT")) Then named.Add(r.GetString(0)) Else other.Add(r.GetString(0))
                         End While
                     End Using
                 End Using
-                text.ExceptWith(other)
-                TextColumnsByFile(conn.FileName) = text
-                Return text
+                named.ExceptWith(other)
+                ColumnsByFile(key) = named
+                Return named
             End SyncLock
         End Function
 
