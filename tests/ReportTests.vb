@@ -18,7 +18,7 @@ Public Class ReportTests
             Assert.DoesNotContain("File server", mails("Users"))
             ' The one-time CSV report: the password expiring within 7 days as its attachment.
             Assert.Contains("filename=expiring.csv", mails("Expiring"))
-            Assert.Contains("""2"",=""\Servers\Servers"",""2"",=""File server""", mails("Expiring"))
+            Assert.Contains("""2"",=""File server"",=""File server local admin""", mails("Expiring"))
             Assert.DoesNotContain("carol@sample.local", mails("Expiring"))
             ' Each mail is audited, and the repeating one-time report is due again in 5 minutes.
             Assert.Equal("An email was sent to Alice Admin (alice@sample.local) for the Scheduled Report 'Expiring Passwords' named as 'Expiring'." &
