@@ -53,3 +53,22 @@ INSERT INTO PasswordsACL (PasswordID, UserID, SecurityGroupID, Permissions) VALU
 
 INSERT INTO PrivilegedAccounts (Description, UserName, Password, PasswordID, ADAccount, KeyType) VALUES
   ('Update Active Directory Account Passwords', 'SAMPLE\pwadmin', 0xF13A427112A61DB17B2B5FD23FCC9861FEC7D26295F8E3B4B6F976DAE7DFA7AE68D079047EF591F141F9356EE9F36E2F1427D5BC29205B8DB0AC4BEF98532474, 0, 1, '');
+
+-- Issue 6 (AD sync): the domain SAMPLE served by the directory stand-in (stubs/directory.sh on
+-- 127.0.0.1:3389, sample directory stubs/Directory/sample.ldif), read with SAMPLE\pwreader (its
+-- password encrypted with the sample keys by AES_Encrypt), the directory group "Passwordstate
+-- Users" (which nests "Passwordstate Admins") synced every minute, and new users' private and
+-- shared lists made from two templates named by a user account policy that applies to all; alice
+-- holds the licensing role, so she is told when a sync is refused past the licence count.
+UPDATE SystemSettings SET ADSyncInterval = 1, AddPrivatePasswordList = 1, AddSharedPasswordList = 1;
+UPDATE SecurityAdmins SET Role_Licensing = 1 WHERE UserID = 'SAMPLE\alice';
+INSERT INTO PrivilegedAccounts (Description, UserName, Password, PasswordID, ADAccount, KeyType) VALUES
+  ('Read Active Directory', 'SAMPLE\pwreader', 0xEB43260B3A242BA5F2DF135ECD9A869AC942CDC8E335BDF12B4E95B00A7744DFC74C040044855255460A8772ACF45291E7DA2E2359139CC491199B818D395EDB, 0, 1, '');
+INSERT INTO ADDomains (ADDomainNetBIOS, ADDomainLDAP, FQDN, DefaultDomain, PAReadID) VALUES ('SAMPLE', 'DC=sample,DC=local', '127.0.0.1:3389', 1, 2);
+INSERT INTO SecurityGroups (SecurityGroupName, Description, ADSecurityGroup, ADDomainNetBIOS, ObjectSID) VALUES
+  ('Passwordstate Users', 'Synchronised from the directory', 1, 'SAMPLE', 'S-1-5-21-1004336348-1177238915-682003330-1202');
+INSERT INTO PasswordListTemplates (PasswordList, Description, ImageFileName, Guide, AllowExport, PrivatePasswordList, PasswordStrengthPolicyID, PasswordGeneratorID, CodePage, PreventPasswordReuse, AuthenticationType, SetExpiryDate, ResetExpiryDate, PasswordResetSchedule, AddDaysToExpiryDate) VALUES
+  ('Personal', 'A user''s own passwords', 'protected.png', '', 0, 1, 0, 0, 'Using Passwordstate Default Code Page', 0, 0, 0, 0, '', 90),
+  ('Team', 'Passwords shared with the team', 'sharedlist.png', '', 1, 0, 0, 0, 'Using Passwordstate Default Code Page', 0, 0, 0, 0, '', 90);
+INSERT INTO UserAccountPolicies (Enabled, DefaultPasswordListTemplate, LinkToTemplate, DefaultPrivatePasswordListTemplate, LinkPrivateToTemplate) VALUES (1, '2', 0, '1', 0);
+INSERT INTO UserAccountPoliciesACL (UserAccountPolicyID, UserID, SecurityGroupID) VALUES (1, '0', 0);

@@ -2,7 +2,8 @@
 # Starts the service as its users run it: builds it, lays out a site folder (lower-case path,
 # since the service lower-cases its own), puts the build in <site>/bin and web.config in <site>,
 # loads the sample data into a new database, starts the mail (127.0.0.1:2525, messages in
-# <site>/mail) and syslog (127.0.0.1:5514, lines in <site>/syslog.log) stand-ins, and runs
+# <site>/mail) and syslog (127.0.0.1:5514, lines in <site>/syslog.log) stand-ins and the directory
+# (ldap://127.0.0.1:3389, in <site>/directory, stubs/directory.sh), and runs
 # Passwordstate.exe under mono-service in the foreground until Ctrl+C or SIGTERM.
 # Usage: stubs/start.sh [site] (default /tmp/passwordstate). The event log goes to <site>/eventlog.
 set -euo pipefail
@@ -19,9 +20,11 @@ if [ ! -f "$site/App_Data/passwordstate.db" ]; then
   mono "$site/sampledata/SampleData.exe" "Data Source=$site/App_Data/passwordstate.db" "$here/sample-data.sql"
 fi
 build "$here/Receivers/Receivers.vbproj" "$site/receivers"
+bash "$here/directory.sh" "$site/directory" 3389
+trap 'kill $(cat "$site/directory/slapd.pid")' EXIT
 dotnet "$site/receivers/Receivers.dll" smtp 2525 "$site/mail" &
 dotnet "$site/receivers/Receivers.dll" syslog 5514 "$site/syslog.log" &
 cd "$site/bin"
 mono-service --no-daemon -l:"$site/service.lock" Passwordstate.exe &
-trap 'kill $(jobs -p) 2>/dev/null' EXIT INT TERM
+trap 'kill $(jobs -p) $(cat "$site/directory/slapd.pid") 2>/dev/null' EXIT INT TERM
 wait -n
