@@ -502,17 +502,18 @@ Partial Public Class PasswordstateService
 
             If Enabled = True Then
 
+                ' Send User Account Disabled Email, while the account is still enabled: QueueEmail queues
+                ' mail for enabled accounts only
+                If boolUser_Account_Disabled = True And EmailAddress.ToString <> "" Then
+                    QueueEmail("User Account Disabled", UserID, EmailAddress.ToString, strFirstName, "", "", "", "", "", "", "", "")
+                End If
+
                 sSQL = "UPDATE [UserAccounts] SET Enabled = 0 WHERE UserID = ?"
                 Dim SQLCommand As OleDb.OleDbCommand = New OleDb.OleDbCommand(sSQL, SQLConnection)
                 SQLCommand.Parameters.AddWithValue("UserID", UserID)
                 SQLConnection.Open()
                 intReturnValue = SQLCommand.ExecuteNonQuery
                 SQLCommand.Dispose()
-
-                ' Send User Account Disabled Email
-                If boolUser_Account_Disabled = True And EmailAddress.ToString <> "" Then
-                    QueueEmail("User Account Disabled", UserID, EmailAddress.ToString, strFirstName, "", "", "", "", "", "", "", "")
-                End If
 
                 AddAuditing("User Account Disabled", "Passwordstate Windows Service disabled the User Account '" & strFirstName & " " & strSurname & "(" & UserID & ")'.", 0, 0, "")
 

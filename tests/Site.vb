@@ -83,10 +83,7 @@ Public NotInheritable Class Site
     ''' SystemSettings at it and returns where it writes: a folder of .eml files or a log file.
     ''' </summary>
     Public Function Receive(kind As String) As String
-        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        listener.Start()
-        Dim port As Integer = CType(listener.LocalEndpoint, Net.IPEndPoint).Port
-        listener.Stop()
+        Dim port As Integer = FreePort()
         Dim target As String = IO.Path.Combine(Folder, kind)
         Dim start As New ProcessStartInfo("dotnet", String.Join(" ", IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "receivers", "Receivers.dll"), kind, port, target)) With {.UseShellExecute = False, .RedirectStandardOutput = True}
         Dim receiver As Process = Process.Start(start)
@@ -100,6 +97,34 @@ Public NotInheritable Class Site
 
     Private ReadOnly receivers As New List(Of Process)
 
+    Private Shared Function FreePort() As Integer
+        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        listener.Start()
+        Dim port As Integer = CType(listener.LocalEndpoint, Net.IPEndPoint).Port
+        listener.Stop()
+        Return port
+    End Function
+
+    ''' <summary>
+    ''' Starts the directory stand-in (stubs/directory.sh, the sample directory) on a free loopback
+    ''' port in the site's folder and points the sample domain at it; returns its host:port.
+    ''' </summary>
+    Public Function Directory() As String
+        Dim server As String = "127.0.0.1:" & FreePort()
+        Dim folder As String = IO.Path.Combine(Me.Folder, "directory")
+        Process.Start(New ProcessStartInfo("bash", String.Join(" ", IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "directory.sh"), folder, server.Split(":"c)(1))) With {.UseShellExecute = False}).WaitForExit()
+        directoryProcess = Process.GetProcessById(CInt(IO.File.ReadAllText(IO.Path.Combine(folder, "slapd.pid"))))
+        Domain.SetData("Directory", server)
+        Run(AddressOf PointDomainAtDirectory)
+        Return server
+    End Function
+
+    Private directoryProcess As Process
+
+    Private Shared Sub PointDomainAtDirectory()
+        Sql("UPDATE ADDomains SET FQDN = ?", AppDomain.CurrentDomain.GetData("Directory"))
+    End Sub
+
     Private Shared Sub PointSettingsAtReceiver()
         Sql("UPDATE SystemSettings SET " & CStr(AppDomain.CurrentDomain.GetData("PortColumn")) & " = ?", AppDomain.CurrentDomain.GetData("Port"))
     End Sub
@@ -108,6 +133,7 @@ Public NotInheritable Class Site
         For Each receiver As Process In receivers
             receiver.Kill()
         Next
+        If directoryProcess IsNot Nothing Then directoryProcess.Kill()
         AppDomain.Unload(Domain)
     End Sub
 End Class

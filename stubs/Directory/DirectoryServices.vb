@@ -172,7 +172,12 @@ Namespace Global.System.DirectoryServices
         End Function
 
         Public Sub Close()
-            If bound IsNot Nothing Then bound.Disconnect()
+            ' Novell's Disconnect can throw NullReferenceException when its reader thread has
+            ' already seen the server close; the connection is gone either way.
+            Try
+                If bound IsNot Nothing Then bound.Disconnect()
+            Catch ex As NullReferenceException
+            End Try
             bound = Nothing
         End Sub
 
