@@ -64,14 +64,14 @@ UPDATE SecurityAdmins SET Role_SystemSettings = 1 WHERE UserID = 'SAMPLE\alice';
 INSERT INTO QueuedEmail (Category, ToEmailAddress, ToFirstName, ToUserID, PasswordList, PasswordTitle, PermissionType, AdditionalBodyText, FromFirstName, FromSurname, EmailDate, PasswordListID, PasswordID)
 VALUES ('Password Reset Recommended - Password List', 'bob@sample.local', 'Bob', 'SAMPLE\bob', 'Network Devices', '', '', 'Queued by the sample data.', 'Alice', 'Admin', GETDATE(), 1, 0);
 INSERT INTO UserAccounts (UserID, FirstName, Surname, EmailAddress, Enabled, DateCreated, ExpiryDate, ExpiryType, CultureInfo, GUID) VALUES
-  ('SAMPLE\dave', 'Dave', 'Departed', 'dave@sample.local', 0, GETDATE(), DATEADD(dd, -1, GETDATE()), 'Delete', 'en-US', 'd4');
+  ('SAMPLE\ivan', 'Ivan', 'Inactive', 'ivan@sample.local', 0, GETDATE(), DATEADD(dd, -1, GETDATE()), 'Delete', 'en-US', 'd4');
 INSERT INTO QueuedEmail (Category, ToEmailAddress, ToFirstName, ToUserID, EmailDate, PasswordListID, PasswordID)
-VALUES ('User Account Disabled', 'dave@sample.local', 'Dave', 'SAMPLE\dave', GETDATE(), 0, 0);
+VALUES ('User Account Disabled', 'ivan@sample.local', 'Ivan', 'SAMPLE\ivan', GETDATE(), 0, 0);
 INSERT INTO PasswordLists (PasswordList, Description, TreePath, PrivatePasswordList, PasswordStrengthPolicyID, PasswordGeneratorID, GUID) VALUES
   ('Applications', 'Application accounts', '\Applications', 0, 0, 0, 'l3');
 INSERT INTO PasswordListsACL (PasswordListID, UserID, SecurityGroupID, Permissions, AccessExpiresAt, GUID)
 SELECT PasswordListID, 'SAMPLE\alice', NULL, 'A', NULL, 'a4' FROM PasswordLists WHERE PasswordList = 'Applications'
-UNION ALL SELECT PasswordListID, 'SAMPLE\dave', NULL, 'V', NULL, 'a5' FROM PasswordLists WHERE PasswordList = 'Applications'
+UNION ALL SELECT PasswordListID, 'SAMPLE\ivan', NULL, 'V', NULL, 'a5' FROM PasswordLists WHERE PasswordList = 'Applications'
 UNION ALL SELECT PasswordListID, NULL, SecurityGroupID, 'M', DATEADD(n, -5, GETDATE()), 'a6' FROM PasswordLists, SecurityGroups WHERE PasswordList = 'Applications' AND SecurityGroupName = 'Operators';
 INSERT INTO Passwords (PasswordListID, Title, UserName, Description, LastUpdated, GUID)
 SELECT PasswordListID, 'Billing database', 'billing', 'Billing service account', GETDATE(), 'p3' FROM PasswordLists WHERE PasswordList = 'Applications';

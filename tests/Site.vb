@@ -2,6 +2,10 @@
 ' service finds <site>\web.config from its own exe path) and runs test code inside an AppDomain
 ' whose entry assembly is the service's Passwordstate.exe. The database is a new one, made from
 ' the schema by the SQL Server stand-in on first use.
+' Sites run one at a time: Mono's test host crashed now and then while sites were made and unloaded
+' side by side.
+<Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
+
 Public NotInheritable Class Site
     Implements IDisposable
 
@@ -125,6 +129,8 @@ Public NotInheritable Class Site
 
     Private Shared Sub PointDomainAtDirectory()
         Sql("UPDATE ADDomains SET FQDN = ?", AppDomain.CurrentDomain.GetData("Directory"))
+        ' Tests against the directory start from the sample's enabled accounts and no queued mail.
+        Sql("DELETE FROM UserAccounts WHERE Enabled = 0; DELETE FROM QueuedEmail")
     End Sub
 
     Private Shared Sub PointSettingsAtReceiver()
