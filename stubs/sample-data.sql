@@ -53,3 +53,18 @@ INSERT INTO PasswordsACL (PasswordID, UserID, SecurityGroupID, Permissions) VALU
 
 INSERT INTO PrivilegedAccounts (Description, UserName, Password, PasswordID, ADAccount, KeyType) VALUES
   ('Update Active Directory Account Passwords', 'SAMPLE\pwadmin', 0xF13A427112A61DB17B2B5FD23FCC9861FEC7D26295F8E3B4B6F976DAE7DFA7AE68D079047EF591F141F9356EE9F36E2F1427D5BC29205B8DB0AC4BEF98532474, 0, 1, '');
+
+-- Issue 9 (images to disk, folder permissions): an account type image and the site's logos, which
+-- the service writes under <site>/images and <site>/mobile/images; a folder over both lists whose
+-- ACL holds an entry no list in it grants (bob, M), removed once permissions change.
+INSERT INTO AccountTypes (AccountType, ImageFileName, CustomImage) VALUES ('Sample Router', 'samplerouter.gif', 0x47494638396101000100800000000000FFFFFF21F90401000000002C00000000010001000002024401003B);
+UPDATE SystemSettings SET CustomLogoFileName = 'customlogo.gif', CustomLogoImage = 0x47494638396101000100800000000000FFFFFF21F90401000000002C00000000010001000002024401003B, DialogLogoFileName = 'dialoglogo.gif',
+  DialogLogoImage = 0x47494638396101000100800000000000FFFFFF21F90401000000002C00000000010001000002024401003B, MobileLogoFileName = 'mobilelogo.gif', MobileLogoImage = 0x47494638396101000100800000000000FFFFFF21F90401000000002C00000000010001000002024401003B;
+INSERT INTO PasswordLists (PasswordList, Description, TreePath, Folder, PrivatePasswordList, PasswordStrengthPolicyID, PasswordGeneratorID, GUID)
+  VALUES ('Infrastructure', 'Folder of the shared lists', '\Infrastructure', 1, 0, 0, 0, 'f1');
+INSERT INTO TreeViewState (PasswordListID, ParentListID) SELECT PasswordListID, 0 FROM PasswordLists WHERE PasswordList = 'Infrastructure';
+INSERT INTO TreeViewState (PasswordListID, ParentListID) SELECT l.PasswordListID, f.PasswordListID FROM PasswordLists l, PasswordLists f WHERE l.PasswordList IN ('Network Devices', 'Servers') AND f.PasswordList = 'Infrastructure';
+INSERT INTO PasswordListsACL (PasswordListID, UserID, SecurityGroupID, Permissions, GUID)
+  SELECT PasswordListID, 'SAMPLE\alice', 0, 'A', 'f2' FROM PasswordLists WHERE PasswordList = 'Infrastructure'
+  UNION ALL SELECT PasswordListID, '', 1, 'V', 'f3' FROM PasswordLists WHERE PasswordList = 'Infrastructure'
+  UNION ALL SELECT PasswordListID, 'SAMPLE\bob', 0, 'M', 'f4' FROM PasswordLists WHERE PasswordList = 'Infrastructure';
