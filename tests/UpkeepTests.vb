@@ -45,7 +45,7 @@ Public Class UpkeepTests
                     listener.Kill()
                 End Try
             End Using
-            Assert.Equal("0 0 Password Viewed True 2026-01-02 03:04:05 Backup Failure alice@sample.local", posted)
+            Assert.Equal("0 0 Password Viewed 1 2026-01-02 03:04:05 Backup Failure alice@sample.local", posted)
         End Using
     End Sub
 
@@ -66,7 +66,7 @@ Public Class UpkeepTests
             command.CommandText = "SELECT (SELECT COUNT(*) FROM Auditing) || ' ' || (SELECT COUNT(*) FROM QueuedEmail)"
             Dim queued As String = command.ExecuteScalar()
             If queued = "0 0" Then
-                queued &= " " & Site.Sql("SELECT Activity || ' ' || CASE WHEN HAInstance = 1 THEN 'True' ELSE 'False' END || ' ' || substr(AuditDate, 1, 19) FROM Auditing") &
+                queued &= " " & Site.Sql("SELECT Activity || ' ' || HAInstance || ' ' || substr(AuditDate, 1, 19) FROM Auditing") &
                     " " & Site.Sql("SELECT Category || ' ' || ToEmailAddress FROM QueuedEmail")
             End If
             Report(queued)
