@@ -66,8 +66,8 @@ Public Class UpkeepTests
             command.CommandText = "SELECT (SELECT COUNT(*) FROM Auditing) || ' ' || (SELECT COUNT(*) FROM QueuedEmail)"
             Dim queued As String = command.ExecuteScalar()
             If queued = "0 0" Then
-                queued &= " " & Site.Sql("SELECT Activity || ' ' || HAInstance || ' ' || substr(AuditDate, 1, 19) FROM Auditing") &
-                    " " & Site.Sql("SELECT Category || ' ' || ToEmailAddress FROM QueuedEmail")
+                queued &= " " & Site.Sql("SELECT TOP 1 Activity || ' ' || HAInstance || ' ' || substr(AuditDate, 1, 19) FROM Auditing ORDER BY AuditID DESC") &
+                    " " & Site.Sql("SELECT TOP 1 Category || ' ' || ToEmailAddress FROM QueuedEmail ORDER BY QueuedEmailID DESC")
             End If
             Report(queued)
         End Using
