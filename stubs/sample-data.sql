@@ -61,7 +61,9 @@ INSERT INTO PrivilegedAccounts (Description, UserName, Password, PasswordID, ADA
 -- as do the account heartbeats of svc_ok and svc_bad on localhost. The validation script reads the
 -- host's accounts from <site>/hosts/localhost/<account> (first line: the password), so that svc_ok
 -- is valid when that file holds Right#Passw0rd and svc_bad is not unless it holds Old#Passw0rd.
--- Scripts, passwords and the initial password are encrypted with the sample keys.
+-- Scripts, passwords and the initial password are encrypted with the sample keys. The results
+-- mail's template takes the job's results.
+UPDATE EmailTemplates SET EmailBody = '<p>Discovery Job Results</p>[AdditionalBodyText]' WHERE Category = 'Discovery Job Results';
 INSERT INTO AccountTypes (AccountTypeID, AccountType, ImageFileName, Managed) VALUES (801, 'Windows', 'windows.png', 1);
 INSERT INTO HostTypes (HostTypeID, HostType) VALUES (801, 'Windows');
 INSERT INTO OperatingSystems (OperatingSystemID, OperatingSystem, HostTypeID, ADAttribute, HeartbeatStartHour, HeartbeatEndHour) VALUES
