@@ -209,7 +209,7 @@ CREATE TABLE [Hosts] (
     [RemoteConnectionParameters] NVARCHAR(MAX),
     [Unmanaged] BIT NOT NULL DEFAULT 0,
     [Tag] NVARCHAR(1000),
-    [DiscoveryJobID] INT,
+    [DiscoveryJobID] INT DEFAULT 0,
     [HeartbeatHour] INT,
     [HeartbeatMinute] INT,
     [HeartbeatStatus] BIT,

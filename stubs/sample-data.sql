@@ -80,13 +80,16 @@ INSERT INTO UserAccountPoliciesACL (UserAccountPolicyID, UserID, SecurityGroupID
 -- as do the account heartbeats of svc_ok and svc_bad on localhost. The validation script reads the
 -- host's accounts from <site>/hosts/localhost/<account> (first line: the password), so that svc_ok
 -- is valid when that file holds Right#Passw0rd and svc_bad is not unless it holds Old#Passw0rd.
--- Scripts, passwords and the initial password are encrypted with the sample keys. The results
--- mail's template takes the job's results.
+-- A third job finds the computers of the sample domain's OU=Computers in the directory (read with
+-- SAMPLE\pwreader) and adds them as hosts; hosts it added before and no longer finds are set
+-- unmanaged. Scripts, passwords and the initial password are encrypted with the sample keys. The
+-- results mail's template takes the job's results.
 UPDATE EmailTemplates SET EmailBody = '<p>Discovery Job Results</p>[AdditionalBodyText]' WHERE Category = 'Discovery Job Results';
 INSERT INTO AccountTypes (AccountTypeID, AccountType, ImageFileName, Managed) VALUES (801, 'Windows', 'windows.png', 1);
 INSERT INTO HostTypes (HostTypeID, HostType) VALUES (801, 'Windows');
 INSERT INTO OperatingSystems (OperatingSystemID, OperatingSystem, HostTypeID, ADAttribute, HeartbeatStartHour, HeartbeatEndHour) VALUES
-  (801, 'Windows Server 2019', 801, 'Windows Server 2019', 0, 0), (802, 'Windows Server 2012', 801, 'Windows Server 2012', 0, 0);
+  (801, 'Windows Server 2019', 801, 'Windows Server 2019', 0, 0), (802, 'Windows Server 2012', 801, 'Windows Server 2012', 0, 0),
+  (803, 'Windows Server 2022', 801, 'Windows Server 2022', 8, 17);
 INSERT INTO PasswordLists (PasswordListID, PasswordList, Description, TreePath, PrivatePasswordList, PasswordStrengthPolicyID, PasswordGeneratorID,
   EnablePasswordResetSchedule, AddDaysToExpiryDate, PasswordResetEnabled, GUID)
 VALUES (801, 'Local Accounts', 'Accounts found on managed hosts', '\', 0, 0, 0, 0, 30, 1, 'l801');
@@ -108,7 +111,12 @@ INSERT INTO DiscoveryJobs (DiscoveryJobID, JobName, JobDescription, JobType, Ena
     '', '', 'Windows Server 2019', 0x6823BE24B1B0757FD051D48B226015D8E32D0084CD1B6AB08473896FAE8C7BD77400F15D2B95EF48E01F169000798E9442040CBD1783C62089A522A9CF847BCA, '[HostName] [UserName]', 'Local admin [UserName] of [HostName]', 801, 801, 0, 0),
   (802, 'Service accounts', 'Accounts that services of managed hosts run under', 'Dependencies', 1, 'D', DATEPART(HOUR, DATEADD(mi, 3, GETDATE())), DATEPART(MINUTE, DATEADD(mi, 3, GETDATE())), 1, 801,
     'Windows Services', '', 'Windows Server 2019', 0x6823BE24B1B0757FD051D48B226015D8E32D0084CD1B6AB08473896FAE8C7BD77400F15D2B95EF48E01F169000798E9442040CBD1783C62089A522A9CF847BCA, '[HostName] [UserName]', '[DomainOrHostDescription] account [UserName] of [HostName]', 801, 801, 0, 0);
-INSERT INTO DiscoveryJobsACL (DiscoveryJobID, UserID, SecurityGroupID) VALUES (801, 'SAMPLE\alice', 0), (802, 'SAMPLE\alice', 0);
+INSERT INTO DiscoveryJobs (DiscoveryJobID, JobName, JobDescription, JobType, Enabled, Interval, DiscoveryHour, DiscoveryMinute, ADDomainID, PrivilegedAccountID,
+  OperatingSystems, PopulateTagWithOU, RemoteConnectionType, RemoteConnectionPortNumber, HostNotFound)
+SELECT 803, 'Domain computers', 'Computers of the sample domain', 'Hosts', 1, 'D', DATEPART(HOUR, DATEADD(mi, 3, GETDATE())), DATEPART(MINUTE, DATEADD(mi, 3, GETDATE())), ADDomainID,
+  (SELECT PrivilegedAccountID FROM PrivilegedAccounts WHERE UserName = 'SAMPLE\pwreader'), 'Windows Server 2019:Windows Server 2022', 1, 'RDP', 3389, 1 FROM ADDomains WHERE ADDomainNetBIOS = 'SAMPLE';
+INSERT INTO DiscoveryOUs (DiscoveryJobID, ADOU, RecurseChildOUs) VALUES (803, 'OU=Computers,DC=sample,DC=local', 1);
+INSERT INTO DiscoveryJobsACL (DiscoveryJobID, UserID, SecurityGroupID) VALUES (801, 'SAMPLE\alice', 0), (802, 'SAMPLE\alice', 0), (803, 'SAMPLE\alice', 0);
 INSERT INTO Passwords (PasswordID, PasswordListID, Title, UserName, Description, AccountTypeID, Password, GUID, HostID, ValidationScriptID, HeartbeatEnabled, HeartbeatSchedule) VALUES
   (801, 801, 'localhost svc_ok', 'svc_ok', 'Service account of localhost', 801, 0x5986C9C63D1378AFC8B69951A8B8D37AA59D7502BA8E74F8F9C05ABBD9B3EDAC5DFC622A9720B19696E6C7ECFD0A03915AA916579669BF4EFD6C6BE117A32AC2, 'p801', 801, 801, 1, RIGHT(CONVERT(VARCHAR(16), DATEADD(mi, 3, GETDATE()), 120), 5)),
   (802, 801, 'localhost svc_bad', 'svc_bad', 'Service account of localhost', 801, 0xF4A105570FA8604F028AF9378BE04CC839499E16F7EFBF3DBEBD1A6F53036927CBBF5E2F8EF9CBB04C103996FF3B192FF74B2FD33790D62DF3B610D28445147B, 'p802', 801, 801, 1, RIGHT(CONVERT(VARCHAR(16), DATEADD(mi, 3, GETDATE()), 120), 5));

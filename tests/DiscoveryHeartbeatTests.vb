@@ -105,6 +105,27 @@ Public Class DiscoveryHeartbeatTests
     End Sub
 
     <Fact>
+    Public Sub HostDiscoveryAddsTheDirectorysComputersAndSetsHostsNoLongerFoundUnmanaged()
+        Using site As New Site()
+            site.Directory()
+            site.Run(AddressOf HostDiscovery)
+            ' The sample directory's computers, their tag the OU they are in; old01, added by the
+            ' job before, is no longer in the directory.
+            Assert.Equal("old01.sample.local:1: db01.sample.local:0:Windows Server 2019 OU=Computers,DC=sample,DC=local 803 3389 " &
+                         "web01.sample.local:0:Windows Server 2022 OU=Computers,DC=sample,DC=local 803 3389", site.Domain.GetData("Hosts"))
+            Dim mail As String = site.Domain.GetData("Mail")
+            Assert.Contains("Host Set to Unmanaged", mail)
+            Assert.Contains("web01.sample.local", mail)
+        End Using
+    End Sub
+
+    Private Shared Sub HostDiscovery()
+        Site.Sql("INSERT INTO Hosts (HostID, HostName, OperatingSystem, Unmanaged, DiscoveryJobID) VALUES (810, 'old01.sample.local', '', 0, 803)")
+        Discover(803)
+        Result("Hosts", "SELECT group_concat(HostName || ':' || Unmanaged || ':' || OperatingSystem || IFNULL(' ' || Tag || ' ' || DiscoveryJobID || ' ' || RemoteConnectionPortNumber, ''), ' ') FROM Hosts WHERE HostID >= 810")
+    End Sub
+
+    <Fact>
     Public Sub HostsOfflineTooLongAreSetUnmanagedOrDeleted()
         Using site As New Site()
             site.Run(AddressOf HostsOffline)

@@ -143,9 +143,10 @@ Namespace Global.System.DirectoryServices
             End Get
         End Property
 
+        ''' <summary>The entry's path, its DN as AD gives it (slapd lower-cases the attribute names).</summary>
         Public ReadOnly Property Path As String
             Get
-                Return "LDAP://" & Server & If(DN = "", "", "/" & DN)
+                Return "LDAP://" & Server & If(DN = "", "", "/" & Text.RegularExpressions.Regex.Replace(DN, "(^|,)(\w+)=", Function(m) m.Groups(1).Value & m.Groups(2).Value.ToUpper() & "="))
             End Get
         End Property
 
