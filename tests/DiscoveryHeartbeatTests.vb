@@ -1,9 +1,9 @@
 Imports Xunit
 
 ' Discovery jobs and heartbeats (issue 8): the host heartbeat (ping, then port), the account
-' heartbeat by validation script, local admin account and dependency discovery by script, with
-' the sample's scripts and hosts (localhost is this machine) made due in the test; then the rules
-' for hosts offline too long.
+' heartbeat by validation script, local admin account and dependency discovery by script, host
+' discovery from the directory stand-in, with the sample's scripts, jobs and hosts (localhost is
+' this machine) made due in the test; then the rules for hosts offline too long.
 Public Class DiscoveryHeartbeatTests
 
     ' The jobs select rows due at this minute: the test waits out a minute's last seconds.
