@@ -3,7 +3,8 @@
 ' rewrites: TOP n -> LIMIT n; GETDATE() -> local time now; ISNULL -> IFNULL; LEFT/RIGHT(...) and
 ' DATEADD/DATEDIFF/DATEPART/CONVERT/LEN/CHARINDEX/DB_NAME -> functions registered below with SQL
 ' Server's meaning (0 as a date is 1900-01-01, DATEDIFF counts boundaries crossed, WEEKDAY 1 is
-' Sunday, CONVERT styles 101/103/112/120/121); '+' next to text (a literal, a text column or
+' Sunday, CONVERT styles 101/103/112/120/121; a styled CONVERT compared with a date column is
+' compared as a date); '+' next to text (a literal, a text column or
 ' variable, a text function) -> '||'; @@IDENTITY -> last_insert_rowid(); N'..' -> '..'; 0x.. -> X'..'; (MAX)
 ' after a type and OPTION (...) dropped; a UNION's ORDER BY applied to it as a subquery; BACKUP
 ' DATABASE .. TO DISK = x -> VACUUM INTO x; '?' -> @_p1, @_p2... CREATE TABLE (Schema.sql):
@@ -203,6 +204,13 @@ Namespace Global.System.Data.OleDb
                     i = last
                 ElseIf up = "OPTION" AndAlso nxt = "(" Then
                     i = Close(t, i + 1)
+                ElseIf {"=", "<>", "<", ">", "<=", ">="}.Contains(tok) AndAlso nxt.ToUpperInvariant() = "CONVERT" AndAlso Not IsTextOperand(t, i - 1, -1, isText) AndAlso
+                        SplitTopLevel(t.GetRange(i + 3, Close(t, i + 2) - i - 3), ",").Count = 3 Then
+                    ' A date styled as text, compared with a column that is not text (a date),
+                    ' is compared as a date, as SQL Server converts it to the column's type.
+                    t.Insert(Close(t, i + 2) + 1, ")")
+                    t.InsertRange(i + 1, {"CONVERT", "(", "DATETIME", ","})
+                    out.Add(tok)
                 ElseIf tok = "?" Then
                     paramNo += 1 : out.Add("@_p" & paramNo)
                 ElseIf up.StartsWith("0X") AndAlso up.Length > 2 Then
