@@ -105,5 +105,13 @@ INSERT INTO Passwords (PasswordID, PasswordListID, Title, UserName, Description,
     1, 0, NULL, NULL, 1, 1, CONVERT(DATETIME, CONVERT(VARCHAR(16), DATEADD(mi, 3, GETDATE()), 120)), 'SAMPLE\bob', 'Bob Builder'),
   (703, 701, 'app02 local admin', 'localadmin', 'Local administrator of app02', 701, 0x8947B3E9EB5ABAAFD42FA4D9F4DAA25AD3280A36410403BE5A693930BEC7D1B7B103A458AC0340F8FE43AA1CC73CF0F98439698D6E61505ED2A2E640165325BE, DATEADD(dd, -1, GETDATE()), GETDATE(), 'p703', 702, 702, 0,
     1, 1, RIGHT(CONVERT(VARCHAR(16), DATEADD(mi, 3, GETDATE()), 120), 5), 30, 0, 0, NULL, NULL, NULL);
+-- frank's account in the sample domain SAMPLE (issue 6's directory) has a scheduled reset falling
+-- due at the same minute, set in the directory by the privileged account SAMPLE\pwadmin.
+INSERT INTO AccountTypes (AccountTypeID, AccountType, ImageFileName, Managed) VALUES (702, 'Active Directory', 'activedirectory.png', 1);
+INSERT INTO Passwords (PasswordID, PasswordListID, Title, UserName, Description, AccountTypeID, Password, ExpiryDate, LastUpdated, GUID, ADDomainID, PrivilegedAccountID,
+  PasswordResetEnabled, EnablePasswordResetSchedule, PasswordResetSchedule, AddDaysToExpiryDate) VALUES
+  (704, 701, 'Frank Fisher (SAMPLE)', 'frank', 'Domain account of Frank Fisher', 702, 0x99891E51ABAEF64D579842B31769DD459A0B3123241AFF5B88B14B12852D7B5C20BC1248E55E15977E937DD4F31EFFB5359FE22FCECBBCFA8DD37C16F6C20736,
+    DATEADD(dd, -1, GETDATE()), GETDATE(), 'p704', (SELECT ADDomainID FROM ADDomains WHERE ADDomainNetBIOS = 'SAMPLE'),
+    (SELECT PrivilegedAccountID FROM PrivilegedAccounts WHERE UserName = 'SAMPLE\pwadmin'), 1, 1, RIGHT(CONVERT(VARCHAR(16), DATEADD(mi, 3, GETDATE()), 120), 5), 30);
 INSERT INTO ResetTasks (TaskID, PasswordID, HostID, ScriptID, DependencyType, DependencyName, OrderIndex) VALUES (701, 701, 701, 703, 'Windows Service', 'W3SVC', 1);
 INSERT INTO EmailTemplates (Category, EmailSubject, EmailBody, Enabled, GenericMailboxes) VALUES ('Password Updated', 'Password Updated', '<p>Password Updated</p>', 1, '');

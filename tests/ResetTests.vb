@@ -90,6 +90,48 @@ Public Class ResetTests
     End Sub
 
     <Fact>
+    Public Sub ADAccountResetSetsThePasswordInTheDirectory()
+        Using site As New Site()
+            ' The directory stand-in with the sample directory, on a free port, as domain SAMPLE.
+            Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+            listener.Start()
+            Dim server As String = "127.0.0.1:" & CType(listener.LocalEndpoint, Net.IPEndPoint).Port
+            listener.Stop()
+            Dim directory As String = IO.Path.Combine(site.Folder, "directory")
+            Process.Start("bash", String.Join(" ", IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "directory.sh"), directory, server.Split(":"c)(1))).WaitForExit()
+            Try
+                site.Domain.SetData("FQDN", server)
+                site.Run(AddressOf ADAccountReset)
+                Dim stored As String = CStr(site.Domain.GetData("Password"))
+                Assert.StartsWith(site.Domain.GetData("ID") & "¿", stored)
+                Dim bind As Process = Process.Start("ldapwhoami", "-x -H ldap://" & server & " -D ""CN=Dave Driver,OU=Users,DC=sample,DC=local"" -w '" & stored.Substring(stored.IndexOf("¿") + 1) & "'")
+                bind.WaitForExit()
+                Assert.Equal(0, bind.ExitCode)
+                ' History, the audit row naming the domain, the subscriber's mail.
+                Assert.Equal("1 1 1", site.Domain.GetData("Rows"))
+            Finally
+                Process.Start("kill", IO.File.ReadAllText(IO.Path.Combine(directory, "slapd.pid")).Trim()).WaitForExit()
+            End Try
+        End Using
+    End Sub
+
+    Private Shared Sub ADAccountReset()
+        Site.Sql("UPDATE ADDomains SET FQDN = ?", AppDomain.CurrentDomain.GetData("FQDN"))
+        Dim service = Site.Service()
+        Site.Sql("INSERT INTO Passwords (PasswordListID, Title, UserName, AccountTypeID, ADDomainID, PrivilegedAccountID, PasswordResetEnabled) " &
+                 "SELECT 701, 'Dave Driver', 'dave', 702, ADDomainID, (SELECT PrivilegedAccountID FROM PrivilegedAccounts WHERE UserName = 'SAMPLE\pwadmin'), 1 FROM ADDomains")
+        Dim id As Integer = CInt(Site.Sql("SELECT MAX(PasswordID) FROM Passwords"))
+        Site.Sql("UPDATE Passwords SET Password = ? WHERE PasswordID = ?", service.AES_Encrypt(id & "¿Dave#Passw0rd"), id)
+        service.ResetPassword(id, False, "Manual", "")
+        service.ProcessPendingResetTasksStage1()
+        Put("ID", id.ToString())
+        Put("Password", service.AES_Decrypt(Site.Sql("SELECT Password FROM Passwords WHERE PasswordID = ?", id)))
+        Put("Rows", String.Join(" ", Count("PasswordHistory", "PasswordID = ?", id),
+            Count("Auditing", "PasswordID = ? AND Activity = 'Password Reset Successful' AND Description LIKE '%Active Directory domain ''127.0.0.1:%'", id),
+            Count("QueuedEmail", "PasswordID = ? AND Category = 'Password Updated'", id)))
+    End Sub
+
+    <Fact>
     Public Sub ScheduledAndCheckInResetsAreQueuedInTheirMinute()
         Using site As New Site()
             site.Run(AddressOf FallingDue)
