@@ -2,8 +2,9 @@ Imports Xunit
 
 ' The password reset jobs (PasswordResetTimer, .33.vb-.39.vb): scheduled and check-in resets fall
 ' due and are queued; the queue's reset scripts and their dependency scripts run through the
-' PowerShell stand-in against host account stores that are folders of the site; the new password
-' is stored, with history, audit rows and mail. Rows go into the sample's 'Host Accounts' list.
+' PowerShell stand-in against host account stores that are folders of the site, and an AD
+' account's password is set in the directory stand-in; the new password is stored, with history,
+' audit rows and mail. Rows go into the sample's 'Host Accounts' list.
 Public Class ResetTests
 
     ' Sets the new password in the host's account store: <site>/hosts/<host>/<account> (with the
