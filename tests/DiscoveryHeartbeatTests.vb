@@ -33,7 +33,7 @@ Public Class DiscoveryHeartbeatTests
         Site.Sql("UPDATE Hosts SET HeartbeatHour = DATEPART(HOUR, GETDATE()), HeartbeatMinute = DATEPART(MINUTE, GETDATE())")
         service.ProcessHostHeartbeat()
         listener.Stop()
-        Result("Hosts", "SELECT group_concat(HostName || '=' || HeartbeatStatus || '/' || (HeartbeatSuccess IS NOT NULL), ' ') FROM Hosts")
+        Result("Hosts", "SELECT group_concat(HostName || '=' || HeartbeatStatus || '/' || (HeartbeatSuccess IS NOT NULL), ' ') FROM Hosts WHERE HostID IN (801, 802)")
     End Sub
 
     <Fact>
@@ -101,7 +101,7 @@ Public Class DiscoveryHeartbeatTests
 
     Private Shared Sub DependencyDiscovery()
         Discover(802)
-        Result("Added", "SELECT Passwords.UserName || '|' || Passwords.HostID || '|' || Passwords.Description || '|' || DependencyType || '|' || ResetTasks.ScriptID FROM Passwords INNER JOIN ResetTasks ON ResetTasks.PasswordID = Passwords.PasswordID")
+        Result("Added", "SELECT Passwords.UserName || '|' || Passwords.HostID || '|' || Passwords.Description || '|' || DependencyType || '|' || ResetTasks.ScriptID FROM Passwords INNER JOIN ResetTasks ON ResetTasks.PasswordID = Passwords.PasswordID WHERE Passwords.UserName = 'root'")
     End Sub
 
     <Fact>

@@ -80,6 +80,7 @@ Public NotInheritable Class Site
     ''' <summary>Makes a service whose database settings are read as InitialiseService reads them.</summary>
     Public Shared Function Service() As PasswordstateService.PasswordstateService
         Dim started As New PasswordstateService.PasswordstateService()
+        services.Add(started)
         started.InitialiseService()
         Return started
     End Function
@@ -133,6 +134,17 @@ Public NotInheritable Class Site
         Sql("DELETE FROM UserAccounts WHERE Enabled = 0; DELETE FROM QueuedEmail")
     End Sub
 
+    Private Shared ReadOnly services As New List(Of PasswordstateService.PasswordstateService)
+
+    Private Shared Sub StopTimers()
+        For Each service As PasswordstateService.PasswordstateService In services
+            For Each field As Reflection.FieldInfo In service.GetType().GetFields(Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+                Dim timer As Timers.Timer = TryCast(field.GetValue(service), Timers.Timer)
+                If timer IsNot Nothing Then timer.Stop()
+            Next
+        Next
+    End Sub
+
     Private Shared Sub PointSettingsAtReceiver()
         Sql("UPDATE SystemSettings SET " & CStr(AppDomain.CurrentDomain.GetData("PortColumn")) & " = ?", AppDomain.CurrentDomain.GetData("Port"))
     End Sub
@@ -142,6 +154,8 @@ Public NotInheritable Class Site
             receiver.Kill()
         Next
         If directoryProcess IsNot Nothing Then directoryProcess.Kill()
-        AppDomain.Unload(Domain)
+        ' The domain is not unloaded: Mono aborts the process when an unload meets the work that the
+        ' service's timers and tasks still have queued in it.
+        Run(AddressOf StopTimers)
     End Sub
 End Class
