@@ -30,9 +30,12 @@ Public Class ADSyncTests
         Return Site.Sql("SELECT group_concat(Category || ':' || ToEmailAddress, ' ') FROM QueuedEmail WHERE Category = ?", category)
     End Function
 
-    ''' <summary>Changes the directory as an administrator would (LDIF through ldapmodify).</summary>
-    Private Shared Sub ChangeDirectory(ldif As String)
-        Dim start As New ProcessStartInfo("ldapmodify", "-x -H ldap://" & CStr(AppDomain.CurrentDomain.GetData("Directory")) & " -D CN=admin,DC=sample,DC=local -w admin") With {.UseShellExecute = False, .RedirectStandardInput = True}
+    ''' <summary>
+    ''' Changes the directory as an administrator would (LDIF through ldapmodify), from the tests'
+    ''' own domain: a process started inside the site's domain can outlive its unloading.
+    ''' </summary>
+    Private Shared Sub ChangeDirectory(server As String, ldif As String)
+        Dim start As New ProcessStartInfo("ldapmodify", "-x -H ldap://" & server & " -D CN=admin,DC=sample,DC=local -w admin") With {.UseShellExecute = False, .RedirectStandardInput = True}
         Using ldapmodify As Process = Process.Start(start)
             ldapmodify.StandardInput.Write(ldif)
             ldapmodify.StandardInput.Close()
@@ -40,10 +43,22 @@ Public Class ADSyncTests
         End Using
     End Sub
 
+    ' The service of a site's domain, kept between the syncs before and after a directory change.
+    Private Shared service As PasswordstateService.PasswordstateService
+
+    Private Shared Sub FirstSync()
+        service = Site.Service()
+        service.SynchronizeADSecurityGroups()
+    End Sub
+
     <Fact>
     Public Sub MembersTakenOutOfTheGroupLoseTheMembershipAndAreDisabledWhenInNoOtherGroup()
         Using site As New Site()
-            site.Directory()
+            Dim server As String = site.Directory()
+            site.Run(AddressOf DisableAccountsInNoOtherGroup)
+            site.Run(AddressOf FirstSync)
+            ChangeDirectory(server, "dn: CN=Passwordstate Users,OU=Groups,DC=sample,DC=local" & vbLf & "changetype: modify" & vbLf & "delete: member" & vbLf &
+                            "member: CN=Alice Admin,OU=Users,DC=sample,DC=local" & vbLf & "member: CN=Bob Builder,OU=Users,DC=sample,DC=local" & vbLf)
             site.Run(AddressOf RemoveMembers)
             ' bob still belongs to the Operators group, so only alice is disabled (ADNoSecurityGroups 2).
             Assert.Equal("sample\carol sample\dave sample\erin sample\grace", site.Domain.GetData("Members"))
@@ -52,12 +67,11 @@ Public Class ADSyncTests
         End Using
     End Sub
 
-    Private Shared Sub RemoveMembers()
+    Private Shared Sub DisableAccountsInNoOtherGroup()
         Site.Sql("UPDATE SystemSettings SET ADNoSecurityGroups = '2'")
-        Dim service = Site.Service()
-        service.SynchronizeADSecurityGroups()
-        ChangeDirectory("dn: CN=Passwordstate Users,OU=Groups,DC=sample,DC=local" & vbLf & "changetype: modify" & vbLf & "delete: member" & vbLf &
-                        "member: CN=Alice Admin,OU=Users,DC=sample,DC=local" & vbLf & "member: CN=Bob Builder,OU=Users,DC=sample,DC=local" & vbLf)
+    End Sub
+
+    Private Shared Sub RemoveMembers()
         service.SynchronizeADSecurityGroups()
         Dim data As AppDomain = AppDomain.CurrentDomain
         data.SetData("Members", Site.Sql("SELECT group_concat(UserID, ' ') FROM (SELECT UserID FROM SecurityGroupsMembership WHERE SecurityGroupID = 2 ORDER BY UserID)"))
@@ -68,7 +82,9 @@ Public Class ADSyncTests
     <Fact>
     Public Sub AnAccountDisabledInTheDirectoryIsDisabledAtTheNextSync()
         Using site As New Site()
-            site.Directory()
+            Dim server As String = site.Directory()
+            site.Run(AddressOf FirstSync)
+            ChangeDirectory(server, "dn: CN=Grace Green,OU=Users,DC=sample,DC=local" & vbLf & "changetype: modify" & vbLf & "replace: userAccountControl" & vbLf & "userAccountControl: 514" & vbLf)
             site.Run(AddressOf DisableAccount)
             Assert.Equal(False, site.Domain.GetData("Enabled"))
             Assert.Equal("User Account Disabled:grace@sample.local", site.Domain.GetData("Mail"))
@@ -76,9 +92,6 @@ Public Class ADSyncTests
     End Sub
 
     Private Shared Sub DisableAccount()
-        Dim service = Site.Service()
-        service.SynchronizeADSecurityGroups()
-        ChangeDirectory("dn: CN=Grace Green,OU=Users,DC=sample,DC=local" & vbLf & "changetype: modify" & vbLf & "replace: userAccountControl" & vbLf & "userAccountControl: 514" & vbLf)
         service.SynchronizeADSecurityGroups()
         AppDomain.CurrentDomain.SetData("Enabled", Site.Sql("SELECT Enabled FROM UserAccounts WHERE UserID = 'sample\grace'"))
         AppDomain.CurrentDomain.SetData("Mail", Mail("User Account Disabled"))

@@ -80,7 +80,6 @@ Namespace Global.System.DirectoryServices
         Friend ReadOnly UserName As String
         Friend ReadOnly Password As String
         Friend DN As String
-        Private bound As Novell.Directory.Ldap.LdapConnection
         Private loaded As PropertyCollection
 
         Public Property AuthenticationType As AuthenticationTypes
@@ -102,29 +101,39 @@ Namespace Global.System.DirectoryServices
         ' Domain names (DNS form) to the servers that hold them, learnt from each server reached.
         Private Shared ReadOnly servers As New Concurrent.ConcurrentDictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
 
-        ''' <summary>Connects and binds as AD does; an empty DN becomes the naming context.</summary>
-        Friend Function Connection() As Novell.Directory.Ldap.LdapConnection
-            If bound IsNot Nothing Then Return bound
+        ''' <summary>
+        ''' Connects and binds as AD does (an empty DN becomes the naming context), does the work and
+        ''' disconnects, so that no connection (and its reader thread) outlives a call.
+        ''' </summary>
+        Friend Function Run(Of T)(work As Func(Of Novell.Directory.Ldap.LdapConnection, T)) As T
             Dim address As String = If(servers.ContainsKey(Server), servers(Server), Server)
             Dim parts() As String = address.Split(":"c)
             Dim opened As New Novell.Directory.Ldap.LdapConnection()
             opened.Connect(parts(0), If(parts.Length > 1, CInt(parts(1)), 389))
-            Dim root As Novell.Directory.Ldap.LdapEntry = Search(opened, "", 0, "(objectClass=*)", {"namingContexts"})(0)
-            Dim context As String = root.getAttribute("namingContexts").StringValue
-            servers(String.Join(".", context.Split(","c).Select(Function(part) part.Substring(part.IndexOf("="c) + 1)))) = address
-            If DN = "" Then DN = context
-            If Not String.IsNullOrEmpty(UserName) Then
-                Dim bindDN As String = UserName
-                If UserName.Contains("\") Or UserName.Contains("@") Then
-                    Dim filter As String = If(UserName.Contains("\"), "(sAMAccountName=" & UserName.Split("\"c)(1) & ")", "(userPrincipalName=" & UserName & ")")
-                    Dim found As List(Of Novell.Directory.Ldap.LdapEntry) = Search(opened, context, 2, filter, {"1.1"})
-                    If found.Count = 0 Then Throw New Runtime.InteropServices.COMException("The user name or password is incorrect.", &H8007052E)
-                    bindDN = found(0).DN
+            Try
+                Dim root As Novell.Directory.Ldap.LdapEntry = Search(opened, "", 0, "(objectClass=*)", {"namingContexts"})(0)
+                Dim context As String = root.getAttribute("namingContexts").StringValue
+                servers(String.Join(".", context.Split(","c).Select(Function(part) part.Substring(part.IndexOf("="c) + 1)))) = address
+                If DN = "" Then DN = context
+                If Not String.IsNullOrEmpty(UserName) Then
+                    Dim bindDN As String = UserName
+                    If UserName.Contains("\") Or UserName.Contains("@") Then
+                        Dim filter As String = If(UserName.Contains("\"), "(sAMAccountName=" & UserName.Split("\"c)(1) & ")", "(userPrincipalName=" & UserName & ")")
+                        Dim found As List(Of Novell.Directory.Ldap.LdapEntry) = Search(opened, context, 2, filter, {"1.1"})
+                        If found.Count = 0 Then Throw New Runtime.InteropServices.COMException("The user name or password is incorrect.", &H8007052E)
+                        bindDN = found(0).DN
+                    End If
+                    opened.Bind(3, bindDN, Password)
                 End If
-                opened.Bind(3, bindDN, Password)
-            End If
-            bound = opened
-            Return bound
+                Return work(opened)
+            Finally
+                ' Novell's Disconnect can throw NullReferenceException when its reader thread has
+                ' already seen the server close; the connection is gone either way.
+                Try
+                    opened.Disconnect()
+                Catch ex As NullReferenceException
+                End Try
+            End Try
         End Function
 
         Friend Shared Function Search(connection As Novell.Directory.Ldap.LdapConnection, base As String, scope As Integer, filter As String, attributes() As String) As List(Of Novell.Directory.Ldap.LdapEntry)
@@ -138,7 +147,7 @@ Namespace Global.System.DirectoryServices
 
         Public ReadOnly Property Properties As PropertyCollection
             Get
-                If loaded Is Nothing Then loaded = New PropertyCollection(Search(Connection(), DN, 0, "(objectClass=*)", {"*", "memberOf", "structuralObjectClass"})(0))
+                If loaded Is Nothing Then loaded = Run(Function(connection) New PropertyCollection(Search(connection, DN, 0, "(objectClass=*)", {"*", "memberOf", "structuralObjectClass"})(0)))
                 Return loaded
             End Get
         End Property
@@ -152,7 +161,7 @@ Namespace Global.System.DirectoryServices
         ''' <summary>The entry's relative name as AD gives it, e.g. "CN=WEB01".</summary>
         Public ReadOnly Property Name As String
             Get
-                Connection()
+                If DN = "" Then Run(Function(connection) DN)
                 Dim first As String = DN.Split(","c)(0)
                 Return first.Substring(0, first.IndexOf("="c)).ToUpper() & first.Substring(first.IndexOf("="c))
             End Get
@@ -167,22 +176,16 @@ Namespace Global.System.DirectoryServices
         Public Function Invoke(methodName As String, ParamArray args() As Object) As Object
             If methodName <> "SetPassword" Then Throw New NotSupportedException(methodName)
             Dim password As Object = If(TypeOf args(0) Is Object(), CType(args(0), Object())(0), args(0))
-            Connection().Modify(DN, New Novell.Directory.Ldap.LdapModification(Novell.Directory.Ldap.LdapModification.REPLACE, New Novell.Directory.Ldap.LdapAttribute("userPassword", CStr(password))))
-            Return Nothing
+            Return Run(Of Object)(Function(connection)
+                                      connection.Modify(DN, New Novell.Directory.Ldap.LdapModification(Novell.Directory.Ldap.LdapModification.REPLACE, New Novell.Directory.Ldap.LdapAttribute("userPassword", CStr(password))))
+                                      Return Nothing
+                                  End Function)
         End Function
 
         Public Sub Close()
-            ' Novell's Disconnect can throw NullReferenceException when its reader thread has
-            ' already seen the server close; the connection is gone either way.
-            Try
-                If bound IsNot Nothing Then bound.Disconnect()
-            Catch ex As NullReferenceException
-            End Try
-            bound = Nothing
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
-            Close()
         End Sub
     End Class
 
@@ -229,10 +232,9 @@ Namespace Global.System.DirectoryServices
 
         ''' <summary>Searches below the root entry; AD's tolerance of spaces between terms is kept.</summary>
         Public Function FindAll() As SearchResultCollection
-            Dim connection As Novell.Directory.Ldap.LdapConnection = root.Connection()
             Dim names() As String = If(PropertiesToLoad.Count = 0, Nothing, PropertiesToLoad.Cast(Of String)().ToArray())
             Dim results As New SearchResultCollection()
-            For Each entry As Novell.Directory.Ldap.LdapEntry In DirectoryEntry.Search(connection, root.DN, CInt(SearchScope), Text.RegularExpressions.Regex.Replace(Filter, "\)\s+\(", ")("), names)
+            For Each entry As Novell.Directory.Ldap.LdapEntry In root.Run(Function(connection) DirectoryEntry.Search(connection, root.DN, CInt(SearchScope), Text.RegularExpressions.Regex.Replace(Filter, "\)\s+\(", ")("), names))
                 results.Add(New SearchResult(root, entry))
             Next
             Return results
