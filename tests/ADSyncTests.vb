@@ -1,5 +1,3 @@
-Imports Xunit
-
 ' The AD sync job: SynchronizeADSecurityGroups, as ADSyncTimer runs it, against the directory
 ' stand-in holding the sample directory (Passwordstate Users: alice, bob, dave without mail, erin
 ' disabled, grace, and the nested Passwordstate Admins: carol, frank), and the rules it rests on.

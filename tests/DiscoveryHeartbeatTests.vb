@@ -1,5 +1,3 @@
-Imports Xunit
-
 ' Discovery jobs and heartbeats (issue 8): the host heartbeat (ping, then port), the account
 ' heartbeat by validation script, local admin account and dependency discovery by script, host
 ' discovery from the directory stand-in, with the sample's scripts, jobs and hosts (localhost is

@@ -1,5 +1,3 @@
-Imports Xunit
-
 ' The per-minute jobs of Process_Timer, each through the method its handler calls, on a site with
 ' the sample data; the fixed-hour jobs and the backup are called as the handler calls them.
 Public Class ProcessTimerTests

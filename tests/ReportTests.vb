@@ -1,6 +1,3 @@
-Imports System.Text.RegularExpressions
-Imports Xunit
-
 ' The scheduled reports job: QueryScheduledReports (the ScheduledReportsTimer's handler) runs each
 ' due report through ReportJob.ExecuteReport to a mail; then the rules the reports rest on.
 Public Class ReportTests

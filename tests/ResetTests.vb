@@ -1,5 +1,3 @@
-Imports Xunit
-
 ' The password reset jobs (PasswordResetTimer, .33.vb-.39.vb): scheduled and check-in resets fall
 ' due and are queued; the queue's reset scripts and their dependency scripts run through the
 ' PowerShell stand-in against host account stores that are folders of the site, and an AD

@@ -1,5 +1,3 @@
-Imports Xunit
-
 ' Rules the jobs rest on that need no database: password generation, encryption, HMAC and the
 ' password strength score.
 Public Class RulesTests

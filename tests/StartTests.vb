@@ -1,5 +1,3 @@
-Imports Xunit
-
 ' The start job: InitialiseService as OnStart's timer runs it, on a site laid out as installed.
 Public Class StartTests
 

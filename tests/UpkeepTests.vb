@@ -1,5 +1,3 @@
-Imports Xunit
-
 ' The passive node's HA job, images to disk, maintenance mode, ghosted folder permissions, the
 ' settings reload, upload cleanup and stop: each through its timer's handler on a Site.
 Public Class UpkeepTests

@@ -6,7 +6,6 @@
 ' "LDAP://<server>" with no DN means the server's naming context; <server> is host[:port] or a
 ' domain's DNS name that a server already reached serves (its naming context DC=a,DC=b is a.b).
 ' SetPassword replaces the entry's userPassword.
-Imports System.Collections.ObjectModel
 
 Namespace Global.System.DirectoryServices
 

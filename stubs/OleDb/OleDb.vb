@@ -5,7 +5,6 @@
 ' created from Schema.sql beside the exe. '?' placeholders bind by position whatever the
 ' parameter's name; Nothing binds as NULL. A command may hold several statements: they run one by
 ' one, DECLAREd @variables keep their values, and the first SELECT's rows are what the reader gives.
-Imports System.Data.SQLite
 
 Namespace Global.System.Data.OleDb
 

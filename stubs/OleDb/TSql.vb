@@ -11,9 +11,6 @@
 ' IDENTITY -> INTEGER PRIMARY KEY AUTOINCREMENT, text columns COLLATE NOCASE (SQL Server's
 ' case-insensitive comparison). Dates are stored as text
 ' "yyyy-MM-dd HH:mm:ss.fff" (local time) by parameters, GETDATE() and the date functions alike.
-Imports System.Data.SQLite
-Imports System.Globalization
-Imports System.Text.RegularExpressions
 
 Namespace Global.System.Data.OleDb
 

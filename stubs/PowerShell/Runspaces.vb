@@ -3,7 +3,6 @@
 ' (pshost/PsHost.dll, stubs/PowerShell/Host, run with the dotnet command), which runs it with the
 ' PowerShell SDK; each line the host writes comes back as one PSObject. A script that ends in a
 ' terminating error throws here with the host's message, as Invoke does.
-Imports System.Collections.ObjectModel
 
 Namespace Global.System.Management.Automation
 

@@ -2,7 +2,6 @@
 ' standard input, runs it with the PowerShell SDK, pipes its output through the commands named on
 ' the command line (such as Out-String), and writes each output object's text to standard output.
 ' A terminating error goes to standard error with exit code 1.
-Imports System.Management.Automation
 
 Module Program
     Function Main(args As String()) As Integer
