@@ -127,7 +127,7 @@ Public Class ADSyncTests
         Site.Sql("UPDATE SecurityAdmins SET Role_SecurityGroups = 1")
         Dim service = Site.Service()
         service.ADSyncInProgress = True
-        service.GetType().GetMethod("ADSyncTimer_Elapsed", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(service, {Nothing, Nothing})
+        Site.Tick(service, "ADSyncTimer_Elapsed")
         AppDomain.CurrentDomain.SetData("Users", Site.Sql("SELECT COUNT(*) FROM UserAccounts"))
     End Sub
 

@@ -194,9 +194,8 @@ Public Class ProcessTimerTests
         Site.Sql("UPDATE SystemSettings SET SyslogServer = ''")
         Site.Sql("UPDATE SecurityAdmins SET Role_SystemSettings = 1")
         Dim service = Site.Service()
-        Dim tick As Reflection.MethodInfo = service.GetType().GetMethod("Process_Timer_Elapsed", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
         service.BackupStartTime = Now.ToString("HH:mm")
-        tick.Invoke(service, {Nothing, Nothing})
+        Site.Tick(service, "Process_Timer_Elapsed")
         Report("SELECT '" & service.BackupTimer.Enabled & " " & service.BackupTimer.Interval & "'",
                "SELECT COUNT(*) FROM BackupStatus WHERE BackupStatus = 0 AND BackupDetail LIKE 'Failed automatic backup%'")
     End Sub

@@ -11,10 +11,6 @@ Public Class ResetTests
         "New-Item -ItemType Directory -Force -Path (Split-Path $f) | Out-Null" & vbLf &
         "Set-Content -Path $f -Value '[NewPassword]' -NoNewline" & vbLf & "'Success'"
 
-    Private Shared Sub Tick(service As PasswordstateService.PasswordstateService)
-        service.GetType().GetMethod("PasswordResetTimer_Elapsed", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(service, {Nothing, Nothing})
-    End Sub
-
     ' A host, its reset script and a reset-enabled password of it, expired, whose current
     ' password is "Old#Pass1"; returns the PasswordID.
     Private Shared Function AddHostAccount(service As PasswordstateService.PasswordstateService, host As String, script As String) As Integer
@@ -55,7 +51,7 @@ Public Class ResetTests
         Site.Sql("INSERT INTO ResetTasks (PasswordID, HostID, ScriptID, DependencyType, DependencyName, OrderIndex) " &
                  "SELECT PasswordID, HostID, ScriptID, 'Windows Service', '.W3SVC', 1 FROM Passwords WHERE PasswordID = ?", id)
         service.ResetPassword(id, True, "Scheduled Reset", "")
-        Tick(service)
+        Site.Tick(service, "PasswordResetTimer_Elapsed")
         Put("ID", id.ToString())
         Put("Password", service.AES_Decrypt(Site.Sql("SELECT Password FROM Passwords WHERE PasswordID = ?", id)))
         Put("Expiry", Site.Sql("SELECT ExpiryDate FROM Passwords WHERE PasswordID = ?", id))
@@ -92,30 +88,19 @@ Public Class ResetTests
     Public Sub ADAccountResetSetsThePasswordInTheDirectory()
         Using site As New Site()
             ' The directory stand-in with the sample directory, on a free port, as domain SAMPLE.
-            Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-            listener.Start()
-            Dim server As String = "127.0.0.1:" & CType(listener.LocalEndpoint, Net.IPEndPoint).Port
-            listener.Stop()
-            Dim directory As String = IO.Path.Combine(site.Folder, "directory")
-            Process.Start("bash", String.Join(" ", IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "directory.sh"), directory, server.Split(":"c)(1))).WaitForExit()
-            Try
-                site.Domain.SetData("FQDN", server)
-                site.Run(AddressOf ADAccountReset)
-                Dim stored As String = CStr(site.Domain.GetData("Password"))
-                Assert.StartsWith(site.Domain.GetData("ID") & "¿", stored)
-                Dim bind As Process = Process.Start("ldapwhoami", "-x -H ldap://" & server & " -D ""CN=Dave Driver,OU=Users,DC=sample,DC=local"" -w '" & stored.Substring(stored.IndexOf("¿") + 1) & "'")
-                bind.WaitForExit()
-                Assert.Equal(0, bind.ExitCode)
-                ' History, the audit row naming the domain, the subscriber's mail.
-                Assert.Equal("1 1 1", site.Domain.GetData("Rows"))
-            Finally
-                Process.Start("kill", IO.File.ReadAllText(IO.Path.Combine(directory, "slapd.pid")).Trim()).WaitForExit()
-            End Try
+            Dim server As String = site.Directory()
+            site.Run(AddressOf ADAccountReset)
+            Dim stored As String = CStr(site.Domain.GetData("Password"))
+            Assert.StartsWith(site.Domain.GetData("ID") & "¿", stored)
+            Dim bind As Process = Process.Start("ldapwhoami", "-x -H ldap://" & server & " -D ""CN=Dave Driver,OU=Users,DC=sample,DC=local"" -w '" & stored.Substring(stored.IndexOf("¿") + 1) & "'")
+            bind.WaitForExit()
+            Assert.Equal(0, bind.ExitCode)
+            ' History, the audit row naming the domain, the subscriber's mail.
+            Assert.Equal("1 1 1", site.Domain.GetData("Rows"))
         End Using
     End Sub
 
     Private Shared Sub ADAccountReset()
-        Site.Sql("UPDATE ADDomains SET FQDN = ?", AppDomain.CurrentDomain.GetData("FQDN"))
         Dim service = Site.Service()
         Site.Sql("INSERT INTO Passwords (PasswordListID, Title, UserName, AccountTypeID, ADDomainID, PrivilegedAccountID, PasswordResetEnabled) " &
                  "SELECT 701, 'Dave Driver', 'dave', 702, ADDomainID, (SELECT PrivilegedAccountID FROM PrivilegedAccounts WHERE UserName = 'SAMPLE\pwadmin'), 1 FROM ADDomains")
@@ -149,7 +134,7 @@ Public Class ResetTests
         Site.Sql("UPDATE Passwords SET EnablePasswordResetSchedule = 1, PasswordResetSchedule = ? WHERE PasswordID = ?", Now.ToString("HH:mm"), scheduled)
         Site.Sql("UPDATE Passwords SET EnablePasswordResetSchedule = 1, PasswordResetSchedule = ? WHERE PasswordID = ?", Now.AddHours(1).ToString("HH:mm"), later)
         Site.Sql("UPDATE Passwords SET RequiresCheckOut = 1, ChangeOnCheckin = 1, CheckOutUserID = 'SAMPLE\bob', CheckInAt = ? WHERE PasswordID = ?", Now.Date.AddMinutes(Math.Floor(Now.TimeOfDay.TotalMinutes)), checkedOut)
-        Tick(service)
+        Site.Tick(service, "PasswordResetTimer_Elapsed")
         Put("Rows", String.Join(" ", Count("ResetTasksQueue", "PasswordID = ? AND ScheduledReset = 1", scheduled), Count("ResetTasksQueue", "PasswordID = ? AND ScheduledReset = 0", checkedOut),
             Count("Auditing", "PasswordID = ? AND Activity = 'Password Checked In'", checkedOut), Count("Passwords", "PasswordID = ? AND CheckInAt IS NOT NULL", checkedOut),
             Count("ResetTasksQueue", "PasswordID = ?", later)))

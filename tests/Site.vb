@@ -104,7 +104,13 @@ Public NotInheritable Class Site
 
     Private ReadOnly receivers As New List(Of Process)
 
-    Private Shared Function FreePort() As Integer
+    ''' <summary>Calls one of the service's Private or Protected handlers, with Nothing for each argument.</summary>
+    Public Shared Sub Tick(service As PasswordstateService.PasswordstateService, handler As String)
+        Dim method As Reflection.MethodInfo = GetType(PasswordstateService.PasswordstateService).GetMethod(handler, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        method.Invoke(service, New Object(method.GetParameters().Length - 1) {})
+    End Sub
+
+    Public Shared Function FreePort() As Integer
         Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
         listener.Start()
         Dim port As Integer = CType(listener.LocalEndpoint, Net.IPEndPoint).Port

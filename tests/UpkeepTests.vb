@@ -2,12 +2,6 @@
 ' settings reload, upload cleanup and stop: each through its timer's handler on a Site.
 Public Class UpkeepTests
 
-    ' Calls one of the service's Private or Protected handlers, with Nothing for each argument.
-    Private Shared Sub Tick(service As PasswordstateService.PasswordstateService, handler As String)
-        Dim method As Reflection.MethodInfo = GetType(PasswordstateService.PasswordstateService).GetMethod(handler, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
-        method.Invoke(service, New Object(method.GetParameters().Length - 1) {})
-    End Sub
-
     ' Runs code in the site's domain (which finds the site's folder as "Folder") and returns what it reported.
     Private Shared Function Result(site As Site, code As CrossAppDomainDelegate) As Object
         site.Domain.SetData("Folder", site.Folder)
@@ -26,10 +20,7 @@ Public Class UpkeepTests
     <Fact>
     Public Sub PassiveNodePostsItsQueuedAuditRowsAndMailsOnlyWhileThePrimaryIsUp()
         Using site As New Site("true")
-            Dim free As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-            free.Start()
-            Dim port As Integer = CType(free.LocalEndpoint, Net.IPEndPoint).Port
-            free.Stop()
+            Dim port As Integer = Site.FreePort()
             site.Domain.SetData("Port", port)
             ' No primary listens yet: the rows stay queued.
             Assert.Equal("1 1", Result(site, AddressOf HAPass))
@@ -60,7 +51,7 @@ Public Class UpkeepTests
                 AppDomain.CurrentDomain.SetData("Schema", True)
             End If
             Site.Sql("UPDATE SystemSettings SET SiteURL = ?", "http://127.0.0.1:" & AppDomain.CurrentDomain.GetData("Port") & "/")
-            Tick(Site.Service(), "HATimer1_Elapsed")
+            Site.Tick(Site.Service(), "HATimer1_Elapsed")
             command.CommandText = "SELECT (SELECT COUNT(*) FROM Auditing) || ' ' || (SELECT COUNT(*) FROM QueuedEmail)"
             Dim queued As String = command.ExecuteScalar()
             If queued = "0 0" Then
@@ -94,7 +85,7 @@ Public Class UpkeepTests
         Dim service = Site.Service()
         Dim atStart As String = Written("images/lookupimages/t.gif", "mobile/images/lookupimages/t.gif", "images/logos/c.gif", "images/logos/d.gif", "mobile/images/m.gif")
         Site.Sql("UPDATE AccountTypes SET CustomImage = ? WHERE ImageFileName = 't.gif'", New Byte() {9})
-        Tick(service, "HACheckForImages_Timer_Elapsed")
+        Site.Tick(service, "HACheckForImages_Timer_Elapsed")
         Report(atStart & " | " & IO.File.ReadAllBytes(SiteFile("images/lookupimages/t.gif"))(0))
     End Sub
 
@@ -104,7 +95,7 @@ Public Class UpkeepTests
         Next
         Dim service = Site.Service()
         IO.File.Delete(SiteFile("images/m.gif"))
-        Tick(service, "MobileClientTimer_Elapsed")
+        Site.Tick(service, "MobileClientTimer_Elapsed")
         Report(Written("images/m.gif") & " logos " & IO.Directory.GetFiles(SiteFile("images/logos")).Length)
     End Sub
 
@@ -124,12 +115,12 @@ Public Class UpkeepTests
         Dim service = Site.Service()
         Dim files As Func(Of String) = Function() String.Join(" ", IO.Directory.GetFiles(SiteFile("upload")).Select(Function(f) IO.Path.GetFileName(f)).OrderBy(Function(f) f))
         Site.Sql("UPDATE SystemSettings SET MaintenanceModeUserID = 'SAMPLE\alice'")
-        Tick(service, "MaintenanceModeTimer_Elapsed")
-        Tick(service, "CleanupUploadTimer_Elapsed")
+        Site.Tick(service, "MaintenanceModeTimer_Elapsed")
+        Site.Tick(service, "CleanupUploadTimer_Elapsed")
         Dim during As String = service.MainenanceModeEnabled & " " & files()
         Site.Sql("UPDATE SystemSettings SET MaintenanceModeUserID = NULL")
-        Tick(service, "MaintenanceModeTimer_Elapsed")
-        Tick(service, "CleanupUploadTimer_Elapsed")
+        Site.Tick(service, "MaintenanceModeTimer_Elapsed")
+        Site.Tick(service, "CleanupUploadTimer_Elapsed")
         Report(during & " | " & service.MainenanceModeEnabled & " " & files())
     End Sub
 
@@ -145,10 +136,10 @@ Public Class UpkeepTests
         Dim service = Site.Service()
         Dim acl As String = "SELECT group_concat(UserID || ' ' || Permissions, ',') FROM PasswordListsACL WHERE GUID LIKE 'f%'"
         ' No recent permission change: nothing is touched.
-        Tick(service, "FolderPermissionsTimer_Elapsed")
+        Site.Tick(service, "FolderPermissionsTimer_Elapsed")
         Dim before As String = Site.Sql(acl).Split(","c).Length
         Site.Sql("INSERT INTO Auditing (AuditDate, UserID, Activity) VALUES (GETDATE(), 'SAMPLE\alice', 'Access Updated')")
-        Tick(service, "FolderPermissionsTimer_Elapsed")
+        Site.Tick(service, "FolderPermissionsTimer_Elapsed")
         Report(before & " | " & Site.Sql(acl))
     End Sub
 
@@ -162,7 +153,7 @@ Public Class UpkeepTests
     Private Shared Sub SettingsReload()
         Dim service = Site.Service()
         Site.Sql("UPDATE SystemSettings SET SiteURL = 'http://127.0.0.1:9999/', ADSyncInterval = 2")
-        Tick(service, "CheckDBChanges_Timer_Elapsed")
+        Site.Tick(service, "CheckDBChanges_Timer_Elapsed")
         Report(service.strSiteURL & " " & service.ADSyncTimer.Interval)
     End Sub
 
@@ -175,7 +166,7 @@ Public Class UpkeepTests
 
     Private Shared Sub StopService()
         Dim service = Site.Service()
-        Tick(service, "OnStop")
+        Site.Tick(service, "OnStop")
         Report((service.strDBConnectionString Is Nothing) & " " & (service.EncryptionKey Is Nothing))
     End Sub
 
