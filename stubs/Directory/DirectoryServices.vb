@@ -100,16 +100,24 @@ Namespace Global.System.DirectoryServices
         ' Domain names (DNS form) to the servers that hold them, learnt from each server reached.
         Private Shared ReadOnly servers As New Concurrent.ConcurrentDictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
 
+        ' Connections by server and user, kept for the life of the process and made anew only when
+        ' found closed: a Disconnect races Novell's reader thread, whose exception ends the process.
+        Private Shared ReadOnly connections As New Dictionary(Of String, Novell.Directory.Ldap.LdapConnection)(StringComparer.OrdinalIgnoreCase)
+
         ''' <summary>
-        ''' Connects and binds as AD does (an empty DN becomes the naming context), does the work and
-        ''' disconnects, so that no connection (and its reader thread) outlives a call.
+        ''' Binds as AD does (an empty DN becomes the naming context) on the connection kept for the
+        ''' server and user, and does the work on it.
         ''' </summary>
         Friend Function Run(Of T)(work As Func(Of Novell.Directory.Ldap.LdapConnection, T)) As T
             Dim address As String = If(servers.ContainsKey(Server), servers(Server), Server)
-            Dim parts() As String = address.Split(":"c)
-            Dim opened As New Novell.Directory.Ldap.LdapConnection()
-            opened.Connect(parts(0), If(parts.Length > 1, CInt(parts(1)), 389))
-            Try
+            SyncLock connections
+                Dim opened As Novell.Directory.Ldap.LdapConnection = Nothing
+                If Not connections.TryGetValue(address & "|" & UserName, opened) OrElse Not opened.Connected Then
+                    Dim parts() As String = address.Split(":"c)
+                    opened = New Novell.Directory.Ldap.LdapConnection()
+                    opened.Connect(parts(0), If(parts.Length > 1, CInt(parts(1)), 389))
+                    connections(address & "|" & UserName) = opened
+                End If
                 Dim root As Novell.Directory.Ldap.LdapEntry = Search(opened, "", 0, "(objectClass=*)", {"namingContexts"})(0)
                 Dim context As String = root.getAttribute("namingContexts").StringValue
                 servers(String.Join(".", context.Split(","c).Select(Function(part) part.Substring(part.IndexOf("="c) + 1)))) = address
@@ -125,14 +133,7 @@ Namespace Global.System.DirectoryServices
                     opened.Bind(3, bindDN, Password)
                 End If
                 Return work(opened)
-            Finally
-                ' Novell's Disconnect can throw NullReferenceException when its reader thread has
-                ' already seen the server close; the connection is gone either way.
-                Try
-                    opened.Disconnect()
-                Catch ex As NullReferenceException
-                End Try
-            End Try
+            End SyncLock
         End Function
 
         Friend Shared Function Search(connection As Novell.Directory.Ldap.LdapConnection, base As String, scope As Integer, filter As String, attributes() As String) As List(Of Novell.Directory.Ldap.LdapEntry)
