@@ -260,8 +260,8 @@ Partial Public Class PasswordstateService
                 Dim msg As MailMessage = New MailMessage
                 Dim strTempEmailBody As String = row("EmailBody").ToString
                 Dim strFromEmailAddress As String = ""
-                ' Row values are HTML-encoded because the body is sent as HTML. SiteURL and
-                ' Version are inserted as they stand.
+                ' Row values are HTML-encoded because the body is sent as HTML. SiteURL, Version
+                ' and AdditionalBodyText (HTML that the service builds) are inserted as they stand.
                 strTempEmailBody = Replace(strTempEmailBody, "[ToFirstName]", WebUtility.HtmlEncode(row("ToFirstName").ToString))
                 strTempEmailBody = Replace(strTempEmailBody, "[FromFirstName]", WebUtility.HtmlEncode(row("FromFirstName").ToString))
                 strTempEmailBody = Replace(strTempEmailBody, "[FromSurname]", WebUtility.HtmlEncode(row("FromSurname").ToString))
@@ -294,7 +294,7 @@ Partial Public Class PasswordstateService
 
                 strTempEmailBody = Replace(strTempEmailBody, "[Version]", strVersion)
                 strTempEmailBody = Replace(strTempEmailBody, "[UserName]", WebUtility.HtmlEncode(row("FromFirstName").ToString & " " & row("FromSurname").ToString))
-                strTempEmailBody = Replace(strTempEmailBody, "[AdditionalBodyText]", WebUtility.HtmlEncode(row("AdditionalBodyText").ToString))
+                strTempEmailBody = Replace(strTempEmailBody, "[AdditionalBodyText]", row("AdditionalBodyText").ToString)
 
                 Dim strAccessExpiresAt As String = ""
                 If row("AccessExpiresAt").ToString <> "" Then

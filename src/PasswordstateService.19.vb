@@ -23,7 +23,7 @@ Partial Public Class PasswordstateService
     ''' <summary>
     ''' Sends one copy of each queued notification to that row's generic mailboxes. Each row is sent
     ''' on its own because each one describes access to a different list or password. The copy opens
-    ''' with an HTML-encoded list of the original recipients.
+    ''' with the list of the original recipients, each HTML-encoded by the caller.
     ''' </summary>
     Public Sub SendGenericMailboxEmails(QueuedEmails As DataTable, EmailsSentTo As String)
         Dim strEmailBody As String = ""
@@ -66,7 +66,7 @@ Partial Public Class PasswordstateService
                 Dim strTempEmailBody As String = ""
                 strTempEmailBody = "<span style=""font-size: 10pt; font-family: verdana, sans-serif;"">"
                 strTempEmailBody = strTempEmailBody & "Please be aware the email content below was sent to the following recipients:<br><br>"
-                strTempEmailBody = strTempEmailBody & WebUtility.HtmlEncode(EmailsSentTo) & "</span><br><br><br>"
+                strTempEmailBody = strTempEmailBody & EmailsSentTo & "</span><br><br><br>"
                 strTempEmailBody = strTempEmailBody & row.Item("EmailBody").ToString()
 
                 Dim strBulkFromAddress As String = ""
@@ -76,8 +76,8 @@ Partial Public Class PasswordstateService
                 strTempEmailBody = Replace(strTempEmailBody, "[ToFirstName]", WebUtility.HtmlEncode(row.Item("ToFirstName").ToString()), 1, -1, vbBinaryCompare)
                 strTempEmailBody = Replace(strTempEmailBody, "[FromFirstName]", WebUtility.HtmlEncode(row.Item("FromFirstName").ToString()), 1, -1, vbBinaryCompare)
                 strTempEmailBody = Replace(strTempEmailBody, "[FromSurname]", WebUtility.HtmlEncode(row.Item("FromSurname").ToString()), 1, -1, vbBinaryCompare)
-                ' The site URL and version are inserted as they are, without HTML encoding. All
-                ' row values are encoded.
+                ' The site URL, version and additional body text are inserted as they are, without
+                ' HTML encoding. The other row values are encoded.
                 strTempEmailBody = Replace(strTempEmailBody, "[SiteURL]", strSiteURL, 1, -1, vbBinaryCompare)
                 strTempEmailBody = Replace(strTempEmailBody, "[PermissionType]", WebUtility.HtmlEncode(row.Item("PermissionType").ToString()), 1, -1, vbBinaryCompare)
 
@@ -109,7 +109,7 @@ Partial Public Class PasswordstateService
                 ' [UserName] is filled from the sender's names, not from the recipient.
                 strTempEmailBody = Replace(strTempEmailBody, "[UserName]", WebUtility.HtmlEncode(row.Item("FromFirstName").ToString() & " " & row.Item("FromSurname").ToString()), 1, -1, vbBinaryCompare)
 
-                strTempEmailBody = Replace(strTempEmailBody, "[AdditionalBodyText]", WebUtility.HtmlEncode(row.Item("AdditionalBodyText").ToString()), 1, -1, vbBinaryCompare)
+                strTempEmailBody = Replace(strTempEmailBody, "[AdditionalBodyText]", row.Item("AdditionalBodyText").ToString(), 1, -1, vbBinaryCompare)
 
                 Dim strExpiresAt As String = ""
                 If row.Item("AccessExpiresAt").ToString() <> "" Then

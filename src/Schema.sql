@@ -715,7 +715,7 @@ CREATE TABLE [SecurityGroups] (
     [Description] NVARCHAR(MAX),
     [ADSecurityGroup] BIT NOT NULL DEFAULT 0,
     [ADDomainNetBIOS] NVARCHAR(100),
-    [ADSyncTime] DATETIME,
+    [ADSyncTime] DATETIME DEFAULT '1900-01-01 00:00:00',
     [ObjectSID] NVARCHAR(255)
 );
 

@@ -22,13 +22,23 @@ VALUES (24, 1, 3, '02:00', '/tmp/passwordstate-backups', 'SAMPLE\backupuser', 0x
 
 INSERT INTO Licenses (LicenseType, NoLicenses, TrialPeriod) VALUES ('Client Access Licenses', 5, NULL);
 
+-- Each template's body holds the placeholders that SendEmail and its category fill.
 INSERT INTO EmailTemplates (Category, EmailSubject, EmailBody, Enabled, GenericMailboxes)
-SELECT Category, Category, '<p>' || Category || '</p>', 1, '' FROM (
-  SELECT 'Access to Password List Granted' AS Category UNION SELECT 'Access to Password List Removed' UNION SELECT 'Access to Password Removed'
-  UNION SELECT 'Backup Failure' UNION SELECT 'Backup Success' UNION SELECT 'Delta Permissions Report' UNION SELECT 'Discovery Job Results'
-  UNION SELECT 'Excessive Activity Report' UNION SELECT 'License Restriction' UNION SELECT 'New User Account' UNION SELECT 'Password Deleted'
-  UNION SELECT 'Password Reset Recommended - Password' UNION SELECT 'Password Reset Recommended - Password List'
-  UNION SELECT 'Self Destruct Message Read' UNION SELECT 'User Account Disabled' UNION SELECT 'User Account Enabled');
+SELECT Category, Category, '<p>Hi [ToFirstName],</p>' || Body, 1, '' FROM (
+  SELECT 'Access to Password List Granted' AS Category, '<p>[UserName] granted you [PermissionType] access to the password list [PasswordList]. Access expires: [ExpiresAt]</p>[AdditionalBodyText]' AS Body
+  UNION SELECT 'Access to Password List Removed', '<p>Your [PermissionType] access to the password list [PasswordList] was removed.</p>'
+  UNION SELECT 'Access to Password Removed', '<p>Your access to the password [Password] of the list [PasswordList] was removed.</p>'
+  UNION SELECT 'Backup Failure', '[AdditionalBodyText]' UNION SELECT 'Backup Success', '[AdditionalBodyText]'
+  UNION SELECT 'Delta Permissions Report', '<p>The permissions of [PasswordList][Password] changed:</p>[AdditionalBodyText]'
+  UNION SELECT 'Discovery Job Results', '[AdditionalBodyText]' UNION SELECT 'Excessive Activity Report', '[AdditionalBodyText]'
+  UNION SELECT 'License Restriction', '[AdditionalBodyText]'
+  UNION SELECT 'New User Account', '<p>Your account [ToUserID] ([AuthenticationMethod]) is ready at <a href="[SiteURL]">[SiteURL]</a>.</p>'
+  UNION SELECT 'Password Deleted', '<p>The password [Password] of the list [PasswordList] was deleted.</p>'
+  UNION SELECT 'Password Reset Recommended - Password', '<p>A reset of the password [Password] of the list [PasswordList] is recommended.</p>[AdditionalBodyText]'
+  UNION SELECT 'Password Reset Recommended - Password List', '<p>A reset of the passwords of the list [PasswordList] is recommended.</p>[AdditionalBodyText]'
+  UNION SELECT 'Self Destruct Message Read', '[AdditionalBodyText]'
+  UNION SELECT 'User Account Disabled', '<p>Your account [ToUserID] was disabled.</p>'
+  UNION SELECT 'User Account Enabled', '<p>Your account [ToUserID] was enabled.</p>');
 
 INSERT INTO UserAccounts (UserID, FirstName, Surname, EmailAddress, Department, Office, Enabled, DateCreated, CultureInfo, GUID) VALUES
   ('SAMPLE\alice', 'Alice', 'Admin', 'alice@sample.local', 'IT', 'Head Office', 1, GETDATE(), 'en-US', 'a1'),
@@ -158,8 +168,9 @@ INSERT INTO PasswordListsACL (PasswordListID, UserID, SecurityGroupID, Permissio
   UNION ALL SELECT PasswordListID, '', 1, 'V', 'f3' FROM PasswordLists WHERE PasswordList = 'Infrastructure'
   UNION ALL SELECT PasswordListID, 'SAMPLE\bob', 0, 'M', 'f4' FROM PasswordLists WHERE PasswordList = 'Infrastructure';
 
--- Issue 8, discovery jobs and heartbeats. Host localhost (this machine) answers on the SMTP
--- stand-in's port, host 127.0.0.1 is checked on a closed port; both heartbeats and two discovery
+-- Issue 8, discovery jobs and heartbeats. Hosts localhost and 127.0.0.1 (this machine) answer
+-- pings; without pings localhost answers on the SMTP stand-in's port and 127.0.0.1 is checked on a
+-- closed port. Both heartbeats and two discovery
 -- jobs on localhost (local admin accounts from /etc/passwd and the sudo group; the service's own
 -- process as a Windows service dependency), mailed to alice, fall due three minutes after loading,
 -- as do the account heartbeats of svc_ok and svc_bad on localhost. The validation script reads the
@@ -167,9 +178,7 @@ INSERT INTO PasswordListsACL (PasswordListID, UserID, SecurityGroupID, Permissio
 -- is valid when that file holds Right#Passw0rd and svc_bad is not unless it holds Old#Passw0rd.
 -- A third job finds the computers of the sample domain's OU=Computers in the directory (read with
 -- SAMPLE\pwreader) and adds them as hosts; hosts it added before and no longer finds are set
--- unmanaged. Scripts, passwords and the initial password are encrypted with the sample keys. The
--- results mail's template takes the job's results.
-UPDATE EmailTemplates SET EmailBody = '<p>Discovery Job Results</p>[AdditionalBodyText]' WHERE Category = 'Discovery Job Results';
+-- unmanaged. Scripts, passwords and the initial password are encrypted with the sample keys.
 INSERT INTO AccountTypes (AccountTypeID, AccountType, ImageFileName, Managed) VALUES (801, 'Windows', 'windows.png', 1);
 INSERT INTO HostTypes (HostTypeID, HostType) VALUES (801, 'Windows');
 INSERT INTO OperatingSystems (OperatingSystemID, OperatingSystem, HostTypeID, ADAttribute, HeartbeatStartHour, HeartbeatEndHour) VALUES
@@ -247,4 +256,4 @@ INSERT INTO Passwords (PasswordID, PasswordListID, Title, UserName, Description,
     DATEADD(dd, -1, GETDATE()), GETDATE(), 'p704', (SELECT ADDomainID FROM ADDomains WHERE ADDomainNetBIOS = 'SAMPLE'),
     (SELECT PrivilegedAccountID FROM PrivilegedAccounts WHERE UserName = 'SAMPLE\pwadmin'), 1, 1, RIGHT(CONVERT(VARCHAR(16), DATEADD(mi, 3, GETDATE()), 120), 5), 30);
 INSERT INTO ResetTasks (TaskID, PasswordID, HostID, ScriptID, DependencyType, DependencyName, OrderIndex) VALUES (701, 701, 701, 703, 'Windows Service', 'W3SVC', 1);
-INSERT INTO EmailTemplates (Category, EmailSubject, EmailBody, Enabled, GenericMailboxes) VALUES ('Password Updated', 'Password Updated', '<p>Password Updated</p>', 1, '');
+INSERT INTO EmailTemplates (Category, EmailSubject, EmailBody, Enabled, GenericMailboxes) VALUES ('Password Updated', 'Password Updated', '<p>Hi [ToFirstName],</p><p>The password [Password] of the list [PasswordList] was updated.</p>', 1, '');

@@ -7,9 +7,9 @@ Public Class ProcessTimerTests
         AppDomain.CurrentDomain.SetData("Result", String.Join("|", queries.Select(Function(q) Convert.ToString(Site.Sql(q)))))
     End Sub
 
-    ' The messages the SMTP stand-in wrote, in arrival order.
+    ' The messages the SMTP stand-in wrote, in arrival order, their bodies decoded.
     Private Shared Function Mails(folder As String) As String()
-        Return IO.Directory.GetFiles(folder, "*.eml").OrderBy(Function(f) f).Select(Function(f) IO.File.ReadAllText(f)).ToArray()
+        Return IO.Directory.GetFiles(folder, "*.eml").OrderBy(Function(f) f).Select(AddressOf Site.MailText).ToArray()
     End Function
 
     <Fact>
@@ -22,14 +22,20 @@ Public Class ProcessTimerTests
             Assert.Equal(2, sent.Length)
             Assert.Contains("X-Envelope-To: carol@sample.local", sent(0))
             Assert.Contains("Subject: Access to Password List Granted", sent(0))
+            ' The template's placeholders filled from the queued row; the service's own HTML as built.
+            Assert.Contains("granted you V access to the password list ", sent(0))
+            Assert.Contains(">Servers</a>", sent(0))
+            Assert.Contains("<b>Read me</b>", sent(0))
             Assert.Contains("X-Envelope-To: audit@sample.local" & vbCrLf & "X-Envelope-To: security@sample.local", sent(1))
+            Assert.Contains("carol@sample.local (SAMPLE\carol)<br>", sent(1))
+            Assert.Contains("<b>Read me</b>", sent(1))
         End Using
     End Sub
 
     Private Shared Sub SendQueuedMail()
         Site.Sql("DELETE FROM QueuedEmail")
         Site.Sql("UPDATE EmailTemplates SET GenericMailboxes = 'audit@sample.local;security@sample.local' WHERE Category = 'Access to Password List Granted'")
-        Site.Sql("INSERT INTO QueuedEmail (Category, ToEmailAddress, ToFirstName, ToUserID, PasswordList, PermissionType, EmailDate, PasswordListID, PasswordID) VALUES ('Access to Password List Granted', 'carol@sample.local', 'Carol', 'SAMPLE\carol', 'Servers', 'V', GETDATE(), 2, 0)")
+        Site.Sql("INSERT INTO QueuedEmail (Category, ToEmailAddress, ToFirstName, ToUserID, PasswordList, PermissionType, AdditionalBodyText, EmailDate, PasswordListID, PasswordID) VALUES ('Access to Password List Granted', 'carol@sample.local', 'Carol', 'SAMPLE\carol', 'Servers', 'V', '<b>Read me</b>', GETDATE(), 2, 0)")
         Site.Service().SendAllQueuedEmails()
         Report("SELECT COUNT(*) FROM QueuedEmail", "SELECT COUNT(*) FROM Auditing WHERE Activity = 'Email Sent' AND Description LIKE '%carol@sample.local%'")
     End Sub

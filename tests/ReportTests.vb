@@ -7,9 +7,12 @@ Public Class ReportTests
         Using site As New Site()
             Dim mail As String = site.Receive("smtp")
             site.Run(AddressOf RunDueReports)
-            Dim mails As Dictionary(Of String, String) = IO.Directory.GetFiles(mail).Select(AddressOf MailText).ToDictionary(Function(m) Regex.Match(m, "Subject: (.*)").Groups(1).Value.Trim())
+            Dim mails As Dictionary(Of String, String) = IO.Directory.GetFiles(mail).Select(AddressOf Site.MailText).ToDictionary(Function(m) Regex.Match(m, "Subject: (.*)").Groups(1).Value.Trim())
             ' Carol's report finds no expiring passwords and is held back.
-            Assert.Equal({"Expiring", "Users"}, mails.Keys.OrderBy(Function(k) k))
+            Assert.Equal({"Expiring", "Groups", "Users"}, mails.Keys.OrderBy(Function(k) k))
+            ' The membership report lists every group, the sample's never synced one too.
+            Assert.Contains(">Operators</td>", mails("Groups"))
+            Assert.Contains(">Passwordstate Users</td>", mails("Groups"))
             ' The daily HTML report: the user accounts as a table, none of the other report's rows.
             Assert.Contains(">carol@sample.local</td>", mails("Users"))
             Assert.DoesNotContain("File server", mails("Users"))
@@ -19,6 +22,7 @@ Public Class ReportTests
             Assert.DoesNotContain("carol@sample.local", mails("Expiring"))
             ' Each mail is audited, and the repeating one-time report is due again in 5 minutes.
             Assert.Equal("An email was sent to Alice Admin (alice@sample.local) for the Scheduled Report 'Expiring Passwords' named as 'Expiring'." &
+                         "|An email was sent to Alice Admin (alice@sample.local) for the Scheduled Report 'Security Group Membership' named as 'Groups'." &
                          "|An email was sent to Alice Admin (alice@sample.local) for the Scheduled Report 'User Accounts' named as 'Users'. 5", site.Domain.GetData("Audits"))
         End Using
     End Sub
@@ -28,6 +32,7 @@ Public Class ReportTests
         Site.Sql("DELETE FROM Reports")
         AddReport("SAMPLE\alice", "Users", 11, "", "D", 0, 0)
         AddReport("SAMPLE\alice", "Expiring", 0, "expiring", "O", 0, 1)
+        AddReport("SAMPLE\alice", "Groups", 10, "", "D", 0, 0)
         AddReport("SAMPLE\carol", "Carol's", 0, "", "O", 1, 0)
         Site.Service().QueryScheduledReports()
         Dim audits As String = Site.Sql("SELECT GROUP_CONCAT(Description, '|') FROM (SELECT Description FROM Auditing WHERE Activity = 'Email Sent' ORDER BY Description)").ToString()
@@ -48,15 +53,6 @@ Public Class ReportTests
                  "VALUES (?, ?, '', ?, 1, ?, 7, ?, DATEPART(HOUR, GETDATE()), DATEPART(MINUTE, GETDATE()), ?, ?, 0, 5, CASE WHEN ? = 'O' THEN GETDATE() END)",
                  userID, name, type, fileName, interval, doNotSend, repeat, interval)
     End Sub
-
-    ' The message with its base64 parts (the HTML body, the CSV attachment) decoded after it.
-    Private Shared Function MailText(file As String) As String
-        Dim text As String = IO.File.ReadAllText(file)
-        For Each block As Match In Regex.Matches(text, "(?m)^(?:[A-Za-z0-9+/=]+\r?\n)+")
-            text &= System.Text.Encoding.UTF8.GetString(Convert.FromBase64String(block.Value))
-        Next
-        Return text
-    End Function
 
     <Fact>
     Public Sub SecurityAdminRoleAllowsReportTypesByRole()

@@ -104,6 +104,15 @@ Public NotInheritable Class Site
 
     Private ReadOnly receivers As New List(Of Process)
 
+    ''' <summary>A message the mail stand-in wrote, with its base64 parts (the HTML body, an attachment) decoded after it.</summary>
+    Public Shared Function MailText(file As String) As String
+        Dim text As String = IO.File.ReadAllText(file)
+        For Each block As Match In Regex.Matches(text, "(?m)^(?:[A-Za-z0-9+/=]+\r?\n)+")
+            text &= System.Text.Encoding.UTF8.GetString(Convert.FromBase64String(block.Value))
+        Next
+        Return text
+    End Function
+
     ''' <summary>Calls one of the service's Private or Protected handlers, with Nothing for each argument.</summary>
     Public Shared Sub Tick(service As PasswordstateService.PasswordstateService, handler As String)
         Dim method As Reflection.MethodInfo = GetType(PasswordstateService.PasswordstateService).GetMethod(handler, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
