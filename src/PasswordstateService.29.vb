@@ -109,7 +109,7 @@ Partial Public Class PasswordstateService
                 ' *** We want to only loop until the Success status of the ping
                 If boolStatus = False Then
                     Dim ToSend As New System.Net.NetworkInformation.Ping
-                    Dim PingOptions As New PingOptions(600, False)
+                    Dim PingOptions As New PingOptions(255, False)
                     ' A VB array bound is the upper index, so the buffer holds PingPacketSize + 1
                     ' bytes. For example, a value of 32 sends 33 bytes.
                     Dim Buffer(PingPacketSize) As Byte

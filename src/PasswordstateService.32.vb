@@ -431,8 +431,7 @@ Partial Public Class PasswordstateService
     End Sub
 
     ''' <summary>
-    ''' Returns "H:m" with no zero padding, for example "9:5". AddHost splits this on ":" into hour
-    ''' and minute.
+    ''' Returns "HH:mm", for example "09:05". AddHost splits this on ":" into hour and minute.
     ''' </summary>
     Public Function GenerateRandomHeartbeatTime(ByVal OperatingSystem As String) As String
 
@@ -503,7 +502,7 @@ Partial Public Class PasswordstateService
             End If
         End If
 
-        rtnTime = Hour.ToString() & ":" & Minute
+        rtnTime = Hour.ToString("00") & ":" & Minute.ToString("00")
 
         Return rtnTime
 

@@ -433,7 +433,7 @@ Partial Public Class PasswordstateService
 
                     End If
 
-                    If dr.Item("HostID").ToString() = "0" Then 
+                    If dr.Item("HostID").ToString() <> "0" Then 
                         AddAuditing("Password Reset Successful", strOutcome, dr.Item("PasswordListID"), dr.Item("PasswordID"), dr.Item("HostID").ToString()) 
                     Else 
                         AddAuditing("Password Reset Successful", strOutcome, dr.Item("PasswordListID"), dr.Item("PasswordID"), "") 
@@ -460,7 +460,7 @@ Partial Public Class PasswordstateService
 
                     End If
 
-                    If dr.Item("HostID").ToString() = "0" Then
+                    If dr.Item("HostID").ToString() <> "0" Then
                         AddAuditing("Password Reset Failed", strOutcome, dr.Item("PasswordListID"), dr.Item("PasswordID"), dr.Item("HostID").ToString())
                     Else
                         AddAuditing("Password Reset Failed", strOutcome, dr.Item("PasswordListID"), dr.Item("PasswordID"), "")
@@ -502,7 +502,7 @@ Partial Public Class PasswordstateService
                         strOutcome = "The Passwordstate Windows Service removed the account '" + dr.Item("Title").ToString() + "' (Password List = " & strFullAccountPathForEmail & ", UserName = " & dr.Item("UserName").ToString() & ", Description = " & dr.Item("Description").ToString() & ") from the Queue as the Process Reset Task is now complete. This account relates to the Host " + dr.Item("HostName").ToString() + "."
                     End If
 
-                    If dr.Item("HostID").ToString() = "0" Then 
+                    If dr.Item("HostID").ToString() <> "0" Then 
                         AddAuditing("Password Reset Removed from Queue", strOutcome, dr.Item("PasswordListID"), dr.Item("PasswordID"), dr.Item("HostID").ToString()) 
                     Else 
                         AddAuditing("Password Reset Removed from Queue", strOutcome, dr.Item("PasswordListID"), dr.Item("PasswordID"), "") 

@@ -21,7 +21,7 @@ case ${2:-} in
   passive) sed -i 's|"PassiveNode" value="false"|"PassiveNode" value="true"|' "$site/web.config" ;;
   mobile) sed -i 's|</configuration>|<system.web><authentication mode="Forms"><forms loginUrl="~/Account/Login" /></authentication></system.web></configuration>|' "$site/web.config" ;;
 esac
-export MONO_IOMAP=all LANG=en_US.ISO-8859-1 LC_ALL=en_US.ISO-8859-1 MONO_EVENTLOG_TYPE=local:$site/eventlog
+export MONO_IOMAP=all MONO_THREADS_PER_CPU=50 LANG=en_US.ISO-8859-1 LC_ALL=en_US.ISO-8859-1 MONO_EVENTLOG_TYPE=local:$site/eventlog
 if [ ! -f "$site/App_Data/passwordstate.db" ]; then
   build "$here/SampleData/SampleData.vbproj" "$site/sampledata"
   cp "$site/bin/Schema.sql" "$site/bin/System.Data.SQLite.dll.config" "$site/sampledata/"

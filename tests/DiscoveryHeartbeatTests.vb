@@ -19,7 +19,10 @@ Public Class DiscoveryHeartbeatTests
     Public Sub HostHeartbeatMarksTheAnsweringHostUpAndTheOtherDown()
         Using site As New Site()
             site.Run(AddressOf HostHeartbeat)
+            ' Without pings, by port: the open one up, the closed one down.
             Assert.Equal("localhost=1/1 127.0.0.1=0/0", site.Domain.GetData("Hosts"))
+            ' 127.0.0.1 without a port, by ping.
+            Assert.Equal(True, site.Domain.GetData("Pinged"))
         End Using
     End Sub
 
@@ -29,9 +32,14 @@ Public Class DiscoveryHeartbeatTests
         Dim service = DueService()
         Site.Sql("UPDATE Hosts SET RemoteConnectionPortNumber = ? WHERE HostID = 801", CType(listener.LocalEndpoint, Net.IPEndPoint).Port)
         Site.Sql("UPDATE Hosts SET HeartbeatHour = DATEPART(HOUR, GETDATE()), HeartbeatMinute = DATEPART(MINUTE, GETDATE())")
+        service.HBPingRequests = 0
         service.ProcessHostHeartbeat()
         listener.Stop()
         Result("Hosts", "SELECT group_concat(HostName || '=' || HeartbeatStatus || '/' || (HeartbeatSuccess IS NOT NULL), ' ') FROM Hosts WHERE HostID IN (801, 802)")
+        service.HBPingRequests = 2
+        Site.Sql("UPDATE Hosts SET RemoteConnectionPortNumber = '' WHERE HostID = 802")
+        service.ProcessHostHeartbeat()
+        Result("Pinged", "SELECT HeartbeatStatus FROM Hosts WHERE HostID = 802")
     End Sub
 
     <Fact>

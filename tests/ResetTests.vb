@@ -56,7 +56,7 @@ Public Class ResetTests
         Put("Password", service.AES_Decrypt(Site.Sql("SELECT Password FROM Passwords WHERE PasswordID = ?", id)))
         Put("Expiry", Site.Sql("SELECT ExpiryDate FROM Passwords WHERE PasswordID = ?", id))
         Put("Rows", String.Join(" ", Count("PasswordHistory", "PasswordID = ?", id), Count("ResetTasks", "PasswordID = ? AND ResetStatus = 1", id),
-            Count("Auditing", "PasswordID = ? AND Activity = 'Password Reset Added to Queue'", id), Count("Auditing", "PasswordID = ? AND Activity = 'Password Reset Successful'", id),
+            Count("Auditing", "PasswordID = ? AND Activity = 'Password Reset Added to Queue'", id), Count("Auditing", "PasswordID = ? AND Activity = 'Password Reset Successful' AND HostID = (SELECT HostID FROM Passwords WHERE PasswordID = ?)", id, id),
             Count("Auditing", "PasswordID = ? AND Activity = 'Password Reset Removed from Queue'", id),
             Count("QueuedEmail", "PasswordID = ? AND Category = 'Password Updated' AND ToEmailAddress = 'alice@sample.local'", id), Count("ResetTasksQueue", "1 = 1")))
     End Sub

@@ -1,5 +1,5 @@
-' Rules the jobs rest on that need no database: password generation, encryption, HMAC and the
-' password strength score.
+' Rules the jobs rest on that need no database: password generation, encryption, HMAC, random
+' heartbeat times and the password strength score.
 Public Class RulesTests
 
     Private Shared Function NewService() As PasswordstateService.PasswordstateService
@@ -53,6 +53,14 @@ Public Class RulesTests
         Assert.NotEqual(hash, service.GenerateHMACHash("message2"))
         service.HMACKey = New Byte(63) {}
         Assert.NotEqual(hash, service.GenerateHMACHash("message"))
+    End Sub
+
+    <Fact>
+    Public Sub RandomHeartbeatTimesReadAsTheAccountHeartbeatMatchesThem()
+        Dim service = NewService()
+        For i As Integer = 1 To 100
+            Assert.Matches("^([01]\d|2[0-3]):[0-5]\d$", service.GenerateRandomHeartbeatTime(""))
+        Next
     End Sub
 
     <Fact>
