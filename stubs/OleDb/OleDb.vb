@@ -3,7 +3,8 @@
 ' service calls and run each command's T-SQL on SQLite (System.Data.SQLite) after TSql.vb has
 ' translated it. The connection string's Data Source names the SQLite file; a missing file is
 ' created from Schema.sql beside the exe. '?' placeholders bind by position whatever the
-' parameter's name; Nothing binds as NULL. A command may hold several statements: they run one by
+' parameter's name; one whose value is Nothing is refused, as SQL Server's provider refuses it (a
+' NULL is DBNull.Value). A command may hold several statements: they run one by
 ' one, DECLAREd @variables keep their values, and the first SELECT's rows are what the reader gives.
 
 Namespace Global.System.Data.OleDb
@@ -117,6 +118,7 @@ Namespace Global.System.Data.OleDb
             Dim cmd As New SQLiteCommand(text, connection.Sqlite)
             For Each name As String In TSql.ParameterNames(text)
                 Dim value As Object = If(name.StartsWith("@_p"), Parameters.Values(CInt(name.Substring(3)) - 1), vars(name))
+                If value Is Nothing AndAlso name.StartsWith("@_p") Then Throw New InvalidOperationException("Parameter ?_" & name.Substring(3) & " has no default value.")
                 cmd.Parameters.AddWithValue(name, TSql.ToSqlite(value))
             Next
             Return cmd

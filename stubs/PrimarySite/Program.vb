@@ -47,9 +47,9 @@ Module Program
     End Sub
 
     ' Audit fields come as text ("" for NULL, dates in the node's culture); a mail keeps its types:
-    ' NULL as {} and dates as UTC.
+    ' NULL as {} or null, and dates as UTC.
     Function Value(name As String, posted As Object) As Object
-        If TypeOf posted Is Dictionary(Of String, Object) OrElse "".Equals(posted) Then Return Nothing
+        If posted Is Nothing OrElse TypeOf posted Is Dictionary(Of String, Object) OrElse "".Equals(posted) Then Return DBNull.Value
         If TypeOf posted Is Date Then Return CDate(posted).ToLocalTime()
         If name.EndsWith("Date") AndAlso TypeOf posted Is String Then Return Date.Parse(CStr(posted))
         Return posted
