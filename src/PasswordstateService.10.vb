@@ -77,11 +77,11 @@ Partial Public Class PasswordstateService
         End If
         
         If PasswordListHasTemplate = True Then
-            ' If the configured template is missing, no list is inserted here. The default branch
-            ' below is also skipped, because PasswordListHasTemplate is already True, so
-            ' NewPasswordListID stays 0 for the steps that follow.
+            ' If the configured template is missing, no list is inserted here. PasswordListHasTemplate
+            ' is reset to False, so the default branch below creates the list instead.
             If PasswordListTemplates.Rows.Count = 0 Then
                 ' template no longer exists, so can't save template settings
+                PasswordListHasTemplate = False
             Else
                 ' Each template row inserts its own list. NewPasswordListID ends as the last row's
                 ' ID, and only that list gets the column settings, link, ACL entry and audit
@@ -98,6 +98,7 @@ Partial Public Class PasswordstateService
                     strSQL += "SELECT @@IDENTITY "
                     strSQL += "SET NOCOUNT OFF"
 
+                    cn = New OleDb.OleDbConnection("Provider=SQLOLEDB;" & strDBConnectionString)
                     cmd = New OleDb.OleDbCommand(strSQL, cn)
 
                     If PrivateList = True Then
@@ -151,15 +152,18 @@ Partial Public Class PasswordstateService
                     ' "\" places the new list at the root of the tree.
                     cmd.Parameters.AddWithValue("TreePath", "\")
 
-                    cn.Open()
-                    ' SET NOCOUNT ON suppresses the insert's row count, so ExecuteScalar returns
-                    ' the SELECT @@IDENTITY value. That value comes back as a decimal, so it goes
-                    ' through CLng before CInt. An identity above Int32.MaxValue throws
-                    ' OverflowException.
-                    NewPasswordListID = CInt(CLng(cmd.ExecuteScalar))
-                    cn.Close()
-                    cmd.Dispose()
-                    cn.Dispose()
+                    Try
+                        cn.Open()
+                        ' SET NOCOUNT ON suppresses the insert's row count, so ExecuteScalar returns
+                        ' the SELECT @@IDENTITY value. That value comes back as a decimal, so it goes
+                        ' through CLng before CInt. An identity above Int32.MaxValue throws
+                        ' OverflowException.
+                        NewPasswordListID = CInt(CLng(cmd.ExecuteScalar))
+                    Finally
+                        cn.Close()
+                        cmd.Dispose()
+                        cn.Dispose()
+                    End Try
 
                     Dim cn2 As New OleDb.OleDbConnection("Provider=SQLOLEDB;" & strDBConnectionString)
                     ' AuthorisedAPICalls and Guid depend on the identity value, so they can only
@@ -182,11 +186,14 @@ Partial Public Class PasswordstateService
                     cmd2.Parameters.AddWithValue("GUID", GenerateHMACHash(strGUID))
                     cmd2.Parameters.AddWithValue("PasswordListID", NewPasswordListID)
 
-                    cn2.Open()
-                    iRowsAffected = cmd2.ExecuteNonQuery()
-                    cn2.Close()
-                    cmd2.Dispose()
-                    cn2.Dispose()
+                    Try
+                        cn2.Open()
+                        iRowsAffected = cmd2.ExecuteNonQuery()
+                    Finally
+                        cn2.Close()
+                        cmd2.Dispose()
+                        cn2.Dispose()
+                    End Try
 
                 Next
 
