@@ -318,6 +318,7 @@ Partial Public Class PasswordstateService
 				oleDbConn2.Close()
 				oleDbCmd2.Dispose()
 				oleDbConn2.Dispose()
+				oleDbConn2 = New OleDbConnection("Provider=SQLOLEDB;" & strDBConnectionString)
 
 			End While
 		Else
