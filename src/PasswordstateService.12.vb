@@ -98,7 +98,7 @@ Partial Public Class PasswordstateService
 
             Dim dtTemp As DataTable = New DataTable
 
-            dtTemp = QueryPasswordListTemplateColumnSettings(PasswordListID)
+            dtTemp = QueryPasswordListColumnSettings(PasswordListID)
 
             If dtTemp.Rows.Count = 0 Then
                 ResetAllGenericFieldValues(PasswordListID)
