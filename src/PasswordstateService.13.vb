@@ -39,7 +39,7 @@ Partial Public Class PasswordstateService
         Dim strSQL As String = ""
         Dim strAuthenticationPassword As Object = Nothing
 
-        Dim conn As New System.Data.OleDb.OleDbConnection("Provider=SQLOLEDB;" + strDBConnectionString)
+        Using conn As New System.Data.OleDb.OleDbConnection("Provider=SQLOLEDB;" + strDBConnectionString)
         strSQL = "UPDATE [PasswordLists] SET AllowExport = ?, TimeBasedAccessRequired = ?, HandshakeApprovalRequired = ?, PrivatePasswordList = ?, PasswordStrengthPolicyID = ?, PasswordGeneratorID = ?, CodePage = ?, PreventPasswordReuse = ?, AuthenticationType = ?, "
         ' The ImageFileName marker and its parameter are added under the same test. An empty name
         ' leaves the stored image unchanged. ImageFileName must not be Nothing, because .ToString
@@ -97,6 +97,7 @@ Partial Public Class PasswordstateService
         conn.Close()
         Comm.Dispose()
         conn.Dispose()
+        End Using
 
     End Sub
 
@@ -404,13 +405,13 @@ Partial Public Class PasswordstateService
             End Using
 
             '  Loop through all the Password Lists under the folder that we've added permissions to, and we'll put the permissions across to every password list
-            Dim conn2 As New System.Data.OleDb.OleDbConnection("Provider=SQLOLEDB;" + strDBConnectionString)
+            Using conn2 As New System.Data.OleDb.OleDbConnection("Provider=SQLOLEDB;" + strDBConnectionString)
             ' A second connection is used because the reader stays open on it while
             ' SynchronizeFolderAccessPermissions opens its own connections.
             conn2.Open()
 
-            ' The anchor row is the given list. Each recursive step adds the TreeViewState row
-            ' whose PasswordListID equals the previous row's ParentListID. The rows kept are
+            ' The anchor row is the given list. Each recursive step adds the TreeViewState rows
+            ' whose ParentListID equals the previous row's PasswordListID. The rows kept are
             ' folders whose ManualFolderPermissions and PropagatePermissions are both 0 or both 1.
             ' The starting list qualifies when it meets that filter. DISTINCT removes repeats. The
             ' leading semicolon keeps the WITH from being read as part of a preceding statement.
@@ -419,7 +420,7 @@ Partial Public Class PasswordstateService
                     "( " & _
                     "SELECT TreeViewState.PasswordListID, TreeViewState.ParentListID, PasswordLists.PasswordList, PasswordLists.Folder, PasswordLists.ManualFolderPermissions, PasswordLists.PropagatePermissions FROM [TreeViewState] INNER JOIN [PasswordLists] ON PasswordLists.PasswordListID = TreeViewState.PasswordListID WHERE (TreeViewState.PasswordListID = ?) " & _
                     "UNION ALL " & _
-                    "SELECT a.PasswordListID, a.ParentListID, PasswordLists.PasswordList, PasswordLists.Folder, PasswordLists.ManualFolderPermissions, PasswordLists.PropagatePermissions FROM [TreeViewState] AS a INNER JOIN [cteTreeViewState] AS T ON a.PasswordListID = T.ParentListID INNER JOIN [PasswordLists] ON PasswordLists.PasswordListID = a.PasswordListID " & _
+                    "SELECT a.PasswordListID, a.ParentListID, PasswordLists.PasswordList, PasswordLists.Folder, PasswordLists.ManualFolderPermissions, PasswordLists.PropagatePermissions FROM [TreeViewState] AS a INNER JOIN [cteTreeViewState] AS T ON a.ParentListID = T.PasswordListID INNER JOIN [PasswordLists] ON PasswordLists.PasswordListID = a.PasswordListID " & _
                     ") " & _
                     "SELECT DISTINCT PasswordListID, ParentListID, PasswordList FROM [cteTreeViewState] " & _
                     "WHERE (Folder = 1) AND ((ManualFolderPermissions = 0 AND PropagatePermissions = 0) Or (ManualFolderPermissions = 1 AND PropagatePermissions = 1)) " & _
@@ -428,7 +429,7 @@ Partial Public Class PasswordstateService
             ' A timeout of 0 lets the command run with no time limit.
             cmd.CommandTimeout = 0
             cmd.Parameters.AddWithValue("PasswordListID", PasswordListID)
-            Dim reader As OleDbDataReader = cmd.ExecuteReader()
+            Using reader As OleDbDataReader = cmd.ExecuteReader()
             If reader.HasRows Then
                 Do While reader.Read
                     ' The same permissions table is passed for every row.
@@ -437,8 +438,10 @@ Partial Public Class PasswordstateService
 
             End If
             reader.Dispose()
+            End Using
             cmd.Dispose()
             conn2.Dispose()
+            End Using
 
 
             FolderPermissionsDataTable.Dispose()
@@ -512,7 +515,7 @@ Partial Public Class PasswordstateService
                 If PermissionsExist = "False" Then
 
                     ' We need to add the permissions
-                    Dim conn2 As New System.Data.OleDb.OleDbConnection("Provider=SQLOLEDB;" + strDBConnectionString)
+                    Using conn2 As New System.Data.OleDb.OleDbConnection("Provider=SQLOLEDB;" + strDBConnectionString)
 
                     strSQL = "INSERT INTO [PasswordListsACL] (Permissions, MobileAccess, SecurityGroupID, UserID, PasswordListID, GUID) "
                     strSQL = strSQL + "VALUES (?, ?, ?, ?, ?, ?)"
@@ -547,6 +550,7 @@ Partial Public Class PasswordstateService
 
                     cmd.Dispose()
                     conn2.Dispose()
+                    End Using
 
                 End If
             Next
