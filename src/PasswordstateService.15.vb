@@ -70,8 +70,10 @@ Partial Public Class PasswordstateService
 
                             ' One email goes out per matching template row. With no "Excessive
                             ' Activity Report" template, nothing is sent for this user.
+                            Using conn_ As OleDbConnection = New OleDbConnection("Provider=SQLOLEDB;" & strDBConnectionString)
+                            conn_.Open()
                             SQL = "SELECT * From EmailTemplates WHERE Category = ?"
-                            Dim cmd_ As OleDbCommand = New OleDbCommand(SQL, conn)
+                            Dim cmd_ As OleDbCommand = New OleDbCommand(SQL, conn_)
                             cmd_.Parameters.AddWithValue("@Category", "Excessive Activity Report")
                             Dim dr_ As OleDbDataReader = cmd_.ExecuteReader
                             If dr_.HasRows Then
@@ -260,6 +262,7 @@ Partial Public Class PasswordstateService
 
                             dr_.Dispose()
                             cmd_.Dispose()
+                            End Using
                         End If
                     End While
                 End If
