@@ -292,6 +292,8 @@ Partial Public Class PasswordstateService
                         ' Only add if we haven't already got this password ID in our table
                         If boolRowExists = False Then
 
+                            ' For now we don't want to add any "Granted" via Groups
+                            If SQLDataReader("Permissions") <> "G" Then 'Permissions of "G" == Granted
                             TreePath = ""
                             If SQLDataReader("TreePath").ToString = "\" Then
                                 TreePath = SQLDataReader("TreePath").ToString & SQLDataReader("PasswordList").ToString
@@ -300,6 +302,7 @@ Partial Public Class PasswordstateService
                             End If
 
                             dtExpiringPasswords.Rows.Add(SQLDataReader("PasswordListID"), TreePath, SQLDataReader("PasswordID"), SQLDataReader("Title").ToString, SQLDataReader("Description").ToString, SQLDataReader("ExpiryDate"), SQLDataReader("UserID"), SQLDataReader("Permissions"))
+                            End If
                         End If
 
                         dtExpiringPasswords.AcceptChanges()
