@@ -347,9 +347,9 @@ Partial Public Class PasswordstateService
                          "FROM [EmailNotificationGroupsACL] " & _
                          "LEFT OUTER JOIN [SecurityGroupsMembership] ON EmailNotificationGroupsACL.SecurityGroupID = SecurityGroupsMembership.SecurityGroupID " & _
                          "LEFT OUTER JOIN [SecurityGroups] ON SecurityGroups.SecurityGroupID = SecurityGroupsMembership.SecurityGroupID " & _
-                         "WHERE (EmailNotificationGroupsACL.UserID = ?) OR (SecurityGroupsMembership.UserID = ?)"
+                         "WHERE ((EmailNotificationGroupsACL.UserID = ?) OR (SecurityGroupsMembership.UserID = ?))"
                 If Category <> "" Then
-                    strSQL += " AND (BlockedEmailNotificationGroups.Category = ?)"
+                    strSQL += " AND (EmailNotificationGroupsACL.EmailNotificationGroupID IN (SELECT BlockedEmailNotificationGroups.EmailNotificationGroupID FROM [BlockedEmailNotificationGroups] WHERE (BlockedEmailNotificationGroups.Category = ?)))"
                 End If
 
                 Dim dbCommand As New OleDbCommand(strSQL, cnSQL)
