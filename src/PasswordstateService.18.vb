@@ -67,9 +67,8 @@ Partial Public Class PasswordstateService
         Dim PasswordID As Object = Nothing
 
         Dim thisHostEntry As IPHostEntry = Dns.GetHostEntry(Dns.GetHostName())
-        ' This runs before the Try, so a host with no IPv4 address raises an error to the caller
-        ' instead of being logged here.
-        Dim IPAddress As String = thisHostEntry.AddressList.FirstOrDefault(Function(ip) ip.AddressFamily = AddressFamily.InterNetwork).ToString
+        ' This runs before the Try. A host with no IPv4 address gives an empty IP address.
+        Dim IPAddress As String = If(thisHostEntry.AddressList.FirstOrDefault(Function(ip) ip.AddressFamily = AddressFamily.InterNetwork)?.ToString, "")
 
         Try
             Using conn As New OleDbConnection("Provider=SQLOLEDB;" & strDBConnectionString)
@@ -112,7 +111,7 @@ Partial Public Class PasswordstateService
                 cmd2.Parameters.AddWithValue("Platform", 3)
 
                 If HostID = "" Then
-                    cmd2.Parameters.AddWithValue("HostID", Nothing)
+                    cmd2.Parameters.AddWithValue("HostID", DBNull.Value)
                 Else
                     cmd2.Parameters.AddWithValue("HostID", HostID)
                 End If
@@ -229,10 +228,10 @@ Partial Public Class PasswordstateService
         Dim i As Integer = 0
         Dim strToEmailAddress As String = ""
 
-        Try
-            ' One Try wraps the whole loop, so an error on any row stops the rows after it.
-            ' strToEmailAddress then still names the row that failed.
-            For Each row As DataRow In QueuedEmails.Rows
+        ' Each row has its own Try, so an error on one row is logged and the next row is tried.
+        ' strToEmailAddress then still names the row that failed.
+        For Each row As DataRow In QueuedEmails.Rows
+            Try
                 Dim smtpClient = New SmtpClient()
                 ' The timeout is in milliseconds: 300000 is five minutes per send.
                 smtpClient.Timeout = 300000
@@ -376,20 +375,24 @@ Partial Public Class PasswordstateService
                 AddAuditing("Email Sent", strMailItems, 0, 0, "")
 
                 ' A new SmtpClient is created and disposed for every row.
-                smtpClient.Send(msg)
-                smtpClient.Dispose()
+                Try
+                    smtpClient.Send(msg)
+                Finally
+                    msg.Dispose()
+                    smtpClient.Dispose()
+                End Try
                 smtpClient = Nothing
                 i = i + 1
-            Next
-        Catch ex As Exception
-            ' This matches on the server's message text, which is the only way this distinguishes
-            ' a missing mailbox.
-            If ex.Message.ToString.ToLower.Contains("mailbox unavailable") Then
-                EventLog.WriteEntry("An error has occurred executing the call 'SendEmail'. It appears the mailbox " & strToEmailAddress & " is unavailable, or no longer exists.", EventLogEntryType.Error)
-            Else
-                EventLog.WriteEntry("An error has occurred executing the call 'SendEmail' - " & ex.Message & "&stacktrace=" & ex.StackTrace & ", To Email Address was: " & strToEmailAddress, EventLogEntryType.Error)
-            End If
-        End Try
+            Catch ex As Exception
+                ' This matches on the server's message text, which is the only way this distinguishes
+                ' a missing mailbox.
+                If ex.Message.ToString.ToLower.Contains("mailbox unavailable") Then
+                    EventLog.WriteEntry("An error has occurred executing the call 'SendEmail'. It appears the mailbox " & strToEmailAddress & " is unavailable, or no longer exists.", EventLogEntryType.Error)
+                Else
+                    EventLog.WriteEntry("An error has occurred executing the call 'SendEmail' - " & ex.Message & "&stacktrace=" & ex.StackTrace & ", To Email Address was: " & strToEmailAddress, EventLogEntryType.Error)
+                End If
+            End Try
+        Next
 
     End Sub
 
