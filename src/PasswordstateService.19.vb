@@ -31,9 +31,9 @@ Partial Public Class PasswordstateService
         Dim strTreePath As String
         Dim intCount As Integer = 0
      
-        Try
-            'Loop through all our queued email so we can send them individually as they have access to different passwords, but through a Generic Mailbox
-            For Each row As DataRow In QueuedEmails.Rows
+        'Loop through all our queued email so we can send them individually as they have access to different passwords, but through a Generic Mailbox
+        For Each row As DataRow In QueuedEmails.Rows
+            Try
 
                 ' Send email notification
                 Dim smtpClient As New SmtpClient()
@@ -153,13 +153,15 @@ Partial Public Class PasswordstateService
 
                 strBulkFromAddress = strMB_SMTPAddress
 
-                ' GenericMailboxes is a semicolon-separated list. An empty or malformed entry,
-                ' such as one left by a trailing ";", makes MailAddress throw. Because the Try
-                ' wraps the whole loop, that stops sending for this row and all remaining rows.
+                ' GenericMailboxes is a semicolon-separated list. Empty entries, such as one left
+                ' by a trailing ";", are skipped. A malformed entry makes MailAddress throw, and the
+                ' error is logged: this row's copy is not sent, and the next row is tried.
                 Dim mailboxList() As String = row.Item("GenericMailboxes").ToString().Split(";")
 
                 For Each mailbox In mailboxList
-                    Message.To.Add(New MailAddress(mailbox))
+                    If mailbox.Trim() <> "" Then
+                        Message.To.Add(New MailAddress(mailbox.Trim()))
+                    End If
                 Next
 
                 Message.From = New MailAddress(strBulkFromAddress)
@@ -172,10 +174,10 @@ Partial Public Class PasswordstateService
 
                 intCount = intCount + 1
 
-            Next
-        Catch ex As Exception
-            EventLog.WriteEntry("An error has occurred executing the call 'SendGenericMailboxEmails' - " & ex.Message & "&stacktrace=" & ex.StackTrace, EventLogEntryType.Error)
-        End Try
+            Catch ex As Exception
+                EventLog.WriteEntry("An error has occurred executing the call 'SendGenericMailboxEmails' - " & ex.Message & "&stacktrace=" & ex.StackTrace, EventLogEntryType.Error)
+            End Try
+        Next
     End Sub
     
     ''' <summary>
