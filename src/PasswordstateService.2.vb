@@ -316,7 +316,9 @@ Partial Public Class PasswordstateService
                         Dim newWebConfig As New XmlDocument
                         newWebConfig.LoadXml(appStringsSection.SectionInformation.GetRawXml())
                         xnodePassiveNode = newWebConfig.DocumentElement.SelectSingleNode("/appSettings/add[@key=""PassiveNode""]")
-                        PassiveNode = xnodePassiveNode.Attributes.GetNamedItem("value").Value.ToString.ToLower
+                        If Not xnodePassiveNode Is Nothing Then
+                            PassiveNode = xnodePassiveNode.Attributes.GetNamedItem("value").Value.ToString.ToLower
+                        End If
 
                         ' This will also get the EnableADSync appSetting
                         Dim EnableADSyncNode As XmlNode = newWebConfig.DocumentElement.SelectSingleNode("/appSettings/add[@key=""EnableADSync""]")
