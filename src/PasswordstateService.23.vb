@@ -21,7 +21,7 @@ Partial Public Class PasswordstateService
             SQL = "UPDATE [Reports] SET ExecuteReportAt = ? WHERE ReportID = ?"
 
             Dim objECommand As New System.Data.OleDb.OleDbCommand(SQL, objConnection)
-            objECommand.Parameters.AddWithValue("ExecuteReportAt", Nothing)
+            objECommand.Parameters.AddWithValue("ExecuteReportAt", DBNull.Value)
             objECommand.Parameters.AddWithValue("ReportID", ReportID)
             objConnection.Open()
             intRecordsAffected = objECommand.ExecuteNonQuery()
@@ -84,7 +84,7 @@ Partial Public Class PasswordstateService
     ''' Returns "SecurityAdmins:Allowed", for example "True:False". The first part is False only
     ''' when the user has no SecurityAdmins row, either direct or through a security group. The
     ''' second part says whether the report type may be run. If an exception occurs, it is logged
-    ''' and the initial "True:True" is returned.
+    ''' and the report type is denied.
     ''' </summary>
     Public Function CheckSecurityAdminRole(ByVal ReportType As String, ByVal UserID As String) As String
         Dim Error_Message As String = "True"
@@ -147,6 +147,7 @@ Partial Public Class PasswordstateService
             End Using
         Catch ex As Exception
             EventLog.WriteEntry("An error has occurred executing the call 'HasSecurityAdminRole' - " & ex.Message & "&stacktrace=" & ex.StackTrace, EventLogEntryType.Error)
+            Error_Message = "False"
         End Try
 
         Return Security_Admins & ":" & Error_Message
@@ -157,7 +158,7 @@ Partial Public Class PasswordstateService
         Try
             'Send Email Code
             If Not strMailServer = "" Then
-                Dim smtpClient As New Mail.SmtpClient()
+                Using smtpClient As New Mail.SmtpClient()
                 ' The timeout is in milliseconds, so 300000 is five minutes.
                 smtpClient.Timeout = 300000
                 smtpClient.Host = strMailServer
@@ -178,7 +179,7 @@ Partial Public Class PasswordstateService
                 smtpClient.DeliveryMethod = SmtpDeliveryMethod.Network
 
                 ' create HTML email structure.
-                Dim mailMSG As New Mail.MailMessage()
+                Using mailMSG As New Mail.MailMessage()
                 Dim mailBody As String = ""
 
                 mailBody = "<html><body><span style=""font-size: 10pt; font-family: verdana;"">Hi " & ToFirstName & ",<br /><br />"
@@ -215,8 +216,8 @@ Partial Public Class PasswordstateService
 
                 'send the message
                 smtpClient.Send(mailMSG)
-                mailMSG.Dispose()
-                smtpClient.Dispose()
+                End Using
+                End Using
             End If
         Catch ex As Exception
             ' Send failures are logged and not rethrown, so the caller cannot tell whether the
@@ -249,6 +250,7 @@ Partial Public Class PasswordstateService
                     Dim attachment As New Mail.Attachment(stream, contentType)
 
                     Dim smtpClient As New Mail.SmtpClient()
+                    Try
                     smtpClient.Timeout = 300000
                     smtpClient.Host = strMailServer
                     smtpClient.Port = strMailServerPort
@@ -268,7 +270,7 @@ Partial Public Class PasswordstateService
                     smtpClient.DeliveryMethod = SmtpDeliveryMethod.Network
 
                     ' create CSV email structure.
-                    Dim mailMSG As New Mail.MailMessage()
+                    Using mailMSG As New Mail.MailMessage()
                     Dim mailBody As String = ""
 
                     mailBody = "<span style=""font-size: 10pt; font-family: verdana;"">Hi " & ToFirstName & ",<br /><br />"
@@ -298,6 +300,10 @@ Partial Public Class PasswordstateService
                     smtpClient.Send(mailMSG)
                     data = Nothing
                     contentType = Nothing
+                    End Using
+                    Finally
+                        smtpClient.Dispose()
+                    End Try
                     smtpClient = Nothing
                 End Using
             End If
@@ -356,7 +362,7 @@ Partial Public Class PasswordstateService
 
     Public Function CleanCSVString(ByVal input As String) As String
         ' Exported fields that use double words, need to be trimmed of carriage returns in the middle of the field
-        Dim CSVField As String = """" & input.Replace("""", """""").Replace(vbCrLf, " ").Replace(vbCr, " ").Replace(vbLf, "") & """"
+        Dim CSVField As String = """" & input.Replace("""", """""").Replace(vbCrLf, " ").Replace(vbCr, " ").Replace(vbLf, " ") & """"
         Return CSVField
     End Function
 

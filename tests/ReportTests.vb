@@ -84,7 +84,7 @@ Public Class ReportTests
         Dim nl As String = Environment.NewLine
         Assert.Equal("""Name"",""Count"",""Note """"n""""""" & nl &
                      "=""007"",""3"",""a,b""" & nl &
-                     "=""say """"hi"""""","""",=""line1 line2""" & nl,
+                     "=""say """"hi"""""","""",=""line1 line2 """ & nl,
                      New PasswordstateService.PasswordstateService().DataTableToCSV(table))
     End Sub
 
