@@ -48,8 +48,9 @@ Partial Public Class PasswordstateService
                         ' Always call Read before accessing data.
                         While reader8.Read()
 
-                            ' Codes 0–4 map to platform names. Any other value adds no new
-                            ' name for that row.
+                            ' Codes 0–4 map to platform names. Any other value leaves the
+                            ' name empty for that row.
+                            strPlatform = ""
                             Select Case reader8("Platform")
                                 Case "0"
                                     strPlatform = "Web"
@@ -110,6 +111,7 @@ Partial Public Class PasswordstateService
                         ' Always call Read before accessing data.
                         While reader13.Read()
 
+                            strPlatform = ""
                             Select Case reader13("Platform")
                                 Case "0"
                                     strPlatform = "Web"
