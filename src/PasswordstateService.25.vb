@@ -462,7 +462,7 @@ Partial Public Class PasswordstateService
                         End If
 
                         ' The 1900-01-01 sentinel and an empty value both display as "---".
-                        If reader("ADSyncTime") = "1900-01-01 00:00:00" Or reader("ADSyncTime").ToString() = "" Then
+                        If reader("ADSyncTime").ToString() = "" OrElse reader("ADSyncTime") = "1900-01-01 00:00:00" Then
                             ADSyncTime = "---"
                         Else
                             ADSyncTime = reader("ADSyncTime").ToString()
