@@ -406,7 +406,7 @@ Partial Public Class PasswordstateService
 
     Public Shared Function GenerateKey(ByVal KeySize As Integer) As Byte()
         Using rng As New RNGCryptoServiceProvider()
-            Dim bytKey(KeySize) As Byte
+            Dim bytKey(KeySize - 1) As Byte
             rng.GetBytes(bytKey)
             Return bytKey
         End Using
