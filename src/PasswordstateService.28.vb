@@ -52,19 +52,12 @@ Partial Public Class PasswordstateService
                 oRandomArray(y) = y
             Next
 
-            Dim baRandomBuffer As Byte() = New Byte(3) {}
-
             Dim gen As New RNGCryptoServiceProvider()
-            gen.GetBytes(baRandomBuffer)
-
-            Dim rndSeed As Integer = ((CType(baRandomBuffer(0), Integer) And &H7F) << 24 Or CInt(baRandomBuffer(1)) << 16 Or CInt(baRandomBuffer(2)) << 8 Or baRandomBuffer(3))
-
-            Dim rand As New Random(rndSeed)
 
             Dim oResult As Char()
 
             If minLength < maxLength Then
-                oResult = New Char(rand.[Next](minLength - 1, maxLength)) {}
+                oResult = New Char(CryptoNext(gen, minLength - 1, maxLength)) {}
             Else
                 oResult = New Char(minLength - 1) {}
             End If
@@ -80,7 +73,7 @@ Partial Public Class PasswordstateService
                 If nRandomSeedA = 0 Then
                     nPos = 0
                 Else
-                    nPos = rand.[Next](0, nRandomSeedA)
+                    nPos = CryptoNext(gen, 0, nRandomSeedA)
                 End If
 
                 nIdx = oRandomArray(nPos)
@@ -88,7 +81,7 @@ Partial Public Class PasswordstateService
                 If nRetryCount = 0 Then
                     nRandomSeedB = 0
                 Else
-                    nRandomSeedB = rand.[Next](0, nRetryCount + 1)
+                    nRandomSeedB = CryptoNext(gen, 0, nRetryCount + 1)
                 End If
 
                 oResult(nLoop) = oPasswordChars(nIdx)(nRandomSeedB)
@@ -230,14 +223,7 @@ Partial Public Class PasswordstateService
             oRandomArray(y) = y
         Next
 
-        Dim baRandomBuffer As Byte() = New Byte(3) {}
-
         Dim gen As New RNGCryptoServiceProvider()
-        gen.GetBytes(baRandomBuffer)
-
-        Dim rndSeed As Integer = ((CType(baRandomBuffer(0), Integer) And &H7F) << 24 Or CInt(baRandomBuffer(1)) << 16 Or CInt(baRandomBuffer(2)) << 8 Or baRandomBuffer(3))
-
-        Dim rand As New Random(rndSeed)
 
         Dim oResult As Char()
 
@@ -254,7 +240,7 @@ Partial Public Class PasswordstateService
             If nRandomSeedA = 0 Then
                 nPos = 0
             Else
-                nPos = rand.[Next](0, nRandomSeedA)
+                nPos = CryptoNext(gen, 0, nRandomSeedA)
             End If
 
             nIdx = oRandomArray(nPos)
@@ -262,7 +248,7 @@ Partial Public Class PasswordstateService
             If nRetryCount = 0 Then
                 nRandomSeedB = 0
             Else
-                nRandomSeedB = rand.[Next](0, nRetryCount + 1)
+                nRandomSeedB = CryptoNext(gen, 0, nRetryCount + 1)
             End If
 
             oResult(nLoop) = oPasswordChars(nIdx)(nRandomSeedB)
@@ -548,6 +534,20 @@ Partial Public Class PasswordstateService
 
         End Using
     End Sub
+
+    Private Shared Function CryptoNext(gen As RandomNumberGenerator, minValue As Integer, maxValue As Integer) As Integer
+        If maxValue <= minValue Then Return minValue
+        Dim range As Long = CLng(maxValue) - CLng(minValue)
+        Dim total As Long = 4294967296L
+        Dim limit As Long = total - (total Mod range)
+        Dim buffer As Byte() = New Byte(3) {}
+        Dim value As Long
+        Do
+            gen.GetBytes(buffer)
+            value = CLng(BitConverter.ToUInt32(buffer, 0))
+        Loop While value >= limit
+        Return CInt(CLng(minValue) + (value Mod range))
+    End Function
 
     Private Shared Function EscapePowerShellLiteral(value As String) As String
         If value Is Nothing Then Return ""
