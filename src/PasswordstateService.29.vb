@@ -108,7 +108,7 @@ Partial Public Class PasswordstateService
             Try
                 ' *** We want to only loop until the Success status of the ping
                 If boolStatus = False Then
-                    Dim ToSend As New System.Net.NetworkInformation.Ping
+                    Using ToSend As New System.Net.NetworkInformation.Ping
                     Dim PingOptions As New PingOptions(255, False)
                     ' A VB array bound is the upper index, so the buffer holds PingPacketSize + 1
                     ' bytes. For example, a value of 32 sends 33 bytes.
@@ -129,6 +129,7 @@ Partial Public Class PasswordstateService
                     Else
                         boolStatus = False
                     End If
+                    End Using
 
                 End If
             Catch ex As Exception
@@ -149,7 +150,7 @@ Partial Public Class PasswordstateService
         'so Using the BeginConnect / AsyncWaitHandle approach
 
         Try
-            Dim client As New System.Net.Sockets.TcpClient()
+            Using client As New System.Net.Sockets.TcpClient()
             ' A non-numeric or empty port makes CType throw, and the Catch below turns that into
             ' False.
             Dim result As IAsyncResult = client.BeginConnect(HostName, CType(RemoteConnectionPort, Integer), Nothing, Nothing)
@@ -163,6 +164,7 @@ Partial Public Class PasswordstateService
                 client.EndConnect(result)
                 boolStatus = True
             End If
+            End Using
 
         Catch ex As Exception
             boolStatus = False
