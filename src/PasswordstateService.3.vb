@@ -41,7 +41,8 @@ Partial Public Class PasswordstateService
 			' 10000 ms is a 10 second limit on the whole request.
 			request.Timeout = 10000
 
-			Dim reader As New Xml.XmlTextReader(request.GetResponse().GetResponseStream)
+			Using response As Net.WebResponse = request.GetResponse()
+			Using reader As New Xml.XmlTextReader(response.GetResponseStream)
 			Dim xmlResponseDocument As New Xml.XmlDocument
 			xmlResponseDocument.Load(reader)
 
@@ -56,6 +57,8 @@ Partial Public Class PasswordstateService
 			xmlResponseDocument = Nothing
 			reader.Dispose()
 			root = Nothing
+			End Using
+			End Using
 		Catch ex As Exception
 			EventLog.WriteEntry("An error has occurred executing the call 'PrimaryInstanceAvailable' - " + ex.Message, EventLogEntryType.Error)
 			Return strResponse
@@ -85,6 +88,7 @@ Partial Public Class PasswordstateService
 			dtAuditing.Columns.Add("PasswordID")
 			dtAuditing.Columns.Add("Platform")
 			dtAuditing.Columns.Add("HostID")
+			dtAuditing.Columns.Add("QueueRowID")
 
 			' Connecting to SQLite DB and adding queued auditing records to datatable
 			Using SQLConnection_SQLite As SQLiteConnection = New SQLiteConnection("data source=" + PasswordstatePath + "\App_Data\HighAvailability.db")
@@ -94,30 +98,16 @@ Partial Public Class PasswordstateService
 				Dim reader As SQLiteDataReader
 
 				cmd = New SQLiteCommand(SQLConnection_SQLite)
-				cmd.CommandText = "SELECT * from [Auditing]"
+				cmd.CommandText = "SELECT rowid AS QueueRowID, * from [Auditing]"
 				reader = cmd.ExecuteReader()
 
 				While reader.Read()
 					' Every value is converted to a string here, so the API receives all audit
 					' fields as JSON strings, including IDs and dates.
-					dtAuditing.Rows.Add(New Object() {reader.Item("AuditDate").ToString(), reader.Item("UserID").ToString(), reader.Item("FirstName").ToString(), reader.Item("Surname").ToString(), reader.Item("Activity").ToString(), reader.Item("Description").ToString(), reader.Item("IPAddress").ToString(), reader.Item("PasswordListID").ToString(), reader.Item("PasswordID").ToString(), reader.Item("Platform").ToString(), reader.Item("HostID").ToString()})
+					dtAuditing.Rows.Add(New Object() {reader.Item("AuditDate").ToString(), reader.Item("UserID").ToString(), reader.Item("FirstName").ToString(), reader.Item("Surname").ToString(), reader.Item("Activity").ToString(), reader.Item("Description").ToString(), reader.Item("IPAddress").ToString(), reader.Item("PasswordListID").ToString(), reader.Item("PasswordID").ToString(), reader.Item("Platform").ToString(), reader.Item("HostID").ToString(), reader.Item("QueueRowID").ToString()})
 				End While
 
 				reader.Close()
-			End Using
-
-			Using SDFConnection As SQLiteConnection = New SQLiteConnection("data source=" + PasswordstatePath + "\App_Data\HighAvailability.db")
-
-				Dim intQueueID As Integer = 0
-
-				' Every queued audit row is removed before the first POST is sent. If a POST
-				' throws, the catch block logs it, the remaining rows in dtAuditing are dropped,
-				' and they are not written back to the queue.
-				strSQLCommand = "DELETE FROM [Auditing]"
-				Dim SDFCmd As SQLiteCommand = New SQLiteCommand(strSQLCommand, SDFConnection)
-				SDFConnection.Open()
-				SDFCmd.ExecuteNonQuery()
-				SDFCmd.Dispose()
 			End Using
 
 			If dtAuditing.Rows.Count > 0 Then
@@ -149,6 +139,21 @@ Partial Public Class PasswordstateService
 
 					Using sr = New StreamReader(response.GetResponseStream())
 						Dim val = sr.ReadToEnd()
+					End Using
+
+					Using SDFConnection As SQLiteConnection = New SQLiteConnection("data source=" + PasswordstatePath + "\App_Data\HighAvailability.db")
+
+						Dim intQueueID As Integer = 0
+
+						' A queued audit row is removed only after its POST has been sent. If a POST
+						' throws, the catch block logs it, and that row and the rest stay in the
+						' queue for the next run.
+						strSQLCommand = "DELETE FROM [Auditing] WHERE rowid = @QueueRowID"
+						Dim SDFCmd As SQLiteCommand = New SQLiteCommand(strSQLCommand, SDFConnection)
+						SDFCmd.Parameters.AddWithValue("@QueueRowID", Convert.ToInt64(drAuditing.Item("QueueRowID")))
+						SDFConnection.Open()
+						SDFCmd.ExecuteNonQuery()
+						SDFCmd.Dispose()
 					End Using
 				Next
 			End If
@@ -184,6 +189,7 @@ Partial Public Class PasswordstateService
 			dtQueuedEmail.Columns.Add("PasswordListID")
 			dtQueuedEmail.Columns.Add("PasswordID")
 			dtQueuedEmail.Columns.Add("ToUserID")
+			dtQueuedEmail.Columns.Add("QueueRowID")
 
 			' Connecting to SQLite DB and adding queued emails to datatable
 			Using SQLConnection_SQLite As SQLiteConnection = New SQLiteConnection("data source=" + PasswordstatePath + "\App_Data\HighAvailability.db")
@@ -193,29 +199,16 @@ Partial Public Class PasswordstateService
 				Dim reader As SQLiteDataReader
 
 				CmdQueuedEmails = New SQLiteCommand(SQLConnection_SQLite)
-				CmdQueuedEmails.CommandText = "SELECT * from [QueuedEmail]"
+				CmdQueuedEmails.CommandText = "SELECT rowid AS QueueRowID, * from [QueuedEmail]"
 				reader = CmdQueuedEmails.ExecuteReader()
 
 				While reader.Read()
 					' Unlike the audit rows, these values keep their reader types, so numbers,
 					' dates and DBNull reach the serializer as they are.
-					dtQueuedEmail.Rows.Add(New Object() {reader.Item("Category"), reader.Item("ToEmailAddress"), reader.Item("ToFirstName"), reader.Item("PasswordList"), reader.Item("PasswordTitle"), reader.Item("PermissionType"), reader.Item("AccessExpiresAt"), reader.Item("AccessExpiresOnPasswordChange"), reader.Item("AdditionalBodyText"), reader.Item("FromFirstName"), reader.Item("FromSurname"), reader.Item("EmailDate"), reader.Item("PasswordListID"), reader.Item("PasswordID"), reader.Item("ToUserID")})
+					dtQueuedEmail.Rows.Add(New Object() {reader.Item("Category"), reader.Item("ToEmailAddress"), reader.Item("ToFirstName"), reader.Item("PasswordList"), reader.Item("PasswordTitle"), reader.Item("PermissionType"), reader.Item("AccessExpiresAt"), reader.Item("AccessExpiresOnPasswordChange"), reader.Item("AdditionalBodyText"), reader.Item("FromFirstName"), reader.Item("FromSurname"), reader.Item("EmailDate"), reader.Item("PasswordListID"), reader.Item("PasswordID"), reader.Item("ToUserID"), reader.Item("QueueRowID")})
 				End While
 
 				reader.Close()
-			End Using
-
-			Using SDFConnection As SQLiteConnection = New SQLiteConnection("data source=" + PasswordstatePath + "\App_Data\HighAvailability.db")
-
-				Dim intQueueID As Integer = 0
-
-				' As with auditing, the queue is emptied before any email is posted. A failed POST
-				' ends the loop, and the rest of the emails are not sent or requeued.
-				strSQLCommand = "DELETE FROM [QueuedEmail]"
-				Dim SDFCmd As SQLiteCommand = New SQLiteCommand(strSQLCommand, SDFConnection)
-				SDFConnection.Open()
-				SDFCmd.ExecuteNonQuery()
-				SDFCmd.Dispose()
 			End Using
 
 			If dtQueuedEmail.Rows.Count > 0 Then
@@ -253,6 +246,20 @@ Partial Public Class PasswordstateService
 
 					Using sr = New StreamReader(response.GetResponseStream())
 						Dim val = sr.ReadToEnd()
+					End Using
+
+					Using SDFConnection As SQLiteConnection = New SQLiteConnection("data source=" + PasswordstatePath + "\App_Data\HighAvailability.db")
+
+						Dim intQueueID As Integer = 0
+
+						' As with auditing, an email is removed from the queue only after it has been
+						' posted. A failed POST ends the loop, and the unsent emails stay queued.
+						strSQLCommand = "DELETE FROM [QueuedEmail] WHERE rowid = @QueueRowID"
+						Dim SDFCmd As SQLiteCommand = New SQLiteCommand(strSQLCommand, SDFConnection)
+						SDFCmd.Parameters.AddWithValue("@QueueRowID", Convert.ToInt64(drEmail.Item("QueueRowID")))
+						SDFConnection.Open()
+						SDFCmd.ExecuteNonQuery()
+						SDFCmd.Dispose()
 					End Using
 				Next
 			End If
@@ -333,6 +340,7 @@ Partial Public Class PasswordstateService
 
 							CheckBuild = New WindowsIdentity(logonSuccessfull)
 							CheckContext = CheckBuild.Impersonate()
+							Try
 
 							' VB does not escape backslashes, so these paths contain doubled
 							' separators, which Windows path handling treats as one. ImageFileName
@@ -376,8 +384,10 @@ Partial Public Class PasswordstateService
 									End If
 								End If
 							End If
+							Finally
+								CheckContext.Undo()
+							End Try
 						End If
-						CheckContext.Undo()
 
 					End While
 				End If
@@ -398,6 +408,7 @@ Partial Public Class PasswordstateService
 
 							CheckBuild = New WindowsIdentity(logonSuccessfull)
 							CheckContext = CheckBuild.Impersonate()
+							Try
 
 							' The custom logo and dialog logo are written only for a non-mobile
 							' installation. Emptiness is checked on the file name, not on the
@@ -455,10 +466,12 @@ Partial Public Class PasswordstateService
 									End If
 								End If
 							End If
+							Finally
+								CheckContext.Undo()
+								CheckBuild.Dispose()
+								CheckBuild = Nothing
+							End Try
 						End If
-						CheckContext.Undo()
-						CheckBuild.Dispose()
-						CheckBuild = Nothing
 					End While
 				End If
 
