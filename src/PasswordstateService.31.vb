@@ -479,7 +479,13 @@ Partial Public Class PasswordstateService
 
                     For Each result In results
 
-                        Host = result.GetDirectoryEntry().Name.ToString()
+                        OS = ""
+                        ValidOS = False
+                        ValidLogonDate = True
+                        HostType = ""
+
+                        Using resultEntry As DirectoryEntry = result.GetDirectoryEntry()
+                        Host = resultEntry.Name.ToString()
                         If Host.StartsWith("CN=") Then
                             Host = Host.Remove(0, "CN=".Length)
                         End If
@@ -553,9 +559,10 @@ Partial Public Class PasswordstateService
                             Dim OUTag As String = ""
                             ' The tag is the distinguished-name remainder after the computer's own
                             ' "CN=..." component.
-                            OUTag = ReturnOUFromPath(result.GetDirectoryEntry().Path.ToString(), result.GetDirectoryEntry().Name.ToString())
+                            OUTag = ReturnOUFromPath(resultEntry.Path.ToString(), resultEntry.Name.ToString())
                             DirectoryEntries.Rows.Add(DiscoveredHostName, OS, OUTag, HostType)
                         End If
+                        End Using
 
                     Next
 
