@@ -380,7 +380,7 @@ Partial Public Class PasswordstateService
         HeartbeatHour = HeartbeatTimeParts(0)
         HeartbeatMinute = HeartbeatTimeParts(1)
 
-        Dim conn As New OleDbConnection("Provider=SQLOLEDB;" & strDBConnectionString)
+        Using conn As New OleDbConnection("Provider=SQLOLEDB;" & strDBConnectionString)
 
         ' With NOCOUNT on, the insert sends no row-count message, so ExecuteScalar reads the value
         ' of the trailing SELECT @@IDENTITY. That value is the new HostID.
@@ -393,7 +393,7 @@ Partial Public Class PasswordstateService
 
         ' OLE DB parameters are bound by position, not by name. They must be added in the same
         ' order as the ? placeholders in the column list.
-        Dim cmd As New OleDbCommand(SQL, conn)
+        Using cmd As New OleDbCommand(SQL, conn)
         ' Left() cuts the values to the column widths, for example 200 characters for HostName and
         ' 50 for HostType.
         cmd.Parameters.AddWithValue("HostName", Left(HostName, 200))
@@ -424,6 +424,8 @@ Partial Public Class PasswordstateService
         conn.Close()
         cmd.Dispose()
         conn.Dispose()
+        End Using
+        End Using
 
         ' The audit entry is written after the insert so it can reference the new HostID.
         AddAuditing("Host Added", "The Passwordstate Windows Service added a new Host called '" & HostName & "' of Type 'Windows' and Operating System of '" & OperatingSystem & "'.", 0, 0, intID)
