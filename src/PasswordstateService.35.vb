@@ -325,8 +325,8 @@ Partial Public Class PasswordstateService
                 ' the two fragments needs its own spacing.
                 SQL += "ORDER BY ResetTasksQueue.ResetTaskQueueID"
 
-                Dim SQLCommand As OleDbCommand = New OleDbCommand(SQL, SQLConnection)
-                Dim SQLReader As OleDbDataReader = SQLCommand.ExecuteReader()
+                Using SQLCommand As OleDbCommand = New OleDbCommand(SQL, SQLConnection)
+                Using SQLReader As OleDbDataReader = SQLCommand.ExecuteReader()
 
                 If SQLReader.HasRows = True Then
 
@@ -371,6 +371,8 @@ Partial Public Class PasswordstateService
                     SQLReader.Dispose()
                     SQLCommand.Dispose()
                 End If
+                End Using
+                End Using
             End Using
 
             ' Each joined row is handled independently, so primary and dependency rows of the same
