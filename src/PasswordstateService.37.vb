@@ -301,10 +301,11 @@ Partial Public Class PasswordstateService
 
 				    Do While reader.Read()
 
-					    ' The schedule is expected as "hour:minute". A value without a colon makes
-					    ' ScheduleArray(1) throw, and the outer Catch then ends processing of
-					    ' every remaining row.
+					    ' The schedule is expected as "hour:minute". A value without a colon is
+					    ' skipped, and processing continues with the next row.
 					    Dim ScheduleArray() As String = reader("PasswordResetSchedule").ToString.Split(":")
+
+					    If ScheduleArray.Length < 2 Then Continue Do
 
 					    ResetHour = ScheduleArray(0)
 					    ResetMinute = ScheduleArray(1)
