@@ -164,7 +164,7 @@ Partial Public Class PasswordstateService
     Private Sub MaintenanceModeTimer_Elapsed(sender As Object, e As System.Timers.ElapsedEventArgs) Handles MaintenanceModeTimer.Elapsed
         Dim strSQL As String = ""
 
-        Dim oleDBconnection As OleDbConnection = New OleDbConnection("Provider=SQLOLEDB;" + strDBConnectionString)
+        Using oleDBconnection As OleDbConnection = New OleDbConnection("Provider=SQLOLEDB;" + strDBConnectionString)
         oleDBconnection.Open()
 
         strSQL = "SELECT MaintenanceModeUserID FROM [SystemSettings]"
@@ -188,6 +188,7 @@ Partial Public Class PasswordstateService
         oleDBDataReader.Dispose()
         oleDBcommand.Dispose()
         oleDBconnection.Dispose()
+        End Using
 
     End Sub
 
@@ -338,7 +339,7 @@ Partial Public Class PasswordstateService
         dt_FolderAndSubFolderPermissions.Columns.Add("UserID")
 
         Try
-            Dim oleDBconnection1 As OleDbConnection = New OleDbConnection("Provider=SQLOLEDB;" + strDBConnectionString)
+            Using oleDBconnection1 As OleDbConnection = New OleDbConnection("Provider=SQLOLEDB;" + strDBConnectionString)
             oleDBconnection1.Open()
 
             strSQL = "SELECT DISTINCT PasswordListID, Permissions, UserID, SecurityGroupID "
@@ -359,8 +360,9 @@ Partial Public Class PasswordstateService
             oleDBDataReader1.Dispose()
             oleDBcommand1.Dispose()
             oleDBconnection1.Dispose()
+            End Using
 
-            Dim oleDBconnection2 As OleDbConnection = New OleDbConnection("Provider=SQLOLEDB;" + strDBConnectionString)
+            Using oleDBconnection2 As OleDbConnection = New OleDbConnection("Provider=SQLOLEDB;" + strDBConnectionString)
             oleDBconnection2.Open()
 
             ' The leading semicolon ends any preceding statement, as T-SQL requires before
@@ -400,6 +402,7 @@ Partial Public Class PasswordstateService
             oleDBDataReader2.Dispose()
             oleDBcommand2.Dispose()
             oleDBconnection2.Dispose()
+            End Using
 
             ' Only bother checking this if password lists exist in the folder, or its sub-folders
             If dt_FolderAndSubFolderPermissions.Rows.Count <> 0 Then
@@ -412,7 +415,7 @@ Partial Public Class PasswordstateService
                         ' don't do anything, this permission is still required
                     Else
                         ' delete the permission, as it is no longer required
-                        Dim oleDBconnection3 As OleDbConnection = New OleDbConnection("Provider=SQLOLEDB;" + strDBConnectionString)
+                        Using oleDBconnection3 As OleDbConnection = New OleDbConnection("Provider=SQLOLEDB;" + strDBConnectionString)
 
                         strSQL = "DELETE FROM [PasswordListsACL] "
                         ' An entry with a UserID is deleted by user. Otherwise it is deleted
@@ -439,6 +442,7 @@ Partial Public Class PasswordstateService
 
                         oleDBcommand3.Dispose()
                         oleDBconnection3.Dispose()
+                        End Using
                     End If
                 Next
             End If
