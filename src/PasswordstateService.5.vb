@@ -19,6 +19,7 @@ Partial Public Class PasswordstateService
     Inherits System.ServiceProcess.ServiceBase
 
 #Region "Global Variables"
+    Private Declare Auto Function CloseTokenHandle Lib "kernel32.dll" Alias "CloseHandle" (ByVal handle As IntPtr) As Boolean
 #End Region
 
 #Region "Send Notification"
@@ -686,6 +687,10 @@ Partial Public Class PasswordstateService
             EventLog.WriteEntry("The following error has occurred when performing a backup in Passwordstate - " & ErrorMessage, EventLogEntryType.Error)
             ' ProcessFailedBackup receives only the exception message.
             ProcessFailedBackup(ErrorMessage)
+        Finally
+            If tokenHandle <> IntPtr.Zero Then
+                CloseTokenHandle(tokenHandle)
+            End If
         End Try
 
     End Sub
