@@ -62,6 +62,7 @@ Partial Public Class PasswordstateService
                         username = split(1)
                         ' A nonzero return means the logon succeeded and token holds it. Zero
                         ' means the credentials were refused, and no zip is attempted.
+                        Try
                         If (LogonUser(username, domain, BackupPassword, 4, 0, token) <> 0) Then
                             newIdentityName = New System.Security.Principal.WindowsIdentity(token)
                             ' The zip runs under the backup account's identity, so that account's
@@ -76,10 +77,13 @@ Partial Public Class PasswordstateService
                             ProcessFailedBackup("File copy failed - please check if the Backup Path, UserName and Password are correct, and that the account you specified has permissions to write to this directory.")
                         End If
 
+                        Finally
                         ' Both objects are still Nothing when the logon fails, hence the checks.
                         ' Disposing the impersonation context ends the impersonation.
                         If newIdentityName IsNot Nothing Then newIdentityName.Dispose()
                         If userContext IsNot Nothing Then userContext.Dispose()
+                        If token <> IntPtr.Zero Then CloseTokenHandle(token)
+                        End Try
 
 
             Catch ex As Exception
