@@ -352,13 +352,15 @@ Partial Public Class PasswordstateService
                                 intResult = 0
 
                                 ' We want to check for differences in Department and Office fields, and update accounts that are found not to be the same
-                                If result.GetDirectoryEntry.Properties.Contains("department") Then
-                                    strADDepartment = result.GetDirectoryEntry.Properties("department").Value.ToString
-                                End If
+                                Using objResultEntry As DirectoryEntry = result.GetDirectoryEntry
+                                    If objResultEntry.Properties.Contains("department") Then
+                                        strADDepartment = objResultEntry.Properties("department").Value.ToString
+                                    End If
 
-                                If result.GetDirectoryEntry.Properties.Contains("physicalDeliveryOfficeName") Then
-                                    strADOffice = result.GetDirectoryEntry.Properties("physicalDeliveryOfficeName").Value.ToString
-                                End If
+                                    If objResultEntry.Properties.Contains("physicalDeliveryOfficeName") Then
+                                        strADOffice = objResultEntry.Properties("physicalDeliveryOfficeName").Value.ToString
+                                    End If
+                                End Using
 
                                 ' An attribute missing in AD leaves the compared value as "". This
                                 ' means an AD department that was cleared is written to the
