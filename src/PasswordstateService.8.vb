@@ -509,6 +509,8 @@ Partial Public Class PasswordstateService
     Public Sub QuerySecurityGroupsMembership_AD(ByVal intSecurityGroupID As Integer, ByVal strSecurityGroup As String, ByVal strDomainName As String, ByVal ObjectSID As String, ByVal FQDN As String, ByVal PrivilegedAccountUserName As String, ByVal PrivilegedAccountPassword As String)
         Dim strTitle As String = ""
         Dim strDepartment As String = ""
+        Dim PrincipalContext As PrincipalContext = Nothing
+        Dim GroupPrincipal As GroupPrincipal = Nothing
 
         Try
             Dim AD_Domains_DataTable As DataTable = New DataTable
@@ -516,8 +518,8 @@ Partial Public Class PasswordstateService
 
             If EnableADSyncDebug Then AddDebugInfoData("AD Synchronization", "PrincipalContext information = " & FQDN & ", " & PrivilegedAccountUserName, "Information")
 
-            Dim PrincipalContext As PrincipalContext = New PrincipalContext(ContextType.Domain, FQDN, PrivilegedAccountUserName, PrivilegedAccountPassword)
-            Dim GroupPrincipal As GroupPrincipal = GroupPrincipal.FindByIdentity(PrincipalContext, ObjectSID)
+            PrincipalContext = New PrincipalContext(ContextType.Domain, FQDN, PrivilegedAccountUserName, PrivilegedAccountPassword)
+            GroupPrincipal = GroupPrincipal.FindByIdentity(PrincipalContext, ObjectSID)
 
             If Not GroupPrincipal Is Nothing Then
                 For Each MemberPrincipal As Principal In GroupPrincipal.GetMembers
@@ -546,6 +548,8 @@ Partial Public Class PasswordstateService
                             End If
 
                             Dim de As DirectoryEntry = TryCast(User.GetUnderlyingObject(), DirectoryEntry)
+                            strDepartment = ""
+                            strTitle = ""
 
                             If de.Properties.Contains("department") Then
                                 strDepartment = de.Properties("department").Value.ToString
@@ -598,15 +602,15 @@ Partial Public Class PasswordstateService
                         ' listed and stops there. A group is only listed once it is seen to
                         ' contain another group.
                         If Not QueryValueExistsInDataTable(SecurityGroupProcessed, "ObjectSID", MemberPrincipal.Sid.Value) Then
-                            ' Reassigning FQDN binds the recursive call to the nested group's own
+                            ' NestedFQDN binds the recursive call to the nested group's own
                             ' domain, taken from its distinguished name, using the same
-                            ' credentials. From here on, this call's error message also reports
-                            ' the nested group's FQDN.
-                            FQDN = GetDomainFQDN(MemberPrincipal.DistinguishedName)
+                            ' credentials. This call's error message still reports its own
+                            ' FQDN.
+                            Dim NestedFQDN As String = GetDomainFQDN(MemberPrincipal.DistinguishedName)
                             ' Members of a nested group are recorded under the nested group's name
                             ' and SID, not the group this call started from; intSecurityGroupID is
                             ' only passed through.
-                            QuerySecurityGroupsMembership_AD(intSecurityGroupID, MemberPrincipal.Name, strDomainName, MemberPrincipal.Sid.Value, FQDN, PrivilegedAccountUserName, PrivilegedAccountPassword)
+                            QuerySecurityGroupsMembership_AD(intSecurityGroupID, MemberPrincipal.Name, strDomainName, MemberPrincipal.Sid.Value, NestedFQDN, PrivilegedAccountUserName, PrivilegedAccountPassword)
                         End If
 
                     End If
@@ -640,6 +644,9 @@ Partial Public Class PasswordstateService
                 EventLog.WriteEntry("An error has occurred executing the call 'QuerySecurityGroupsMembership_AD'. Security Groups Details are: " & ErrorMessage & ", and error message = " & ex.Message & "&stacktrace=" & ex.StackTrace, EventLogEntryType.Error)
             End If
 
+        Finally
+            If Not GroupPrincipal Is Nothing Then GroupPrincipal.Dispose()
+            If Not PrincipalContext Is Nothing Then PrincipalContext.Dispose()
         End Try
 
     End Sub
