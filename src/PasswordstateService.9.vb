@@ -434,7 +434,7 @@ Partial Public Class PasswordstateService
 					' encryption, unlike the lower-cased UserID column.
 					command.Parameters.AddWithValue("TempPinCodeEmailAddress", AES_Encrypt(strUserID & "¿" & strEmailAddress))
 				Else
-					command.Parameters.AddWithValue("TempPinCodeEmailAddress", Nothing)
+					command.Parameters.AddWithValue("TempPinCodeEmailAddress", DBNull.Value)
 				End If
 				command.Parameters.AddWithValue("DefaultPasswordListTemplatePermissions", "0")
 				command.Parameters.AddWithValue("AuthAnvilUsername", Left(ReturnBaseUserID(strUserID), 100))
