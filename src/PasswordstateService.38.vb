@@ -219,29 +219,29 @@ Partial Public Class PasswordstateService
                     If PrivilegedAccountPassword <> "" Then
                         objCommand.Parameters.AddWithValue("PrivilegedAccountPassword", AES_Encrypt(PrivilegedAccountPassword))
                     Else
-                        objCommand.Parameters.AddWithValue("PrivilegedAccountPassword", Nothing)
+                        objCommand.Parameters.AddWithValue("PrivilegedAccountPassword", DBNull.Value)
                     End If
                     objCommand.Parameters.AddWithValue("KeyType", KeyType)
                     If PassPhrase <> "" Then
                         objCommand.Parameters.AddWithValue("PassPhrase", AES_Encrypt(PassPhrase))
                     Else
-                        objCommand.Parameters.AddWithValue("PassPhrase", Nothing)
+                        objCommand.Parameters.AddWithValue("PassPhrase", DBNull.Value)
                     End If
                     If PrivateKey <> "" Then
                         objCommand.Parameters.AddWithValue("PrivateKey", AES_Encrypt(PrivateKey))
                     Else
-                        objCommand.Parameters.AddWithValue("PrivateKey", Nothing)
+                        objCommand.Parameters.AddWithValue("PrivateKey", DBNull.Value)
                     End If
 
                     'Always want an empty "0" value for this field
                     If ADAccount = True Then
                         objCommand.Parameters.AddWithValue("HostID", "0")
-                        objCommand.Parameters.AddWithValue("HostName", Nothing)
-                        objCommand.Parameters.AddWithValue("HostType", Nothing)
-                        objCommand.Parameters.AddWithValue("OperatingSystem", Nothing)
-                        objCommand.Parameters.AddWithValue("SQLInstanceName", Nothing)
-                        objCommand.Parameters.AddWithValue("DatabasePortNumber", Nothing)
-                        objCommand.Parameters.AddWithValue("RemoteConnectionPortNumber", Nothing)
+                        objCommand.Parameters.AddWithValue("HostName", DBNull.Value)
+                        objCommand.Parameters.AddWithValue("HostType", DBNull.Value)
+                        objCommand.Parameters.AddWithValue("OperatingSystem", DBNull.Value)
+                        objCommand.Parameters.AddWithValue("SQLInstanceName", DBNull.Value)
+                        objCommand.Parameters.AddWithValue("DatabasePortNumber", DBNull.Value)
+                        objCommand.Parameters.AddWithValue("RemoteConnectionPortNumber", DBNull.Value)
                     Else
                         objCommand.Parameters.AddWithValue("HostID", HostID)
                         objCommand.Parameters.AddWithValue("HostName", HostName)
@@ -251,7 +251,7 @@ Partial Public Class PasswordstateService
                         If DatabasePortNumber <> "" Then
                             objCommand.Parameters.AddWithValue("DatabasePortNumber", DatabasePortNumber)
                         Else
-                            objCommand.Parameters.AddWithValue("DatabasePortNumber", Nothing)
+                            objCommand.Parameters.AddWithValue("DatabasePortNumber", DBNull.Value)
                         End If
                         objCommand.Parameters.AddWithValue("RemoteConnectionPortNumber", RemoteConnectionPortNumber)
                     End If
