@@ -35,6 +35,8 @@ Public Class ProcessTimerTests
     Private Shared Sub SendQueuedMail()
         Site.Sql("DELETE FROM QueuedEmail")
         Site.Sql("UPDATE EmailTemplates SET GenericMailboxes = 'audit@sample.local;security@sample.local' WHERE Category = 'Access to Password List Granted'")
+        ' A row before carol's whose address can't be parsed: its mail fails alone.
+        Site.Sql("INSERT INTO QueuedEmail (Category, ToEmailAddress, ToFirstName, ToUserID, EmailDate) VALUES ('Access to Password Removed', 'bob at sample', 'Bob', 'SAMPLE\bob', GETDATE())")
         Site.Sql("INSERT INTO QueuedEmail (Category, ToEmailAddress, ToFirstName, ToUserID, PasswordList, PermissionType, AdditionalBodyText, EmailDate, PasswordListID, PasswordID) VALUES ('Access to Password List Granted', 'carol@sample.local', 'Carol', 'SAMPLE\carol', 'Servers', 'V', '<b>Read me</b>', GETDATE(), 2, 0)")
         Site.Service().SendAllQueuedEmails()
         Report("SELECT COUNT(*) FROM QueuedEmail", "SELECT COUNT(*) FROM Auditing WHERE Activity = 'Email Sent' AND Description LIKE '%carol@sample.local%'")
@@ -95,7 +97,7 @@ Public Class ProcessTimerTests
     Public Sub ExpiredTimeBasedAccessIsRemovedWithMailsAndDeltaReports()
         Using site As New Site()
             site.Run(AddressOf RemoveAccess)
-            Assert.Equal("0|0|2|2|1|1|1|1", site.Domain.GetData("Result"))
+            Assert.Equal("0|0|2|2|1|1|1|1|1|0", site.Domain.GetData("Result"))
         End Using
     End Sub
 
@@ -105,6 +107,10 @@ Public Class ProcessTimerTests
         Site.Sql("INSERT INTO PasswordLists (PasswordListID, PasswordList, TreePath) VALUES (10, 'Payroll', '\Payroll')")
         Site.Sql("INSERT INTO PasswordListsACL (PasswordListID, UserID, SecurityGroupID, Permissions, AccessExpiresAt) VALUES (10, 'SAMPLE\alice', NULL, 'A', NULL), (10, NULL, 1, 'M', DATEADD(n, -1, GETDATE()))")
         Site.Sql("INSERT INTO Passwords (PasswordID, PasswordListID, Title) VALUES (10, 10, 'Payroll export')")
+        ' Payroll sits in the folder Finance and holds the folder Archive: the access it keeps
+        ' reaches the folder below it, not the one above.
+        Site.Sql("INSERT INTO PasswordLists (PasswordListID, PasswordList, TreePath, Folder) VALUES (11, 'Finance', '\', 1), (12, 'Archive', '\Finance\Payroll', 1)")
+        Site.Sql("INSERT INTO TreeViewState (PasswordListID, ParentListID) VALUES (11, 0), (10, 11), (12, 10)")
         Site.Sql("INSERT INTO PasswordsACL (PasswordID, UserID, Permissions, AccessExpiresAt) VALUES (10, 'SAMPLE\carol', 'V', DATEADD(n, -1, GETDATE()))")
         Dim service = Site.Service()
         service.RemoveTimeBasedAccessToPasswordList()
@@ -116,7 +122,9 @@ Public Class ProcessTimerTests
                "SELECT COUNT(*) FROM QueuedEmail WHERE Category = 'Delta Permissions Report' AND ToUserID = 'SAMPLE\alice' AND PasswordList = 'Payroll' AND AdditionalBodyText LIKE '%Operators%'",
                "SELECT COUNT(*) FROM QueuedEmail WHERE Category = 'Delta Permissions Report' AND ToUserID = 'SAMPLE\alice' AND PasswordTitle = 'Payroll export' AND AdditionalBodyText LIKE '%Carol Clerk (SAMPLE\carol)%'",
                "SELECT COUNT(*) FROM QueuedEmail WHERE Category = 'Access to Password Removed' AND ToUserID = 'SAMPLE\carol' AND PasswordTitle = 'Payroll export'",
-               "SELECT COUNT(*) FROM QueuedEmail WHERE Category = 'Password Reset Recommended - Password List' AND ToUserID = 'SAMPLE\alice' AND PasswordList = 'Payroll'")
+               "SELECT COUNT(*) FROM QueuedEmail WHERE Category = 'Password Reset Recommended - Password List' AND ToUserID = 'SAMPLE\alice' AND PasswordList = 'Payroll'",
+               "SELECT COUNT(*) FROM PasswordListsACL WHERE PasswordListID = 12 AND UserID = 'SAMPLE\alice' AND Permissions = 'A'",
+               "SELECT COUNT(*) FROM PasswordListsACL WHERE PasswordListID = 11")
     End Sub
 
     <Fact>

@@ -127,10 +127,13 @@ Public Class ResetTests
 
     Private Shared Sub FallingDue()
         Dim service = Site.Service()
+        Dim unscheduled As Integer = AddHostAccount(service, "web00", StoreScript)
         Dim scheduled As Integer = AddHostAccount(service, "web01", StoreScript)
         Dim checkedOut As Integer = AddHostAccount(service, "web02", StoreScript)
         Dim later As Integer = AddHostAccount(service, "web03", StoreScript)
         If Now.Second > 55 Then Threading.Thread.Sleep(5000)
+        ' web00's schedule is on but empty: it is passed over, and the rows after it are still read.
+        Site.Sql("UPDATE Passwords SET EnablePasswordResetSchedule = 1, PasswordResetSchedule = '' WHERE PasswordID = ?", unscheduled)
         Site.Sql("UPDATE Passwords SET EnablePasswordResetSchedule = 1, PasswordResetSchedule = ? WHERE PasswordID = ?", Now.ToString("HH:mm"), scheduled)
         Site.Sql("UPDATE Passwords SET EnablePasswordResetSchedule = 1, PasswordResetSchedule = ? WHERE PasswordID = ?", Now.AddHours(1).ToString("HH:mm"), later)
         Site.Sql("UPDATE Passwords SET RequiresCheckOut = 1, ChangeOnCheckin = 1, CheckOutUserID = 'SAMPLE\bob', CheckInAt = ? WHERE PasswordID = ?", Now.Date.AddMinutes(Math.Floor(Now.TimeOfDay.TotalMinutes)), checkedOut)
