@@ -64,7 +64,7 @@ INSERT INTO PasswordsACL (PasswordID, UserID, SecurityGroupID, Permissions) VALU
 INSERT INTO PrivilegedAccounts (Description, UserName, Password, PasswordID, ADAccount, KeyType) VALUES
   ('Update Active Directory Account Passwords', 'SAMPLE\pwadmin', 0xF13A427112A61DB17B2B5FD23FCC9861FEC7D26295F8E3B4B6F976DAE7DFA7AE68D079047EF591F141F9356EE9F36E2F1427D5BC29205B8DB0AC4BEF98532474, 0, 1, '');
 
--- Issue #4, the per-minute jobs of Process_Timer: a queued mail whose category also goes to a
+-- The per-minute jobs of Process_Timer: a queued mail whose category also goes to a
 -- generic mailbox, a list administered by alice (user ACLs with no SecurityGroupID, group ACLs with
 -- no UserID) holding an expired account's access (deleted with its queued mail), an expired group
 -- ACL and a password with an expired user ACL, an expired self-destruct message, 20 password
@@ -92,7 +92,7 @@ INSERT INTO Auditing (AuditDate, UserID, FirstName, Surname, Activity, Descripti
 SELECT GETDATE(), 'SAMPLE\bob', 'Bob', 'Builder', 'Password Viewed', 'Bob viewed the Core router password.', '127.0.0.1', 1, 1, 1
 FROM (SELECT 1 AS n UNION SELECT 2 UNION SELECT 3 UNION SELECT 4) a, (SELECT 1 AS n UNION SELECT 2 UNION SELECT 3 UNION SELECT 4 UNION SELECT 5) b;
 
--- Issue 5, scheduled reports: the settings and rows the report queries read, and Alice's reports
+-- Scheduled reports: the settings and rows the report queries read, and Alice's reports
 -- of every type (0-12, 14), due three minutes after loading (the first report run is two minutes
 -- after the start): one-time ones at ExecuteReportAt, one daily, one weekly, one monthly; CSV when
 -- FileName is set, else HTML; one repeating every 2 minutes; Carol's empty one held back by
@@ -135,7 +135,7 @@ FROM (SELECT 'SAMPLE\alice' AS UserID, 'Expiring Passwords' AS ReportName, 0 AS 
   UNION ALL SELECT 'SAMPLE\carol', 'Carol''s Expiring Passwords', 0, '', 0, 'O', 1, '', 0
   UNION ALL SELECT 'SAMPLE\bob', 'Bob''s List Permissions', 5, '', 0, 'O', 0, '', 0);
 
--- Issue 6 (AD sync): the domain SAMPLE served by the directory stand-in (stubs/directory.sh on
+-- AD sync: the domain SAMPLE served by the directory stand-in (stubs/directory.sh on
 -- 127.0.0.1:3389, sample directory stubs/Directory/sample.ldif), read with SAMPLE\pwreader (its
 -- password encrypted with the sample keys by AES_Encrypt), the directory group "Passwordstate
 -- Users" (which nests "Passwordstate Admins") synced every minute, and new users' private and
@@ -153,7 +153,7 @@ INSERT INTO PasswordListTemplates (PasswordList, Description, ImageFileName, Gui
   ('Team', 'Passwords shared with the team', 'sharedlist.png', '', 1, 0, 0, 0, 'Using Passwordstate Default Code Page', 0, 0, 0, 0, '', 90);
 INSERT INTO UserAccountPolicies (Enabled, DefaultPasswordListTemplate, LinkToTemplate, DefaultPrivatePasswordListTemplate, LinkPrivateToTemplate) VALUES (1, '2', 0, '1', 0);
 INSERT INTO UserAccountPoliciesACL (UserAccountPolicyID, UserID, SecurityGroupID) VALUES (1, '0', 0);
--- Issue 9 (images to disk, folder permissions): an account type image and the site's logos, which
+-- Images to disk, folder permissions: an account type image and the site's logos, which
 -- the service writes under <site>/images and <site>/mobile/images; a folder over both lists whose
 -- ACL holds an entry no list in it grants (bob, M), removed once permissions change.
 INSERT INTO AccountTypes (AccountType, ImageFileName, CustomImage) VALUES ('Sample Router', 'samplerouter.gif', 0x47494638396101000100800000000000FFFFFF21F90401000000002C00000000010001000002024401003B);
@@ -168,7 +168,7 @@ INSERT INTO PasswordListsACL (PasswordListID, UserID, SecurityGroupID, Permissio
   UNION ALL SELECT PasswordListID, '', 1, 'V', 'f3' FROM PasswordLists WHERE PasswordList = 'Infrastructure'
   UNION ALL SELECT PasswordListID, 'SAMPLE\bob', 0, 'M', 'f4' FROM PasswordLists WHERE PasswordList = 'Infrastructure';
 
--- Issue 8, discovery jobs and heartbeats. Hosts localhost and 127.0.0.1 (this machine) answer
+-- Discovery jobs and heartbeats. Hosts localhost and 127.0.0.1 (this machine) answer
 -- pings; without pings localhost answers on the SMTP stand-in's port and 127.0.0.1 is checked on a
 -- closed port. Both heartbeats and two discovery
 -- jobs on localhost (local admin accounts from /etc/passwd and the sudo group; the service's own
@@ -215,7 +215,7 @@ INSERT INTO Passwords (PasswordID, PasswordListID, Title, UserName, Description,
   (801, 801, 'localhost svc_ok', 'svc_ok', 'Service account of localhost', 801, 0x5986C9C63D1378AFC8B69951A8B8D37AA59D7502BA8E74F8F9C05ABBD9B3EDAC5DFC622A9720B19696E6C7ECFD0A03915AA916579669BF4EFD6C6BE117A32AC2, 'p801', 801, 801, 1, RIGHT(CONVERT(VARCHAR(16), DATEADD(mi, 3, GETDATE()), 120), 5)),
   (802, 801, 'localhost svc_bad', 'svc_bad', 'Service account of localhost', 801, 0xF4A105570FA8604F028AF9378BE04CC839499E16F7EFBF3DBEBD1A6F53036927CBBF5E2F8EF9CBB04C103996FF3B192FF74B2FD33790D62DF3B610D28445147B, 'p802', 801, 801, 1, RIGHT(CONVERT(VARCHAR(16), DATEADD(mi, 3, GETDATE()), 120), 5));
 
--- Issue 7, password resets. Hosts web01 and app02, whose account stores are folders on this
+-- Password resets. Hosts web01 and app02, whose account stores are folders on this
 -- machine (<site>/hosts/<host>/<account>, written by the reset scripts). web01's local admin has
 -- a scheduled reset falling due three minutes after loading, with a Windows service depending on
 -- it; its service account is checked out and checked in (with a change) at the same minute; app02's
@@ -247,7 +247,7 @@ INSERT INTO Passwords (PasswordID, PasswordListID, Title, UserName, Description,
     1, 0, NULL, NULL, 1, 1, CONVERT(DATETIME, CONVERT(VARCHAR(16), DATEADD(mi, 3, GETDATE()), 120)), 'SAMPLE\bob', 'Bob Builder'),
   (703, 701, 'app02 local admin', 'localadmin', 'Local administrator of app02', 701, 0x8947B3E9EB5ABAAFD42FA4D9F4DAA25AD3280A36410403BE5A693930BEC7D1B7B103A458AC0340F8FE43AA1CC73CF0F98439698D6E61505ED2A2E640165325BE, DATEADD(dd, -1, GETDATE()), GETDATE(), 'p703', 702, 702, 0,
     1, 1, RIGHT(CONVERT(VARCHAR(16), DATEADD(mi, 3, GETDATE()), 120), 5), 30, 0, 0, NULL, NULL, NULL);
--- frank's account in the sample domain SAMPLE (issue 6's directory) has a scheduled reset falling
+-- frank's account in the sample domain SAMPLE (the directory stand-in) has a scheduled reset falling
 -- due at the same minute, set in the directory by the privileged account SAMPLE\pwadmin.
 INSERT INTO AccountTypes (AccountTypeID, AccountType, ImageFileName, Managed) VALUES (702, 'Active Directory', 'activedirectory.png', 1);
 INSERT INTO Passwords (PasswordID, PasswordListID, Title, UserName, Description, AccountTypeID, Password, ExpiryDate, LastUpdated, GUID, ADDomainID, PrivilegedAccountID,

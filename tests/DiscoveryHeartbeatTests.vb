@@ -1,4 +1,4 @@
-' Discovery jobs and heartbeats (issue 8): the host heartbeat (ping, then port), the account
+' Discovery jobs and heartbeats: the host heartbeat (ping, then port), the account
 ' heartbeat by validation script, local admin account and dependency discovery by script, host
 ' discovery from the directory stand-in, with the sample's scripts, jobs and hosts (localhost is
 ' this machine) made due in the test; then the rules for hosts offline too long.
