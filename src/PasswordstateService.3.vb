@@ -336,7 +336,7 @@ Partial Public Class PasswordstateService
 						' Logon and impersonation are repeated for every row. Each file operation
 						' in this block runs as the backup account, and the context is undone at
 						' the end of the row.
-						If LogonUser(strUsername, strDomain, BackupPassword, 8, 0, logonSuccessfull) <> 0 Then
+						If LogonUser(strUsername, strDomain, BackupPassword, LOGON32_LOGON_NETWORK_CLEARTEXT, LOGON32_PROVIDER_DEFAULT, logonSuccessfull) <> 0 Then
 
 							CheckBuild = New WindowsIdentity(logonSuccessfull)
 							CheckContext = CheckBuild.Impersonate()
@@ -404,7 +404,7 @@ Partial Public Class PasswordstateService
 
 						Dim PathToWriteImage2 As String = ""
 
-						If LogonUser(strUsername, strDomain, BackupPassword, 8, 0, logonSuccessfull) <> 0 Then
+						If LogonUser(strUsername, strDomain, BackupPassword, LOGON32_LOGON_NETWORK_CLEARTEXT, LOGON32_PROVIDER_DEFAULT, logonSuccessfull) <> 0 Then
 
 							CheckBuild = New WindowsIdentity(logonSuccessfull)
 							CheckContext = CheckBuild.Impersonate()

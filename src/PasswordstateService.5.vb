@@ -586,7 +586,7 @@ Partial Public Class PasswordstateService
                 ' Logon type 4 is a batch logon and 0 the default provider; a nonzero result means
                 ' success. If the logon fails, nothing is pruned and no error is raised, so the
                 ' run still ends as a success.
-                If LogonUser(strUserName, strDomain, BackupPassword, 4, 0, tokenHandle) <> 0 Then
+                If LogonUser(strUserName, strDomain, BackupPassword, LOGON32_LOGON_BATCH, LOGON32_PROVIDER_DEFAULT, tokenHandle) <> 0 Then
                     objUserToImpersonate = New WindowsIdentity(tokenHandle)
                     objImpersonationContext = objUserToImpersonate.Impersonate()
 

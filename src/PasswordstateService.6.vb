@@ -63,7 +63,7 @@ Partial Public Class PasswordstateService
                         ' A nonzero return means the logon succeeded and token holds it. Zero
                         ' means the credentials were refused, and no zip is attempted.
                         Try
-                        If (LogonUser(username, domain, BackupPassword, 4, 0, token) <> 0) Then
+                        If (LogonUser(username, domain, BackupPassword, LOGON32_LOGON_BATCH, LOGON32_PROVIDER_DEFAULT, token) <> 0) Then
                             newIdentityName = New System.Security.Principal.WindowsIdentity(token)
                             ' The zip runs under the backup account's identity, so that account's
                             ' rights on the share decide whether the write succeeds.
