@@ -1,4 +1,4 @@
-' The password reset jobs (PasswordResetTimer, .33.vb-.39.vb): scheduled and check-in resets fall
+' The password reset jobs (PasswordResetTimer): scheduled and check-in resets fall
 ' due and are queued; the queue's reset scripts and their dependency scripts run through the
 ' PowerShell stand-in against host account stores that are folders of the site, and an AD
 ' account's password is set in the directory stand-in; the new password is stored, with history,

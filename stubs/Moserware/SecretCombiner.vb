@@ -1,4 +1,4 @@
-' Stand-in for the secret-sharing library that JoinSplitSecrets (.27.vb) calls: no registry serves
+' Stand-in for the secret-sharing library that JoinSplitSecrets calls: no registry serves
 ' it. It joins Shamir shares over GF(256) (the field of AES, polynomial x^8 + x^4 + x^3 + x + 1).
 ' Share format, one share a line: "<x>-<hex>", where x is the share's point (1 to 255, decimal)
 ' and hex holds one byte of the share for each byte of the secret (upper or lower case). Every

@@ -1,4 +1,4 @@
-' Stand-in for the PowerShell hosting types that RunPowerShellScript (.39.vb) uses: PowerShell's
+' Stand-in for the PowerShell hosting types that RunPowerShellScript uses: PowerShell's
 ' own assemblies are not in Mono. A pipeline's script goes to the console host beside the service
 ' (pshost/PsHost.dll, stubs/PowerShell/Host, run with the dotnet command), which runs it with the
 ' PowerShell SDK; each line the host writes comes back as one PSObject. A script that ends in a
