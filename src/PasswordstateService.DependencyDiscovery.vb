@@ -98,17 +98,17 @@ Partial Public Class PasswordstateService
                     ' All placeholders except [HostName] are filled once per job. [HostName] must
                     ' stay in the template because it is replaced per host in
                     ' QueryHostForDependencyDiscovery.
-                    Dim ScriptName As String = QueryDiscoveryJobScript("Discover Account Dependencies")
-                    ScriptName = Replace(ScriptName, "[PrivilegedAccountUserName]", DataRow.Item("PrivilegedAccountUserName").ToString())
-                    ScriptName = Replace(ScriptName, "[PrivilegedAccountPassword]", DataRow.Item("PrivilegedAccountPassword").ToString())
-                    ScriptName = Replace(ScriptName, "[Dependencies]", DataRow.Item("DiscoverDependencies").ToString())
-                    ScriptName = Replace(ScriptName, "[OpenTimeout]", OpenTimeout)
-                    ScriptName = Replace(ScriptName, "[OperationTimeout]", OperationTimeout)
+                    Dim DiscoveryScript As String = QueryDiscoveryJobScript("Discover Account Dependencies")
+                    DiscoveryScript = Replace(DiscoveryScript, "[PrivilegedAccountUserName]", DataRow.Item("PrivilegedAccountUserName").ToString())
+                    DiscoveryScript = Replace(DiscoveryScript, "[PrivilegedAccountPassword]", DataRow.Item("PrivilegedAccountPassword").ToString())
+                    DiscoveryScript = Replace(DiscoveryScript, "[Dependencies]", DataRow.Item("DiscoverDependencies").ToString())
+                    DiscoveryScript = Replace(DiscoveryScript, "[OpenTimeout]", OpenTimeout)
+                    DiscoveryScript = Replace(DiscoveryScript, "[OperationTimeout]", OperationTimeout)
 
                     For Each HostRow As DataRow In HostsToProcess.Rows
                         ' Each call returns a fresh table for one host. Its rows are copied into
                         ' EmailResultsTable so the report covers every host in the job.
-                        ResultsTable = QueryHostForDependencyDiscovery(HostRow.Item("HostID").ToString(), HostRow.Item("HostName").ToString(), HostRow.Item("OperatingSystem").ToString(), ScriptName, DataRow.Item("PasswordListID").ToString(), DataRow.Item("InitialPassword").ToString(), DataRow.Item("WindowsServicesScriptID").ToString(), DataRow.Item("IISAppPoolsScriptID").ToString(), DataRow.Item("ScheduledTasksScriptID").ToString(), DataRow.Item("PasswordList").ToString(), DataRow.Item("EnablePasswordResetSchedule").ToString(), DataRow.Item("PasswordResetSchedule").ToString(), DataRow.Item("AddDaysToExpiryDate").ToString(), DataRow.Item("TreePath").ToString(), DataRow.Item("Title").ToString(), DataRow.Item("Description").ToString(), boolSimulationMode, DataRow.Item("PrivilegedAccountID"), ResetScriptID, ADValidateScriptID, WindowsValidateScriptID, DataRow.Item("PasswordResetEnabled"), DataRow.Item("RequiresCheckOut"), DataRow.Item("ChangeOnCheckin"), DataRow.Item("CheckInSchedule"), DataRow.Item("WindowsAccountTypeID").ToString(), DataRow.Item("ADAccountTypeID").ToString(), DataRow.Item("ADDomainID").ToString(), DataRow.Item("ADDomainNetBIOS").ToString(), DataRow.Item("FQDN").ToString())
+                        ResultsTable = QueryHostForDependencyDiscovery(HostRow.Item("HostID").ToString(), HostRow.Item("HostName").ToString(), HostRow.Item("OperatingSystem").ToString(), DiscoveryScript, DataRow.Item("PasswordListID").ToString(), DataRow.Item("InitialPassword").ToString(), DataRow.Item("WindowsServicesScriptID").ToString(), DataRow.Item("IISAppPoolsScriptID").ToString(), DataRow.Item("ScheduledTasksScriptID").ToString(), DataRow.Item("PasswordList").ToString(), DataRow.Item("EnablePasswordResetSchedule").ToString(), DataRow.Item("PasswordResetSchedule").ToString(), DataRow.Item("AddDaysToExpiryDate").ToString(), DataRow.Item("TreePath").ToString(), DataRow.Item("Title").ToString(), DataRow.Item("Description").ToString(), boolSimulationMode, DataRow.Item("PrivilegedAccountID"), ResetScriptID, ADValidateScriptID, WindowsValidateScriptID, DataRow.Item("PasswordResetEnabled"), DataRow.Item("RequiresCheckOut"), DataRow.Item("ChangeOnCheckin"), DataRow.Item("CheckInSchedule"), DataRow.Item("WindowsAccountTypeID").ToString(), DataRow.Item("ADAccountTypeID").ToString(), DataRow.Item("ADDomainID").ToString(), DataRow.Item("ADDomainNetBIOS").ToString(), DataRow.Item("FQDN").ToString())
 
                         For Each EmailRow As DataRow In ResultsTable.Rows
                             EmailResultsTable.Rows.Add(EmailRow.Item("HostName").ToString(), EmailRow.Item("DependencyType").ToString(), EmailRow.Item("DependencyName").ToString(), EmailRow.Item("UserName").ToString(), EmailRow.Item("Results").ToString())

@@ -307,10 +307,10 @@ Partial Public Class PasswordstateService
 		Dim message As String = ""
 		Dim PathToWriteImage As String = ""
 
-		Dim logonSuccessfull As IntPtr
+		Dim logonToken As IntPtr
 		Dim CheckBuild As WindowsIdentity = Nothing
 		Dim CheckContext As WindowsImpersonationContext = Nothing
-		logonSuccessfull = New IntPtr(0)
+		logonToken = New IntPtr(0)
 
 		Dim userInfo As String() = BackupUserName.Split("\")
 		Dim strDomain As String = userInfo(0)
@@ -336,9 +336,9 @@ Partial Public Class PasswordstateService
 						' Logon and impersonation are repeated for every row. Each file operation
 						' in this block runs as the backup account, and the context is undone at
 						' the end of the row.
-						If LogonUser(strUsername, strDomain, BackupPassword, LOGON32_LOGON_NETWORK_CLEARTEXT, LOGON32_PROVIDER_DEFAULT, logonSuccessfull) <> 0 Then
+						If LogonUser(strUsername, strDomain, BackupPassword, LOGON32_LOGON_NETWORK_CLEARTEXT, LOGON32_PROVIDER_DEFAULT, logonToken) <> 0 Then
 
-							CheckBuild = New WindowsIdentity(logonSuccessfull)
+							CheckBuild = New WindowsIdentity(logonToken)
 							CheckContext = CheckBuild.Impersonate()
 							Try
 
@@ -404,9 +404,9 @@ Partial Public Class PasswordstateService
 
 						Dim PathToWriteImage2 As String = ""
 
-						If LogonUser(strUsername, strDomain, BackupPassword, LOGON32_LOGON_NETWORK_CLEARTEXT, LOGON32_PROVIDER_DEFAULT, logonSuccessfull) <> 0 Then
+						If LogonUser(strUsername, strDomain, BackupPassword, LOGON32_LOGON_NETWORK_CLEARTEXT, LOGON32_PROVIDER_DEFAULT, logonToken) <> 0 Then
 
-							CheckBuild = New WindowsIdentity(logonSuccessfull)
+							CheckBuild = New WindowsIdentity(logonToken)
 							CheckContext = CheckBuild.Impersonate()
 							Try
 

@@ -470,16 +470,16 @@ Partial Public Class PasswordstateService
                     ' The script is built once per job row and reused for every host; the
                     ' privileged account's credentials and the timeout fields are placed in it as
                     ' plain text.
-                    Dim DependencyDiscoveryScript As String = QueryDiscoveryJobScript("Discover Local Admin Accounts")
-                    DependencyDiscoveryScript = Replace(DependencyDiscoveryScript, "[PrivilegedAccountUserName]", dr("PrivilegedAccountUserName").ToString())
-                    DependencyDiscoveryScript = Replace(DependencyDiscoveryScript, "[PrivilegedAccountPassword]", dr("PrivilegedAccountPassword").ToString())
-                    DependencyDiscoveryScript = Replace(DependencyDiscoveryScript, "[AccountsToDiscover]", dr("AccountsToDiscover").ToString())
-                    DependencyDiscoveryScript = Replace(DependencyDiscoveryScript, "[AccountsToExclude]", dr("AccountsToExclude").ToString())
-                    DependencyDiscoveryScript = Replace(DependencyDiscoveryScript, "[OpenTimeout]", OpenTimeout)
-                    DependencyDiscoveryScript = Replace(DependencyDiscoveryScript, "[OperationTimeout]", OperationTimeout)
+                    Dim LocalAdminDiscoveryScript As String = QueryDiscoveryJobScript("Discover Local Admin Accounts")
+                    LocalAdminDiscoveryScript = Replace(LocalAdminDiscoveryScript, "[PrivilegedAccountUserName]", dr("PrivilegedAccountUserName").ToString())
+                    LocalAdminDiscoveryScript = Replace(LocalAdminDiscoveryScript, "[PrivilegedAccountPassword]", dr("PrivilegedAccountPassword").ToString())
+                    LocalAdminDiscoveryScript = Replace(LocalAdminDiscoveryScript, "[AccountsToDiscover]", dr("AccountsToDiscover").ToString())
+                    LocalAdminDiscoveryScript = Replace(LocalAdminDiscoveryScript, "[AccountsToExclude]", dr("AccountsToExclude").ToString())
+                    LocalAdminDiscoveryScript = Replace(LocalAdminDiscoveryScript, "[OpenTimeout]", OpenTimeout)
+                    LocalAdminDiscoveryScript = Replace(LocalAdminDiscoveryScript, "[OperationTimeout]", OperationTimeout)
 
                     For Each Row As DataRow In HostsToProcess.Rows
-                        LocalAccountsDiscovered = QueryHostForLocalAdminAccountDiscovery(Row("HostID").ToString(), Row("HostName").ToString(), Row("OperatingSystem").ToString(), DependencyDiscoveryScript, dr("PasswordListID").ToString(), dr("InitialPassword").ToString(), dr("WindowsAccountsScriptID").ToString(), dr("PasswordList").ToString(), dr("EnablePasswordResetSchedule").ToString(), dr("PasswordResetSchedule").ToString(), dr("AddDaysToExpiryDate").ToString(), dr("WindowsAccountTypeID").ToString(), strPasswordResetScriptName, dr("TreePath").ToString(), dr("Title").ToString(), dr("Description").ToString(), boolSimulationMode, dr("PrivilegedAccountID"), dr("PasswordResetEnabled"), dr("RequiresCheckOut"), dr("ChangeOnCheckin"), dr("CheckInSchedule"), PasswordValidationScriptID, dr("PasswordGeneratorID"), dr("GenRandomPassword"), dr("ResetPassword"))
+                        LocalAccountsDiscovered = QueryHostForLocalAdminAccountDiscovery(Row("HostID").ToString(), Row("HostName").ToString(), Row("OperatingSystem").ToString(), LocalAdminDiscoveryScript, dr("PasswordListID").ToString(), dr("InitialPassword").ToString(), dr("WindowsAccountsScriptID").ToString(), dr("PasswordList").ToString(), dr("EnablePasswordResetSchedule").ToString(), dr("PasswordResetSchedule").ToString(), dr("AddDaysToExpiryDate").ToString(), dr("WindowsAccountTypeID").ToString(), strPasswordResetScriptName, dr("TreePath").ToString(), dr("Title").ToString(), dr("Description").ToString(), boolSimulationMode, dr("PrivilegedAccountID"), dr("PasswordResetEnabled"), dr("RequiresCheckOut"), dr("ChangeOnCheckin"), dr("CheckInSchedule"), PasswordValidationScriptID, dr("PasswordGeneratorID"), dr("GenRandomPassword"), dr("ResetPassword"))
                         For Each r As DataRow In LocalAccountsDiscovered.Rows
                             LocalAccountsForEmailReport.Rows.Add(r("HostName").ToString(), r("UserName").ToString(), r("Results").ToString())
                         Next

@@ -29,21 +29,21 @@ Partial Public Class PasswordstateService
 		' so calling twice with True adds a second row, and the LinkedPasswordLists count for the
 		' template counts both.
 		If AddLinkedRecord = True Then
-			Dim cmd As OleDbConnection = New OleDbConnection("Provider=SQLOLEDB;" & strDBConnectionString)
+			Dim conn As OleDbConnection = New OleDbConnection("Provider=SQLOLEDB;" & strDBConnectionString)
 			TransactionText = "INSERT INTO [LinkedPasswordLists] (PasswordListTemplateID, PasswordListID) "
 			TransactionText += "VALUES (?, ?) "
 
-			Dim updateCMD As OleDbCommand = New OleDbCommand(TransactionText, cmd)
+			Dim updateCMD As OleDbCommand = New OleDbCommand(TransactionText, conn)
 			' OLE DB binds "?" markers by position, not by name. These Add calls must stay in the
 			' same order as the markers in the SQL.
 			updateCMD.Parameters.AddWithValue("PasswordListTemplateID", PasswordListTemplateID)
 			updateCMD.Parameters.AddWithValue("PasswordListID", PasswordListID)
 
-			cmd.Open()
+			conn.Open()
 
 			rowsAffected = updateCMD.ExecuteNonQuery()
 
-			cmd.Close()
+			conn.Close()
 		End If
 
 
@@ -67,34 +67,34 @@ Partial Public Class PasswordstateService
         ' When the template has no column settings, the list's own column settings and columns are
         ' removed instead of updated.
         If dt.Rows.Count = 0 Then
-            Dim cmd As OleDbConnection = New OleDbConnection("Provider=SQLOLEDB;" & strDBConnectionString)
+            Dim conn As OleDbConnection = New OleDbConnection("Provider=SQLOLEDB;" & strDBConnectionString)
             TransactionText = "DELETE FROM [PasswordListColumnSettings] WHERE PasswordListID = ?"
 
-            Dim updateCMD As OleDbCommand = New OleDbCommand(TransactionText, cmd)
+            Dim updateCMD As OleDbCommand = New OleDbCommand(TransactionText, conn)
             updateCMD.Parameters.AddWithValue("PasswordListID", PasswordListID)
 
             ' Each delete uses its own connection and no transaction. If the second delete fails,
             ' the first one stays done.
-            cmd.Open()
+            conn.Open()
 
             rowsAffected = updateCMD.ExecuteNonQuery()
 
-            cmd.Close()
+            conn.Close()
 
-            Dim cmd2 As OleDbConnection = New OleDbConnection("Provider=SQLOLEDB;" & strDBConnectionString)
+            Dim conn2 As OleDbConnection = New OleDbConnection("Provider=SQLOLEDB;" & strDBConnectionString)
             TransactionText = "DELETE FROM [PasswordListColumns] WHERE PasswordListID = ?"
 
-            Dim updateCMD2 As OleDbCommand = New OleDbCommand(TransactionText, cmd2)
+            Dim updateCMD2 As OleDbCommand = New OleDbCommand(TransactionText, conn2)
             updateCMD2.Parameters.AddWithValue("PasswordListID", PasswordListID)
 
-            cmd2.Open()
+            conn2.Open()
 
             rowsAffected = updateCMD2.ExecuteNonQuery()
 
-            cmd2.Close()
+            conn2.Close()
 
             updateCMD2.Dispose()
-            cmd2.Dispose()
+            conn2.Dispose()
 
             Dim dtTemp As DataTable = New DataTable
 
@@ -165,7 +165,7 @@ Partial Public Class PasswordstateService
             Dim GenericField10_Visible As String = GenericField10_Array(0)
             Dim GenericField10_Name As String = GenericField10_Array(3)
 
-			Dim cmd As OleDbConnection = New OleDbConnection("Provider=SQLOLEDB;" & strDBConnectionString)
+			Dim conn As OleDbConnection = New OleDbConnection("Provider=SQLOLEDB;" & strDBConnectionString)
 			' Only visibility flags are written here; the full settings strings are written by
 			' UpdatePasswordListColumnsSettings below. If the list has no PasswordListColumns row,
 			' nothing is updated and rowsAffected stays 0 without being checked.
@@ -173,7 +173,7 @@ Partial Public Class PasswordstateService
             TransactionText += "GenericField1_Visible = ?, GenericField2_Visible = ?, GenericField3_Visible = ?, GenericField4_Visible = ?, GenericField5_Visible = ?, GenericField6_Visible = ?, GenericField7_Visible = ?, GenericField8_Visible = ?, GenericField9_Visible = ?, GenericField10_Visible = ? "
             TransactionText += "WHERE PasswordListID = ?"
 
-			Dim updateCMD As OleDbCommand = New OleDbCommand(TransactionText, cmd)
+			Dim updateCMD As OleDbCommand = New OleDbCommand(TransactionText, conn)
 			updateCMD.Parameters.AddWithValue("UserName_Visible", UserName_Visible)
 			updateCMD.Parameters.AddWithValue("Description_Visible", Description_Visible)
 			updateCMD.Parameters.AddWithValue("AccountType_Visible", AccountType_Visible)
@@ -196,11 +196,11 @@ Partial Public Class PasswordstateService
             ' clause.
             updateCMD.Parameters.AddWithValue("PasswordListID", PasswordListID)
 
-			cmd.Open()
+			conn.Open()
 
 			rowsAffected = updateCMD.ExecuteNonQuery()
 
-			cmd.Close()
+			conn.Close()
 
 			Dim dt2 As DataTable = New DataTable
 
@@ -340,8 +340,8 @@ Partial Public Class PasswordstateService
 
 
 		' Using closes the connection even if the query or a decrypt call throws.
-		Using cmd As OleDbConnection = New OleDbConnection("Provider=SQLOLEDB;" & strDBConnectionString)
-            cmd.Open()
+		Using conn As OleDbConnection = New OleDbConnection("Provider=SQLOLEDB;" & strDBConnectionString)
+            conn.Open()
 
             TransactionText = "SELECT PasswordListTemplates.PasswordListTemplateID, PasswordListTemplates.PasswordList, PasswordListTemplates.Description, PasswordListTemplates.ImageFileName, PasswordListTemplates.Guide, PasswordListTemplates.AllowExport, PasswordListTemplates.PrivatePasswordList, PasswordListTemplates.TimeBasedAccessRequired, PasswordListTemplates.HandshakeApprovalRequired, "
             TransactionText += "PasswordListTemplates.PasswordStrengthPolicyID, PasswordListTemplates.PasswordGeneratorID, PasswordListTemplates.CodePage, PasswordListTemplates.PreventPasswordReuse, PasswordListTemplates.AuthenticationType, PasswordListTemplates.AuthenticationPassword, PasswordListTemplates.AuthenticationPerSession, PasswordListTemplates.PreventExpiryDateModification, "
@@ -360,7 +360,7 @@ Partial Public Class PasswordstateService
             TransactionText += "PasswordListTemplates.AddDaysToExpiryDate, PasswordListTemplates.PasswordResetEnabled, PasswordListTemplates.ForcePasswordGenerator, PasswordListTemplates.HidePasswords, PasswordListTemplates.ShowGuide "
             TransactionText += "ORDER BY PasswordListTemplates.PasswordList"
 
-            Dim command As OleDbCommand = New OleDbCommand(TransactionText, cmd)
+            Dim command As OleDbCommand = New OleDbCommand(TransactionText, conn)
 			' The single "?" in the WHERE clause takes the template ID.
 			command.Parameters.AddWithValue("PasswordListTemplateID", PasswordListTemplateID)
 

@@ -87,7 +87,7 @@ Partial Public Class PasswordstateService
     ''' and the report type is denied.
     ''' </summary>
     Public Function CheckSecurityAdminRole(ByVal ReportType As String, ByVal UserID As String) As String
-        Dim Error_Message As String = "True"
+        Dim ReportTypeAllowed As String = "True"
         Dim Security_Admins As String = "True"
 
         Try
@@ -113,29 +113,29 @@ Partial Public Class PasswordstateService
                 If objEReader.HasRows Then
                     While objEReader.Read()
                         If ReportType = "0" Or ReportType = "1" Or ReportType = "13" Then
-                            Error_Message = "True"
+                            ReportTypeAllowed = "True"
                         End If
 
                         ' Each matching row is checked in turn, and nothing later sets the result
                         ' back to True for this type. So a single direct or group row with
                         ' Role_Auditing off denies report type 2, even if another row grants it.
                         If ReportType = "2" And objEReader("Role_Auditing") = False Then
-                            Error_Message = "False"
+                            ReportTypeAllowed = "False"
                         End If
 
                         ' Report types 3 to 10 and 14 follow the same rule against Role_Reporting.
                         ' Any one matching row without that role makes the result False.
                         If (ReportType = "3" Or ReportType = "4" Or ReportType = "5" Or ReportType = "6" Or ReportType = "7" Or ReportType = "8" Or ReportType = "9" Or ReportType = "10" Or ReportType = "14") And objEReader("Role_Reporting") = False Then
-                            Error_Message = "False"
+                            ReportTypeAllowed = "False"
                         End If
                     End While
                 Else
                     ' With no SecurityAdmins row at all, only report types 0, 1 and 13 are
                     ' allowed.
                     If ReportType = "0" Or ReportType = "1" Or ReportType = "13" Then
-                        Error_Message = "True"
+                        ReportTypeAllowed = "True"
                     Else
-                        Error_Message = "False"
+                        ReportTypeAllowed = "False"
                     End If
 
                     Security_Admins = "False"
@@ -147,10 +147,10 @@ Partial Public Class PasswordstateService
             End Using
         Catch ex As Exception
             EventLog.WriteEntry("An error has occurred executing the call 'HasSecurityAdminRole' - " & ex.Message & "&stacktrace=" & ex.StackTrace, EventLogEntryType.Error)
-            Error_Message = "False"
+            ReportTypeAllowed = "False"
         End Try
 
-        Return Security_Admins & ":" & Error_Message
+        Return Security_Admins & ":" & ReportTypeAllowed
 
     End Function
 
