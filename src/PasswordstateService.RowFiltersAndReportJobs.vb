@@ -23,15 +23,14 @@ Partial Public Class PasswordstateService
     Partial Friend NotInheritable Class ColumnValueFilter
         ''' <summary>
         ''' The match functions read these fields as three pairs: FirstColumn with FirstValue,
-        ''' Description with Notes, and ThirdColumn with Password. Description is read as a column
-        ''' name.
+        ''' SecondColumn with SecondValue, and ThirdColumn with ThirdValue.
         ''' </summary>
         Public FirstColumn As String
         Public FirstValue As String
-        Public Description As String
-        Public Notes As String
+        Public SecondColumn As String
+        Public SecondValue As String
         Public ThirdColumn As String
-        Public Password As String
+        Public ThirdValue As String
 
         ''' <summary>
         ''' This is a copy constructor. Passing Nothing leaves every field as Nothing.
@@ -40,10 +39,10 @@ Partial Public Class PasswordstateService
             If other IsNot Nothing Then
                 FirstColumn = other.FirstColumn
                 FirstValue = other.FirstValue
-                Description = other.Description
-                Notes = other.Notes
+                SecondColumn = other.SecondColumn
+                SecondValue = other.SecondValue
                 ThirdColumn = other.ThirdColumn
-                Password = other.Password
+                ThirdValue = other.ThirdValue
             End If
         End Sub
 
@@ -53,7 +52,7 @@ Partial Public Class PasswordstateService
         ''' NullReferenceException.
         ''' </summary>
         Friend Function MatchesStringKeys(myRow As DataRow) As Boolean
-            Return myRow.Field(Of String)(FirstColumn).ToLower() = FirstValue.ToLower() And myRow.Field(Of String)(Description).ToLower() = Notes.ToLower() And myRow.Field(Of String)(ThirdColumn).ToLower() = Password.ToLower()
+            Return myRow.Field(Of String)(FirstColumn).ToLower() = FirstValue.ToLower() And myRow.Field(Of String)(SecondColumn).ToLower() = SecondValue.ToLower() And myRow.Field(Of String)(ThirdColumn).ToLower() = ThirdValue.ToLower()
         End Function
 
         ''' <summary>
@@ -61,7 +60,7 @@ Partial Public Class PasswordstateService
         ''' text throws InvalidCastException, and so does a DBNull cell read as Integer.
         ''' </summary>
         Friend Function MatchesIntKeys(myRow As DataRow) As Boolean
-            Return myRow.Field(Of Integer)(FirstColumn) = FirstValue And myRow.Field(Of Integer)(Description) = Notes And myRow.Field(Of Integer)(ThirdColumn) = Password
+            Return myRow.Field(Of Integer)(FirstColumn) = FirstValue And myRow.Field(Of Integer)(SecondColumn) = SecondValue And myRow.Field(Of Integer)(ThirdColumn) = ThirdValue
         End Function
     End Class
 
@@ -506,11 +505,11 @@ Partial Public Class PasswordstateService
     ''' <summary>
     ''' This is a single-column filter with one string form and one integer form.
     ''' </summary>
-    Friend NotInheritable Class ColumnValueFilter2
+    Friend NotInheritable Class SingleColumnFilter
         Public ColumnName As String
         Public ExpectedValue As String
 
-        Public Sub New(other As ColumnValueFilter2)
+        Public Sub New(other As SingleColumnFilter)
             If other IsNot Nothing Then
                 ColumnName = other.ColumnName
                 ExpectedValue = other.ExpectedValue
