@@ -143,8 +143,6 @@ Partial Public Class PasswordstateService
 
 					Using SDFConnection As SQLiteConnection = New SQLiteConnection("data source=" + PasswordstatePath + "\App_Data\HighAvailability.db")
 
-						Dim intQueueID As Integer = 0
-
 						' A queued audit row is removed only after its POST has been sent. If a POST
 						' throws, the catch block logs it, and that row and the rest stay in the
 						' queue for the next run.
@@ -249,8 +247,6 @@ Partial Public Class PasswordstateService
 					End Using
 
 					Using SDFConnection As SQLiteConnection = New SQLiteConnection("data source=" + PasswordstatePath + "\App_Data\HighAvailability.db")
-
-						Dim intQueueID As Integer = 0
 
 						' As with auditing, an email is removed from the queue only after it has been
 						' posted. A failed POST ends the loop, and the unsent emails stay queued.

@@ -22,10 +22,6 @@ Partial Public Class PasswordstateService
         Dim cn As OleDb.OleDbConnection
         Dim cmd As OleDb.OleDbCommand
 
-        ' "Provider=SQLOLEDB;" is prepended, so strDBConnectionString must not carry its own
-        ' Provider entry.
-        cn = New OleDb.OleDbConnection("Provider=SQLOLEDB;" & strDBConnectionString)
-
         ' Now retrieve all password lists and default templates for users 
         Dim dt As New DataTable()
 
@@ -98,6 +94,9 @@ Partial Public Class PasswordstateService
                     strSQL += "SELECT @@IDENTITY "
                     strSQL += "SET NOCOUNT OFF"
 
+                    ' "Provider=SQLOLEDB;" is prepended, so strDBConnectionString must not carry its own
+                    ' Provider entry. Each template row opens a connection of its own, as the one before
+                    ' it was disposed.
                     cn = New OleDb.OleDbConnection("Provider=SQLOLEDB;" & strDBConnectionString)
                     cmd = New OleDb.OleDbCommand(strSQL, cn)
 
