@@ -10,6 +10,7 @@ Imports System.DirectoryServices
 Imports System.DirectoryServices.AccountManagement
 Imports Newtonsoft.Json
 Imports System.Data.SQLite
+Imports System.Net
 Imports System.Net.Mail
 Imports System.Data.SqlClient
 
@@ -323,11 +324,11 @@ Partial Public Class PasswordstateService
                 For Each row As DataRow In UserEmailsDataTable.Rows
 
                     If PasswordID = "" Then
-                        HtmlTable = "There as been some recent permission changes to the Password List <a href='" + strSiteURL + "/plid=" + PasswordListID.ToString() + "' title=" + """" + "" + """" + ">" + PasswordList.ToString() + "</a> made by the 'Passwordstate Windows Service'. "
+                        HtmlTable = "There as been some recent permission changes to the Password List <a href='" + strSiteURL + "/plid=" + PasswordListID.ToString() + "' title=" + """" + "" + """" + ">" + WebUtility.HtmlEncode(PasswordList.ToString()) + "</a> made by the 'Passwordstate Windows Service'. "
                     Else
                         ' The link to the password is followed by a link to its parent list in
                         ' brackets.
-                        HtmlTable = "There as been some recent permission changes to the Password <a href='" + strSiteURL + "/pid=" + PasswordID.ToString() + "' title=" + """" + "" + """" + ">" + Title.ToString() + "</a> (<a href='" + strSiteURL + "/plid=" + PasswordListID.ToString() + "' title=" + """" + "" + """" + ">" + PasswordList.ToString() + "</a>) made by the 'Passwordstate Windows Service'. "
+                        HtmlTable = "There as been some recent permission changes to the Password <a href='" + strSiteURL + "/pid=" + PasswordID.ToString() + "' title=" + """" + "" + """" + ">" + WebUtility.HtmlEncode(Title.ToString()) + "</a> (<a href='" + strSiteURL + "/plid=" + PasswordListID.ToString() + "' title=" + """" + "" + """" + ">" + WebUtility.HtmlEncode(PasswordList.ToString()) + "</a>) made by the 'Passwordstate Windows Service'. "
                     End If
                     HtmlTable += "The <b>Delta</b> column indicates which permissions have been added (+), removed (-), Expiry Date updated (E), and remain unchanged (blank).<br><br><br><br>"
 
@@ -364,7 +365,7 @@ Partial Public Class PasswordstateService
                             HtmlTable += "<tr>"
                             HtmlTable += "<td width=" + """" + "3" + """" + " style=" + """" + "text-align:center;background:" + "#F8CBAD" + ";" + """" + ">&nbsp;</td>"
                             HtmlTable += "<td width=" + """" + "64" + """" + " style=" + """" + "text-align:center;background:" + "#F8CBAD" + ";" + """" + ">" + updatedRow("ChangeType").ToString() + "</td>"
-                            HtmlTable += "<td style=" + """" + "text-align:left;background:" + "#F8CBAD" + ";" + """" + ">" + updatedRow("UserOrSecurityGroup").ToString() + "</td>"
+                            HtmlTable += "<td style=" + """" + "text-align:left;background:" + "#F8CBAD" + ";" + """" + ">" + WebUtility.HtmlEncode(updatedRow("UserOrSecurityGroup").ToString()) + "</td>"
 
                             If PasswordID.ToString() = "" Then HtmlTable += "<td width=" + """" + "64" + """" + " style=" + """" + "text-align:center;background:" + "#F8CBAD" + ";" + """" + ">" + updatedRow("GuestPermissions").ToString() + "</td>"
                             HtmlTable += "<td width=" + """" + "64" + """" + " style=" + """" + "text-align:center;background:" + "#F8CBAD" + ";" + """" + ">" + updatedRow("ViewPermissions").ToString() + "</td>"
@@ -382,7 +383,7 @@ Partial Public Class PasswordstateService
                             HtmlTable += "<tr>"
                             HtmlTable += "<td width=" + """" + "3" + """" + " style=" + """" + "text-align:center;background:" + "#C6E0B4" + ";" + """" + ">&nbsp;</td>"
                             HtmlTable += "<td width=" + """" + "64" + """" + " style=" + """" + "text-align:center;background:" + "#C6E0B4" + ";" + """" + ">" + updatedRow("ChangeType").ToString() + "</td>"
-                            HtmlTable += "<td style=" + """" + "text-align:left;background:" + "#C6E0B4" + ";" + """" + ">" + updatedRow("UserOrSecurityGroup").ToString() + "</td>"
+                            HtmlTable += "<td style=" + """" + "text-align:left;background:" + "#C6E0B4" + ";" + """" + ">" + WebUtility.HtmlEncode(updatedRow("UserOrSecurityGroup").ToString()) + "</td>"
 
                             If PasswordID.ToString() = "" Then HtmlTable += "<td width=" + """" + "64" + """" + " style=" + """" + "text-align:center;background:" + "#C6E0B4" + ";" + """" + ">" + updatedRow("GuestPermissions").ToString() + "</td>"
                             HtmlTable += "<td width=" + """" + "64" + """" + " style=" + """" + "text-align:center;background:" + "#C6E0B4" + ";" + """" + ">" + updatedRow("ViewPermissions").ToString() + "</td>"
@@ -401,7 +402,7 @@ Partial Public Class PasswordstateService
                             HtmlTable += "<tr>"
                             HtmlTable += "<td width=" + """" + "3" + """" + " style=" + """" + "text-align:center;" + """" + ">&nbsp;</td>"
                             HtmlTable += "<td width=" + """" + "64" + """" + " style=" + """" + "text-align:center;" + """" + ">" + updatedRow("ChangeType").ToString() + "</td>"
-                            HtmlTable += "<td style=" + """" + "text-align:left;" + """" + ">" + updatedRow("UserOrSecurityGroup").ToString() + "</td>"
+                            HtmlTable += "<td style=" + """" + "text-align:left;" + """" + ">" + WebUtility.HtmlEncode(updatedRow("UserOrSecurityGroup").ToString()) + "</td>"
                             If PasswordID.ToString() = "" Then HtmlTable += "<td width=" + """" + "64" + """" + " style=" + """" + "text-align:center;" + """" + ">" + updatedRow("GuestPermissions").ToString() + "</td>"
                             HtmlTable += "<td width=" + """" + "64" + """" + " style=" + """" + "text-align:center;" + """" + ">" + updatedRow("ViewPermissions").ToString() + "</td>"
                             HtmlTable += "<td width=" + """" + "64" + """" + " style=" + """" + "text-align:center;" + """" + ">" + updatedRow("ModifyPermissions").ToString() + "</td>"
@@ -424,7 +425,7 @@ Partial Public Class PasswordstateService
                             HtmlTable += "<tr>"
                             HtmlTable += "<td width=" + """" + "3" + """" + " style=" + """" + "text-align:center;" + """" + ">&nbsp;</td>"
                             HtmlTable += "<td width=" + """" + "64" + """" + " style=" + """" + "text-align:center;" + """" + ">" + updatedRow("ChangeType").ToString() + "</td>"
-                            HtmlTable += "<td style=" + """" + "text-align:left;" + """" + ">" + updatedRow("UserOrSecurityGroup").ToString() + "</td>"
+                            HtmlTable += "<td style=" + """" + "text-align:left;" + """" + ">" + WebUtility.HtmlEncode(updatedRow("UserOrSecurityGroup").ToString()) + "</td>"
                             If PasswordID.ToString() = "" Then HtmlTable += "<td width=" + """" + "64" + """" + " style=" + """" + "text-align:center;" + """" + ">" + updatedRow("GuestPermissions").ToString() + "</td>"
                             HtmlTable += "<td width=" + """" + "64" + """" + " style=" + """" + "text-align:center;" + """" + ">" + updatedRow("ViewPermissions").ToString() + "</td>"
                             HtmlTable += "<td width=" + """" + "64" + """" + " style=" + """" + "text-align:center;" + """" + ">" + updatedRow("ModifyPermissions").ToString() + "</td>"

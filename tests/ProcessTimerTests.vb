@@ -106,7 +106,7 @@ Public Class ProcessTimerTests
         ' minute ago, and a password in it shared with carol until then.
         Site.Sql("INSERT INTO PasswordLists (PasswordListID, PasswordList, TreePath) VALUES (10, 'Payroll', '\Payroll')")
         Site.Sql("INSERT INTO PasswordListsACL (PasswordListID, UserID, SecurityGroupID, Permissions, AccessExpiresAt) VALUES (10, 'SAMPLE\alice', NULL, 'A', NULL), (10, NULL, 1, 'M', DATEADD(n, -1, GETDATE()))")
-        Site.Sql("INSERT INTO Passwords (PasswordID, PasswordListID, Title) VALUES (10, 10, 'Payroll export')")
+        Site.Sql("INSERT INTO Passwords (PasswordID, PasswordListID, Title) VALUES (10, 10, 'Payroll export <EU>')")
         ' Payroll sits in the folder Finance and holds the folder Archive: the access it keeps
         ' reaches the folder below it, not the one above.
         Site.Sql("INSERT INTO PasswordLists (PasswordListID, PasswordList, TreePath, Folder) VALUES (11, 'Finance', '\', 1), (12, 'Archive', '\Finance\Payroll', 1)")
@@ -120,8 +120,8 @@ Public Class ProcessTimerTests
                "SELECT COUNT(*) FROM QueuedEmail WHERE Category = 'Access to Password List Removed' AND PasswordList = 'Payroll' AND PermissionType = 'M'",
                "SELECT COUNT(*) FROM Auditing WHERE Description LIKE '%''Operators'' to M to the Password List called ''Payroll''%'",
                "SELECT COUNT(*) FROM QueuedEmail WHERE Category = 'Delta Permissions Report' AND ToUserID = 'SAMPLE\alice' AND PasswordList = 'Payroll' AND AdditionalBodyText LIKE '%Operators%'",
-               "SELECT COUNT(*) FROM QueuedEmail WHERE Category = 'Delta Permissions Report' AND ToUserID = 'SAMPLE\alice' AND PasswordTitle = 'Payroll export' AND AdditionalBodyText LIKE '%Carol Clerk (SAMPLE\carol)%'",
-               "SELECT COUNT(*) FROM QueuedEmail WHERE Category = 'Access to Password Removed' AND ToUserID = 'SAMPLE\carol' AND PasswordTitle = 'Payroll export'",
+               "SELECT COUNT(*) FROM QueuedEmail WHERE Category = 'Delta Permissions Report' AND ToUserID = 'SAMPLE\alice' AND PasswordTitle = 'Payroll export <EU>' AND AdditionalBodyText LIKE '%>Payroll export &lt;EU&gt;</a>%Carol Clerk (SAMPLE\carol)%'",
+               "SELECT COUNT(*) FROM QueuedEmail WHERE Category = 'Access to Password Removed' AND ToUserID = 'SAMPLE\carol' AND PasswordTitle = 'Payroll export <EU>'",
                "SELECT COUNT(*) FROM QueuedEmail WHERE Category = 'Password Reset Recommended - Password List' AND ToUserID = 'SAMPLE\alice' AND PasswordList = 'Payroll'",
                "SELECT COUNT(*) FROM PasswordListsACL WHERE PasswordListID = 12 AND UserID = 'SAMPLE\alice' AND Permissions = 'A'",
                "SELECT COUNT(*) FROM PasswordListsACL WHERE PasswordListID = 11")
