@@ -220,6 +220,8 @@ Partial Public Class PasswordstateService
                 Dim reader As OleDbDataReader = command.ExecuteReader()
                 If reader.HasRows Then
                     Do While reader.Read()
+                        ' A group with no members joins as one row with no user.
+                        If IsDBNull(reader("UserID")) Then Continue Do
 
                         ' send Email Notification
                         If boolAccess_to_Password_Removed Then QueueEmail("Password Access Expired - Password Changed", CStr(reader("UserID")), reader("EmailAddress").ToString(), reader("FirstName").ToString(), PasswordList, Title, "", "", "", "", "", "")

@@ -40,8 +40,9 @@ Public Class ResetTests
             Assert.Equal(stored, IO.File.ReadAllText(IO.Path.Combine(site.Folder, "hosts", "web01", "localadmin.W3SVC")))
             Assert.Equal(site.Domain.GetData("ID") & "¿" & stored, site.Domain.GetData("Password"))
             Assert.Equal(Today.AddDays(30), site.Domain.GetData("Expiry"))
-            ' History, the dependency's status, the audit rows, the subscriber's mail; queue empty.
-            Assert.Equal("1 1 1 2 1 1 0", site.Domain.GetData("Rows"))
+            ' History, the dependency's status, the audit rows, the subscriber's mail; queue empty; the
+            ' access that expired with the change gone.
+            Assert.Equal("1 1 1 2 1 1 0 0", site.Domain.GetData("Rows"))
         End Using
     End Sub
 
@@ -50,6 +51,9 @@ Public Class ResetTests
         Dim id As Integer = AddHostAccount(service, "web01", StoreScript)
         Site.Sql("INSERT INTO ResetTasks (PasswordID, HostID, ScriptID, DependencyType, DependencyName, OrderIndex) " &
                  "SELECT PasswordID, HostID, ScriptID, 'Windows Service', '.W3SVC', 1 FROM Passwords WHERE PasswordID = ?", id)
+        ' Shared until the password changes with a group that has no members yet.
+        Site.Sql("INSERT INTO SecurityGroups (SecurityGroupName) VALUES ('Auditors')")
+        Site.Sql("INSERT INTO PasswordsACL (PasswordID, SecurityGroupID, Permissions, AccessExpiresOnPasswordChange) SELECT ?, MAX(SecurityGroupID), 'V', 1 FROM SecurityGroups", id)
         service.ResetPassword(id, True, "Scheduled Reset", "")
         Site.Tick(service, "PasswordResetTimer_Elapsed")
         Put("ID", id.ToString())
@@ -58,7 +62,7 @@ Public Class ResetTests
         Put("Rows", String.Join(" ", Count("PasswordHistory", "PasswordID = ?", id), Count("ResetTasks", "PasswordID = ? AND ResetStatus = 1", id),
             Count("Auditing", "PasswordID = ? AND Activity = 'Password Reset Added to Queue'", id), Count("Auditing", "PasswordID = ? AND Activity = 'Password Reset Successful' AND HostID = (SELECT HostID FROM Passwords WHERE PasswordID = ?)", id, id),
             Count("Auditing", "PasswordID = ? AND Activity = 'Password Reset Removed from Queue'", id),
-            Count("QueuedEmail", "PasswordID = ? AND Category = 'Password Updated' AND ToEmailAddress = 'alice@sample.local'", id), Count("ResetTasksQueue", "1 = 1")))
+            Count("QueuedEmail", "PasswordID = ? AND Category = 'Password Updated' AND ToEmailAddress = 'alice@sample.local'", id), Count("ResetTasksQueue", "1 = 1"), Count("PasswordsACL", "PasswordID = ?", id)))
     End Sub
 
     <Fact>
