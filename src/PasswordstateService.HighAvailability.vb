@@ -330,8 +330,8 @@ Partial Public Class PasswordstateService
 					While (OleReader.Read())
 
 						' Logon and impersonation are repeated for every row. Each file operation
-						' in this block runs as the backup account, and the context is undone at
-						' the end of the row.
+						' in this block runs as the backup account, and the context is undone and
+						' the token closed at the end of the row.
 						If LogonUser(strUsername, strDomain, BackupPassword, LOGON32_LOGON_NETWORK_CLEARTEXT, LOGON32_PROVIDER_DEFAULT, logonToken) <> 0 Then
 
 							CheckBuild = New WindowsIdentity(logonToken)
@@ -382,6 +382,9 @@ Partial Public Class PasswordstateService
 							End If
 							Finally
 								CheckContext.Undo()
+								CheckBuild.Dispose()
+								CheckBuild = Nothing
+								CloseTokenHandle(logonToken)
 							End Try
 						End If
 
@@ -466,6 +469,7 @@ Partial Public Class PasswordstateService
 								CheckContext.Undo()
 								CheckBuild.Dispose()
 								CheckBuild = Nothing
+								CloseTokenHandle(logonToken)
 							End Try
 						End If
 					End While
